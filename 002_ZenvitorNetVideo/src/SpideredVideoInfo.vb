@@ -19,7 +19,7 @@ Public Class SpideredBasicVideoInfo
     ''' Starts as the name from Utils.GetFilenameFromTime, so Title is never empty even before
     ''' it is set.
     ''' </summary>
-    Private m_title = Utils.GetFilenameFromTime(True, "-")
+    Private m_title = CommUtilities.Utils.GetFilenameFromTime(True, "-")
 
     Friend Property IsAutoTitle As Boolean = False
 
@@ -30,9 +30,9 @@ Public Class SpideredBasicVideoInfo
         Set(ByVal value As String)
             ' If filtering leaves nothing, a generated name is used instead and IsAutoTitle
             ' records that.
-            Dim filterValue = Utils.RemoveInvalidChars(value)
+            Dim filterValue = CommUtilities.Utils.RemoveInvalidChars(value)
             If String.IsNullOrEmpty(filterValue) Then
-                filterValue = Utils.GetFilenameFromTime(True, "-")
+                filterValue = CommUtilities.Utils.GetFilenameFromTime(True, "-")
                 Me.IsAutoTitle = True
             Else
                 Me.IsAutoTitle = False
@@ -55,6 +55,10 @@ Public Class SpideredBasicVideoInfo
 
     Public Property FileSize As Long = 0
     Public Property Duration As Long = 0
+    ''' <summary>
+    ''' Audio bitrate in kbit/s; 0 when the item has no audio or it is not known.
+    ''' </summary>
+    Public Property AudioBitrate As Integer = 0
 
     Public Property HttpHeaderUserAgent As String = String.Empty
     Public Property HttpHeaderCookie As String = String.Empty
@@ -352,7 +356,7 @@ Public Class SpideredVideoInfo
         End If
 
         ' Fallback order is the groups after the requested one up to QUALITY_OTHER, then
-        ' earlier groups back to Quality_4K. Requesting the group at index 2 gives 3, 1, 0.
+        ' earlier groups back to Quality_4K, never the 3D group at 0. Index 2 gives 3, 1.
         Dim downList As New List(Of enumVideoQuality)
         For i As Integer = VideoQuality To enumVideoQuality.QUALITY_OTHER
             If Not downList.Contains(i) AndAlso i <> VideoQuality Then

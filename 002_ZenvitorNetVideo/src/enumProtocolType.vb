@@ -10,4 +10,12 @@ Public Enum enumProtocolType
     ''' UNKNOWN is 7, not zero, so an unset value reads as HTTP.
     ''' </summary>
     Protocol_UNKNOWN = 7
+    ' The names the C# downloaders use; M3U8 and Hls both mean HLS,
+    ' and BILI (a site's own segmented stream) has no older name.
+    Common = Protocol_HTTP
+    RTMP = Protocol_RTMP
+    M3U8 = Protocol_HLS_M3U8
+    Hls = Protocol_HLS_M3U8
+    UnKnow = Protocol_UNKNOWN
+    BILI = 8
 End Enum

@@ -8,4 +8,17 @@ Public Enum enumVideoQuality
     Quality_SD
     Quality_LD
     Quality_Audio
+    ' Other names for the same groups: the "other" group, and the levels the C# downloaders
+    ' use (at least 2160, 1920, 1280 and 640 pixels wide), best to lowest.
+    QUALITY_OTHER = Quality_SD
+    UHD = Quality_4K
+    Highest = Quality_4K
+    FHD = Quality_HD
+    High = Quality_HD
+    HD = Quality_SD
+    Medium = Quality_SD
+    SD = Quality_LD
+    Low = Quality_LD
+    ' The format the user picked from the page's list; it belongs to no group.
+    格式 = 6
 End Enum

@@ -118,7 +118,7 @@ namespace Zenvitor.VideoDownloadCapture
 
 
         #region " 热键 "
-        protected void RegisterHotkey(ref bool needSetHotkey, bool userSetting)
+        protected void RegisterHotkey(ref bool needSetHotkey, bool userSetting = false)
         {
             // Cleared first so every early return reports that no hotkey change is wanted.
             needSetHotkey = false;

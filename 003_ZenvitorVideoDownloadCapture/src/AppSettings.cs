@@ -14,7 +14,9 @@ namespace Zenvitor.VideoDownloadCapture
     /// </summary>
     public static class AppSettings
     {
-        private static readonly ILog log = LogManager.GetLogger(typeof(AppSettings));
+        // The logger is taken when needed: log4net reads its configuration on the first
+        // GetLogger, which must come after Program has set VDCAppDataPath from UserAppDataPath.
+        private static ILog log { get { return LogManager.GetLogger(typeof(AppSettings)); } }
         private static string userAppDataPath;
 
         /// <summary>

@@ -16,7 +16,6 @@ using Zenvitor.VideoDownloadCapture.Download;
 using Zenvitor.Utils.VideoGrabber;
 using Zenvitor.CommUtilities;
 using Zenvitor.CommUtilities.Native.Unlimited;
-using Zenvitor.CommUtilities.License;
 using System.Runtime.ExceptionServices;
 using Zenvitor.CommUtilities.Native;
 using CommWindowInfo = Zenvitor.CommUtilities.CommWindowInfo;

@@ -9,7 +9,6 @@
  * shuts the pages down, depending on DirectExiting and the close settings.
  */
 using Zenvitor.CommUtilities;
-using Zenvitor.CommUtilities.Native.CommNative;
 using Zenvitor.CommUtilities.Native.Passport;
 using Zenvitor.Infrastructure;
 using Zenvitor.Net.Video;
@@ -17,7 +16,6 @@ using Zenvitor.Utils.Record;
 using Zenvitor.Utils.VideoGrabber;
 using Zenvitor.VideoDownloadCapture.Controls;
 using Zenvitor.VideoDownloadCapture.Download;
-using Zenvitor.VideoDownloadCapture.Download.LibDownload;
 using Zenvitor.VideoDownloadCapture.Properties;
 using Zenvitor.VideoDownloadCapture.Recording;
 using log4net;
@@ -1215,9 +1213,9 @@ namespace Zenvitor.VideoDownloadCapture
             // CommWindowInfo.Topmost is raised only while the activation window is shown, with the
             // main window masked behind it.
             Instance.ShowDisableMask(true);
-            CommWindowInfo.Topmost = true;
+            Zenvitor.CommUtilities.Native.CommNative.CommWindowInfo.Topmost = true;
             Zenvitor.CommUtilities.Native.Passport.Passport.Instance.ShowActiveWindow();
-            CommWindowInfo.Topmost = false;
+            Zenvitor.CommUtilities.Native.CommNative.CommWindowInfo.Topmost = false;
             Instance.ShowDisableMask(false);
         }
 

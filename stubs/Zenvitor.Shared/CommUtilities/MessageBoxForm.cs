@@ -16,11 +16,9 @@ namespace Zenvitor.CommUtilities
             FormBorderStyle = FormBorderStyle.FixedDialog;
             MaximizeBox = MinimizeBox = false;
             ShowInTaskbar = false;
-            AutoSize = true;
-            AutoSizeMode = AutoSizeMode.GrowAndShrink;
             Font = Fonts.Font12;
 
-            var layout = new TableLayoutPanel { AutoSize = true, AutoSizeMode = AutoSizeMode.GrowAndShrink, ColumnCount = 2, Padding = DpiHelper.GetScaledPadding(16, 16, 16, 12), Dock = DockStyle.Fill };
+            var layout = new TableLayoutPanel { AutoSize = true, AutoSizeMode = AutoSizeMode.GrowAndShrink, ColumnCount = 2, Padding = DpiHelper.GetScaledPadding(16, 16, 16, 12) };
             var systemIcon = GetIcon(icon);
             if (systemIcon != null)
                 layout.Controls.Add(new PictureBox { Image = systemIcon.ToBitmap(), SizeMode = PictureBoxSizeMode.AutoSize, Margin = DpiHelper.GetScaledPadding(0, 0, 12, 0) }, 0, 0);
@@ -41,6 +39,7 @@ namespace Zenvitor.CommUtilities
             }
             layout.Controls.Add(buttonPanel, 1, 2);
             Controls.Add(layout);
+            ClientSize = layout.GetPreferredSize(Size.Empty);
             if (results.Length == 1) CancelButton = (IButtonControl)AcceptButton;
         }
 

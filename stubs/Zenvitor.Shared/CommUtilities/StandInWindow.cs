@@ -17,8 +17,6 @@ namespace Zenvitor.CommUtilities
             MaximizeBox = MinimizeBox = false;
             ShowInTaskbar = false;
             StartPosition = FormStartPosition.CenterParent;
-            AutoSize = true;
-            AutoSizeMode = AutoSizeMode.GrowAndShrink;
             Font = Fonts.Font12;
             TopMost = Native.CommNative.CommWindowInfo.Topmost;
             var icon = CommInfo.WindowInfo != null ? CommInfo.WindowInfo.Icon : null;
@@ -28,18 +26,17 @@ namespace Zenvitor.CommUtilities
             {
                 AutoSize = true,
                 AutoSizeMode = AutoSizeMode.GrowAndShrink,
-                ColumnCount = 2,
-                Padding = DpiHelper.GetScaledPadding(16, 16, 16, 12),
-                Dock = DockStyle.Fill
+                ColumnCount = rows != null && rows.Count > 0 ? 2 : 1,
+                Padding = DpiHelper.GetScaledPadding(16, 16, 16, 12)
             };
             var maxWidth = DpiHelper.GetScaledValue(300, ScaleXY.X);
             if (!string.IsNullOrEmpty(text))
             {
                 var label = new Label { Text = text, AutoSize = true, MaximumSize = new Size(maxWidth * 2, 0), Margin = DpiHelper.GetScaledPadding(0, 0, 0, 12) };
                 layout.Controls.Add(label);
-                layout.SetColumnSpan(label, 2);
+                layout.SetColumnSpan(label, layout.ColumnCount);
             }
-            if (rows != null)
+            if (layout.ColumnCount == 2)
             {
                 foreach (var row in rows)
                 {
@@ -57,8 +54,9 @@ namespace Zenvitor.CommUtilities
             }
             var close = new Button { Text = Lang.GetOrDefault("close", "Close"), DialogResult = DialogResult.OK, AutoSize = true, Anchor = AnchorStyles.Right, Margin = DpiHelper.GetScaledPadding(0, 12, 0, 0) };
             layout.Controls.Add(close);
-            layout.SetColumnSpan(close, 2);
+            layout.SetColumnSpan(close, layout.ColumnCount);
             Controls.Add(layout);
+            ClientSize = layout.GetPreferredSize(Size.Empty);
             AcceptButton = CancelButton = close;
         }
 

@@ -13,7 +13,7 @@ namespace Zenvitor.WinAPI
     internal static class LocalChannel
     {
         /// <summary>
-        /// One socket per user and program, in the temp folder (TMPDIR).
+        /// One socket per user and program, in the temp folder (TMPDIR; /tmp when that path is too long).
         /// </summary>
         public static string SocketPath
         {
@@ -21,7 +21,10 @@ namespace Zenvitor.WinAPI
             {
                 var entry = Assembly.GetEntryAssembly();
                 var app = entry != null ? entry.GetName().Name : "app";
-                return Path.Combine(Path.GetTempPath(), "zenvitor-" + Environment.UserName + "-" + app + ".sock");
+                var name = "zenvitor-" + Environment.UserName + "-" + app + ".sock";
+                var path = Path.Combine(Path.GetTempPath(), name);
+                // A socket path has room for about 100 bytes.
+                return Encoding.UTF8.GetByteCount(path) < 100 ? path : Path.Combine("/tmp", name);
             }
         }
 

@@ -1,0 +1,9 @@
+using System.Windows.Forms;
+using Zenvitor.Utils.VideoGrabber;
+
+namespace Zenvitor.VideoDownloadCapture.Controls
+{
+    public class LibraryTabPage : MainTabPage
+    {
+    }
+}

@@ -1,0 +1,108 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using System.Threading;
+using System.Windows.Forms;
+using Xunit;
+using Xunit.Abstractions;
+using Xunit.Sdk;
+using Zenvitor.VideoDownloadCapture;
+
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
+namespace Zenvitor.Tests.Start
+{
+    /// <summary>
+    /// The program started in this process through Program.Main, on its own UI thread, with its
+    /// data folder in a temp folder. Windows the program opens are noted by Name (or type name);
+    /// trial and close dialogs are answered so the run goes on.
+    /// </summary>
+    public sealed class ProgramSession : IDisposable
+    {
+        public readonly string DataDir = Path.Combine(Path.GetTempPath(), "vdc-test-" + Guid.NewGuid().ToString("N"));
+        public readonly List<string> Opened = new List<string>();
+        private readonly Thread ui;
+        private readonly System.Threading.Timer watcher;
+        private readonly HashSet<Form> seen = new HashSet<Form>();
+
+        public ProgramSession()
+        {
+            AppSettings.UserAppDataPath = DataDir;
+            var main = typeof(VDCMainForm).Assembly.GetType("Zenvitor.VideoDownloadCapture.Program").GetMethod("Main", BindingFlags.Static | BindingFlags.NonPublic);
+            ui = new Thread(() => main.Invoke(null, null));
+            ui.SetApartmentState(ApartmentState.STA);
+            ui.IsBackground = true;
+            ui.Start();
+            watcher = new System.Threading.Timer(_ => { lock (seen) AnswerDialogs(); }, null, 100, 100);
+            Wait(() => Form != null && Form.Visible, "main window shown");
+        }
+
+        /// <summary>
+        /// The main window once the program has made it (read without creating it here).
+        /// </summary>
+        public VDCMainForm Form
+        {
+            get { return (VDCMainForm)typeof(VDCMainForm).GetField("instance", BindingFlags.Static | BindingFlags.NonPublic).GetValue(null); }
+        }
+        public bool Exited { get { return !ui.IsAlive; } }
+
+        public int Count(string name) { lock (Opened) return Opened.Count(n => n == name); }
+
+        private void AnswerDialogs()
+        {
+            Form[] forms;
+            try { forms = Application.OpenForms.Cast<Form>().ToArray(); }
+            catch (InvalidOperationException) { return; }
+            foreach (var f in forms)
+            {
+                if (f == Form || f is DisableMaskForm || !f.Visible || !seen.Add(f))
+                    continue;
+                lock (Opened) Opened.Add(string.IsNullOrEmpty(f.Name) ? f.GetType().Name : f.Name);
+                f.BeginInvoke((MethodInvoker)(() =>
+                {
+                    var accept = f.AcceptButton as Button;
+                    if (accept != null) accept.PerformClick(); else f.Close();
+                }));
+            }
+        }
+
+        public T Ui<T>(Func<T> func) { return (T)Form.Invoke(func); }
+        public void Ui(Action action) { Form.Invoke(action); }
+
+        public T Field<T>(string name)
+        {
+            var field = typeof(VDCMainForm).GetField(name, BindingFlags.Instance | BindingFlags.NonPublic);
+            return Ui(() => (T)field.GetValue(Form));
+        }
+
+        public static void Wait(Func<bool> condition, string what, int seconds = 30)
+        {
+            var end = DateTime.Now.AddSeconds(seconds);
+            while (!condition())
+            {
+                if (DateTime.Now > end) throw new TimeoutException("Waited for: " + what);
+                Thread.Sleep(100);
+            }
+        }
+
+        public void Dispose()
+        {
+            if (!Exited) Form.BeginInvoke((MethodInvoker)(() => VDCMainForm.QuitApp()));
+            ui.Join(30000);
+            watcher.Dispose();
+        }
+    }
+
+    /// <summary>
+    /// Runs a class's tests in the order of their names, for tests that follow one program run.
+    /// </summary>
+    public class ByNameOrderer : ITestCaseOrderer
+    {
+        public IEnumerable<TTestCase> OrderTestCases<TTestCase>(IEnumerable<TTestCase> testCases) where TTestCase : ITestCase
+        {
+            return testCases.OrderBy(t => t.TestMethod.Method.Name, StringComparer.Ordinal);
+        }
+    }
+}

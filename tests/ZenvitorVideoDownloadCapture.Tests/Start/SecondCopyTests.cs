@@ -1,0 +1,96 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using Xunit;
+
+namespace Zenvitor.Tests.Start
+{
+    /// <summary>
+    /// The built program started as its own processes (mono), in a home and temp folder of their
+    /// own, on the test's display.
+    /// </summary>
+    public class SecondCopyTests
+    {
+        private readonly string home = Path.Combine(Path.GetTempPath(), "vdc-home-" + Guid.NewGuid().ToString("N"));
+
+        private Process Start(string args)
+        {
+            var info = new ProcessStartInfo("mono", "ZenvitorVideoDownloadCapture.exe " + args)
+            {
+                WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory,
+                UseShellExecute = false,
+            };
+            info.EnvironmentVariables["HOME"] = home;
+            info.EnvironmentVariables["TMPDIR"] = home;
+            info.EnvironmentVariables.Remove("XDG_CONFIG_HOME");
+            return Process.Start(info);
+        }
+
+        private static string Run(string file, string args)
+        {
+            var info = new ProcessStartInfo(file, args) { UseShellExecute = false, RedirectStandardOutput = true, RedirectStandardError = true };
+            using (var p = Process.Start(info))
+            {
+                var output = p.StandardOutput.ReadToEnd();
+                p.WaitForExit();
+                return output;
+            }
+        }
+
+        /// <summary>
+        /// Answers the trial windows the first copy shows (modal, they hold the window back) by
+        /// clicking their Close buttons.
+        /// </summary>
+        private static int Click(string buttonText)
+        {
+            var ids = Run("xdotool", "search --name ^" + buttonText + "$").Split(new[] { '\n' }, StringSplitOptions.RemoveEmptyEntries);
+            foreach (var id in ids)
+                Run("xdotool", "mousemove --window " + id + " 5 5 click 1");
+            return ids.Length;
+        }
+
+        /// <summary>
+        /// Map state of the window whose handle the first copy saved in its settings.
+        /// </summary>
+        private int handle;
+
+        private string MainWindowState()
+        {
+            var settings = Path.Combine(home, ".config", "Zenvitor", "VideoDownloadCapture", "settings.json");
+            try { handle = (int)Newtonsoft.Json.Linq.JObject.Parse(File.ReadAllText(settings))["MainWindowHandle"]; }
+            catch (Exception) { return "none"; }
+            var output = Run("xwininfo", "-id " + handle);
+            return output.Contains("IsViewable") ? "shown" : output.Contains("Map State") ? "hidden" : "none";
+        }
+
+        [Fact]
+        public void SecondCopyBringsFirstForwardAndExitsWithCodeOne()
+        {
+            Directory.CreateDirectory(home);
+            var first = Start("");
+            try
+            {
+                // The trial windows (CheckLicense and the delayed WarnTrial) are answered first.
+                int trialWindows = 0;
+                ProgramSession.Wait(() => (trialWindows += Click("Close")) >= 2 && MainWindowState() == "shown", "first copy started", 60);
+                // The header's close button, then OK in the close dialog: hidden to the tray.
+                Run("xdotool", "mousemove --window " + handle + " 1180 23 click 1");
+                ProgramSession.Wait(() => Click("OK") > 0, "close dialog");
+                ProgramSession.Wait(() => MainWindowState() == "hidden", "first copy's window hidden");
+
+                var second = Start("");
+                Assert.True(second.WaitForExit(30000));
+                Assert.Equal(1, second.ExitCode);
+                ProgramSession.Wait(() => MainWindowState() == "shown", "first copy's window shown");
+
+                var log = Path.Combine(home, ".config", "Zenvitor", "VideoDownloadCapture", "log", "vdc.log");
+                Assert.Contains("App starting...", File.ReadAllText(log));
+            }
+            finally
+            {
+                first.Kill();
+                first.WaitForExit();
+            }
+        }
+    }
+}

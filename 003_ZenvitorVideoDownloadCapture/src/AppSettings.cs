@@ -54,10 +54,13 @@ namespace Zenvitor.VideoDownloadCapture
         public static int DownloadCompletedConcurrencyCus { get; set; }
         public static int DownloadCompletedConcurrency { get; set; }
         public static bool DownloadDefaultBrowerDetect { get; set; }
+        /// <summary>Port of the detection proxy on 127.0.0.1; 0 takes a free one.</summary>
+        public static int DownloadDetectProxyPort { get; set; } = 8888;
         public static int DownloadFinishTask { get; set; }
-        public static string DownloadOutputDir { get; set; } = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), "VideoDownloadCapture");
+        public static string DownloadOutputDir { get; set; } = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyVideos), "VideoDownloadCapture");
         public static string DownloadAudioFormat { get; set; } = "mp3";
         public static int DownloadOutputType { get; set; }
+        public static Zenvitor.Net.Video.SpiderVideoAuthenticationInfo[] DownloadAuthenticationInfos { get; set; } = new Zenvitor.Net.Video.SpiderVideoAuthenticationInfo[0];
 
         public static bool ConfirmOnClose { get; set; } = true;
         public static bool CloseToTray { get; set; } = true;

@@ -22,6 +22,7 @@ namespace Zenvitor.VideoDownloadCapture
             if (string.IsNullOrEmpty(langName) || langName == AppSettings.Language)
                 return;
             AppSettings.Language = langName;
+            AppSettings.Save();
             Lang.Load(langName);
             LanguageChanged();
         }

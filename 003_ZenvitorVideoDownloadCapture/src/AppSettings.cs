@@ -60,6 +60,8 @@ namespace Zenvitor.VideoDownloadCapture
         public static string DownloadOutputDir { get; set; } = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyVideos), "VideoDownloadCapture");
         public static string DownloadAudioFormat { get; set; } = "mp3";
         public static int DownloadOutputType { get; set; }
+        /// <summary>enumVideoQuality of the format picked for a page (High: at least 1920 wide).</summary>
+        public static int DownloadQuality { get; set; } = 2;
         public static Zenvitor.Net.Video.SpiderVideoAuthenticationInfo[] DownloadAuthenticationInfos { get; set; } = new Zenvitor.Net.Video.SpiderVideoAuthenticationInfo[0];
 
         public static bool ConfirmOnClose { get; set; } = true;

@@ -1,4 +1,6 @@
 using System;
+using System.Collections.Generic;
+using System.Linq;
 using System.Net;
 
 namespace Zenvitor.VideoDownloadCapture
@@ -9,6 +11,7 @@ namespace Zenvitor.VideoDownloadCapture
     public static class ProxySetting
     {
         private static readonly string[] Variables = { "http_proxy", "https_proxy", "HTTP_PROXY", "HTTPS_PROXY" };
+        private static Dictionary<string, string> before;
 
         /// <summary>
         /// Points programs started from now on at the proxy "host:port". This process's own
@@ -17,14 +20,22 @@ namespace Zenvitor.VideoDownloadCapture
         public static void SetSettings(string proxy)
         {
             WebRequest.DefaultWebProxy = WebRequest.DefaultWebProxy;
+            if (before == null)
+                before = Variables.ToDictionary(name => name, Environment.GetEnvironmentVariable);
             foreach (var name in Variables)
                 Environment.SetEnvironmentVariable(name, "http://" + proxy);
         }
 
+        /// <summary>
+        /// Puts back the variables as they were before SetSettings.
+        /// </summary>
         public static void ClearSettings()
         {
-            foreach (var name in Variables)
-                Environment.SetEnvironmentVariable(name, null);
+            if (before == null)
+                return;
+            foreach (var item in before)
+                Environment.SetEnvironmentVariable(item.Key, item.Value);
+            before = null;
         }
     }
 }

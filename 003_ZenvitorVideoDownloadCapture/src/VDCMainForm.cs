@@ -180,6 +180,14 @@ namespace Zenvitor.VideoDownloadCapture
         }
 
         /// <summary>
+        /// The tasks in the download list, read the same way.
+        /// </summary>
+        public static IList<VideoDownloader> Downloaders
+        {
+            get { return Instance.downloadTabPage.Downloaders; }
+        }
+
+        /// <summary>
         /// Does nothing for an empty url or when App.IsChineseSimplified is set. When the
         /// default-browser setting is on, or the internal Detect page was not built, the url opens
         /// in the external browser and detection starts instead, so this path never reaches a null

@@ -84,7 +84,7 @@ namespace Zenvitor.VideoDownloadCapture.Download
             presetFormats = string.Join("|", picked.Select(i => i.FormatID));
             var video = VideoItem(picked);
             var ext = string.IsNullOrEmpty(video.ExtensionName) ? "mp4" : video.ExtensionName;
-            AddToLogs("Initialize: picked " + string.Join(", ", picked.Select(i => i.ToString())));
+            AddToLogs("Initialize: picked " + string.Join(", ", picked.Select(i => i.FormatID + " " + i.VideoUrl)));
             return new InitializeResult
             {
                 Status = DownloadStatus.Initialized,

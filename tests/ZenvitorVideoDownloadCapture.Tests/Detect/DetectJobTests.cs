@@ -1,0 +1,102 @@
+using System;
+using System.IO;
+using System.Linq;
+using System.Windows.Forms;
+using Xunit;
+using Zenvitor.Tests.Start;
+using Zenvitor.Utils.VideoGrabber;
+using Zenvitor.VideoDownloadCapture;
+using Zenvitor.VideoDownloadCapture.Controls;
+using Zenvitor.VideoDownloadCapture.Download;
+
+namespace Zenvitor.Tests.Detect
+{
+    /// <summary>
+    /// Detection in the default browser (the capture proxy), in the Detect page, and the Library
+    /// page, in one program run.
+    /// </summary>
+    [TestCaseOrderer("Zenvitor.Tests.Start.ByNameOrderer", "ZenvitorVideoDownloadCapture.Tests")]
+    public class DetectJobTests : IClassFixture<ProgramSession>, IDisposable
+    {
+        private readonly ProgramSession p;
+        private readonly PageServer site = new PageServer();
+        private readonly string page;
+
+        public DetectJobTests(ProgramSession session)
+        {
+            p = session;
+            page = site.Add("/novideo.html", "text/html", "<html><body><p>Nothing to watch here</p></body></html>");
+            AppSettings.DownloadDetectProxyPort = 0;
+        }
+
+        private int ProxyPort
+        {
+            get { return new Uri(Environment.GetEnvironmentVariable("http_proxy")).Port; }
+        }
+
+        private int ListCount
+        {
+            get { return p.Ui(() => VDCMainForm.Downloaders.Count); }
+        }
+
+        [Fact]
+        public void Job1_FailedDownloadDetectsInDefaultBrowserAndProxyTakesOverYouTube()
+        {
+            AppSettings.DownloadDefaultBrowerDetect = true;
+            VDCMainForm.DownloadActiveUrl(null, page, true);
+            ProgramSession.Wait(() => DownloadDetecter.Detecting, "detection started after the failed download", 90);
+
+            const string watch = "http://www.youtube.com/watch?v=local123456";
+            PageServer.Curl(ProxyPort, watch + "&feature=share");
+            ProgramSession.Wait(() => p.Ui(() => VDCMainForm.UrlInDownloadingList(watch)), "taken-over address in the download list");
+
+            int count = ListCount;
+            Assert.Equal("200", PageServer.Curl(ProxyPort, page));
+            // Dropped: a range request of the player stream.
+            Assert.Equal("403", PageServer.Curl(ProxyPort, "http://r1.googlevideo.com/videoplayback?id=1&range=0-99"));
+            Assert.Equal(count, ListCount);
+        }
+
+        [Fact]
+        public void Job2_HttpsTunnelShowsCertificateTipOnce()
+        {
+            int tips = p.Count("MessageBoxForm");
+            PageServer.Curl(ProxyPort, "https://127.0.0.1:" + site.Port + "/");
+            ProgramSession.Wait(() => p.Count("MessageBoxForm") == tips + 1, "certificate tip");
+            PageServer.Curl(ProxyPort, "https://127.0.0.1:" + site.Port + "/");
+            System.Threading.Thread.Sleep(1000);
+            Assert.Equal(tips + 1, p.Count("MessageBoxForm"));
+        }
+
+        [Fact]
+        public void Job3_InternalDetectionLoadsPageThenStopsAtTrialGate()
+        {
+            AppSettings.DownloadDefaultBrowerDetect = false;
+            int trial = p.Count("LimitedWindow");
+            p.Ui(() => VDCMainForm.OpenUrlDetecting(page));
+            var browser = p.Ui(() => p.Field<DetectTabPage>("detectTabPage").Controls.OfType<DetectBrowser>().Single());
+            ProgramSession.Wait(() => p.Ui(() => browser.PageText).Contains("Nothing to watch here"), "page text in the Detect page");
+            Assert.Equal(page, p.Ui(() => browser.Url));
+            Assert.Equal(trial + 1, p.Count("LimitedWindow"));
+            Assert.False(p.Ui(() => p.Field<DetectTabPage>("detectTabPage").Visible));
+        }
+
+        [Fact]
+        public void Job4_LibraryTileShowsFinishedDownloads()
+        {
+            AppSettings.DownloadOutputDir = Path.Combine(p.DataDir, "out");
+            Directory.CreateDirectory(AppSettings.DownloadOutputDir);
+            File.WriteAllBytes(Path.Combine(AppSettings.DownloadOutputDir, "finished clip.mp4"), new byte[2048]);
+            p.Ui(() => p.Field<MainTabTile>("tileLibrary").IsSelected = true);
+            var library = p.Field<LibraryTabPage>("libraryTabPage");
+            Assert.True(p.Ui(() => library.Visible));
+            var names = p.Ui(() => library.Controls.OfType<ListView>().Single().Items.Cast<ListViewItem>().Select(i => i.Text).ToArray());
+            Assert.Equal(new[] { "finished clip.mp4" }, names);
+        }
+
+        public void Dispose()
+        {
+            site.Dispose();
+        }
+    }
+}

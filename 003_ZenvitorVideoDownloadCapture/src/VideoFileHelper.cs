@@ -103,6 +103,12 @@ namespace Zenvitor.VideoDownloadCapture
                         // Files that no longer exist are skipped. A group that fails to join is
                         // left out of the result instead of stopping the whole join.
                         var filesToContact = files.Where(File.Exists).ToList();
+                        // A last group of one file needs no join (ContactFiles takes two or more).
+                        if (filesToContact.Count == 1)
+                        {
+                            list.Add(filesToContact[0]);
+                            return list;
+                        }
                         int r = CommonClass.ContactFiles(p, filesToContact);
                         if (r >= 0)
                         {

@@ -109,6 +109,9 @@ namespace Zenvitor.VideoDownloadCapture.Download
         public static readonly List<Func<XElement, ILog, VideoDownloader>> XmlLoaders = new List<Func<XElement, ILog, VideoDownloader>>
         {
             VideoDownloaderActive.LoadFromXml,
+            VideoDownloaderPassive.LoadFromXml,
+            VideoDownloaderTed.LoadFromXml,
+            VideoDownloaderVimeo.LoadFromXml,
         };
 
         public static string XmlElementName { get; } = "Task";

@@ -544,7 +544,7 @@ namespace Zenvitor.VideoDownloadCapture.Download
 					FileName = Path.ChangeExtension(FileName, audioFormat);
 
 					var readyAbort = false;
-					if (VideoFileHelper.ConvertVideoToAudio(
+					if (!VideoFileHelper.ConvertVideoToAudio(
 						inputFile,
 						OutFile,
 						ref videoConverter,
@@ -554,6 +554,7 @@ namespace Zenvitor.VideoDownloadCapture.Download
 						this.OnConvertingProgress))
 					{
 						this.AddToLogs("Converting: failed");
+						Status = DownloadStatus.Failed;
 						return;
 					}
 
@@ -566,6 +567,8 @@ namespace Zenvitor.VideoDownloadCapture.Download
 						Status = DownloadStatus.Done;
 						return;
 					}
+					// The conversion has run; its callbacks have set the status.
+					return;
 				}
 				catch (Exception ex)
 				{

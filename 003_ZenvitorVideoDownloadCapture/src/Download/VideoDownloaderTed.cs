@@ -337,7 +337,7 @@ namespace Zenvitor.VideoDownloadCapture.Download
                     AddToLogs("Concat video and audio failed.");
                     return DownloadStatus.Failed;
                 }
-                Progress = 100;
+                Progress = 1;
             }
 
             try

@@ -885,7 +885,7 @@ namespace Zenvitor.VideoDownloadCapture.Download
                     AddToLogs($"Concat video and audio failed.");
                     return DownloadStatus.Failed;
                 }
-                Progress = 100;
+                Progress = 1;
             }
 
             // The temp folder holding the parts is removed only after the merge succeeded, so a

@@ -22,6 +22,9 @@ namespace Zenvitor.Infrastructure.Extension
         {
             if (!string.IsNullOrEmpty(ext) && !ext.StartsWith("."))
                 ext = "." + ext;
+            // A title that already ends in the extension (a file name) does not get it twice.
+            if (!string.IsNullOrEmpty(ext) && title != null && title.EndsWith(ext, StringComparison.OrdinalIgnoreCase))
+                title = title.Substring(0, title.Length - ext.Length);
             var taken = new HashSet<string>((existing ?? new string[0]).Where(s => s != null).Select(Path.GetFullPath), StringComparer.OrdinalIgnoreCase);
             for (int i = 0; ; i++)
             {

@@ -1930,7 +1930,7 @@ namespace Zenvitor.Media.FFMpeg
                     temp_out_file = Path.Combine(Path.GetDirectoryName(task.out_file), "temp");
                     if (!Directory.Exists(temp_out_file))
                         Directory.CreateDirectory(temp_out_file);
-                    temp_in_file = temp_out_file + "\\temp." + ext;
+                    temp_in_file = Path.Combine(temp_out_file, "temp." + ext);
                     task.audio_stream = -1;
                     video_finish = false;
 

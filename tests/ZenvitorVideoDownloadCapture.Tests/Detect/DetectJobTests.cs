@@ -40,32 +40,31 @@ namespace Zenvitor.Tests.Detect
         }
 
         [Fact]
-        public void Job1_FailedDownloadDetectsInDefaultBrowserAndProxyTakesOverYouTube()
+        public void Job1_FailedDownloadStartsDetectionWhoseHttpsTunnelShowsCertificateTipOnce()
         {
             AppSettings.DownloadDefaultBrowerDetect = true;
             VDCMainForm.DownloadActiveUrl(null, page, true);
             ProgramSession.Wait(() => DownloadDetecter.Detecting, "detection started after the failed download", 90);
 
-            const string watch = "http://www.youtube.com/watch?v=local123456";
-            PageServer.Curl(ProxyPort, watch + "&feature=share");
-            ProgramSession.Wait(() => p.Ui(() => VDCMainForm.UrlInDownloadingList(watch)), "taken-over address in the download list");
-
-            int count = ListCount;
-            Assert.Equal("200", PageServer.Curl(ProxyPort, page));
-            // Dropped: a range request of the player stream.
-            Assert.Equal("403", PageServer.Curl(ProxyPort, "http://r1.googlevideo.com/videoplayback?id=1&range=0-99"));
-            Assert.Equal(count, ListCount);
-        }
-
-        [Fact]
-        public void Job2_HttpsTunnelShowsCertificateTipOnce()
-        {
             int tips = p.Count("MessageBoxForm");
             PageServer.Curl(ProxyPort, "https://127.0.0.1:" + site.Port + "/");
             ProgramSession.Wait(() => p.Count("MessageBoxForm") == tips + 1, "certificate tip");
             PageServer.Curl(ProxyPort, "https://127.0.0.1:" + site.Port + "/");
             System.Threading.Thread.Sleep(1000);
             Assert.Equal(tips + 1, p.Count("MessageBoxForm"));
+        }
+
+        [Fact]
+        public void Job2_ProxyTakesOverYouTubeDropsRangeRequestsLetsPagesGo()
+        {
+            const string watch = "http://www.youtube.com/watch?v=local123456";
+            PageServer.Curl(ProxyPort, watch + "&feature=share");
+            ProgramSession.Wait(() => p.Ui(() => VDCMainForm.UrlInDownloadingList(watch)), "taken-over address in the download list");
+
+            int count = ListCount;
+            Assert.Equal("200", PageServer.Curl(ProxyPort, page));
+            Assert.Equal("403", PageServer.Curl(ProxyPort, "http://r1.googlevideo.com/videoplayback?id=1&range=0-99"));
+            Assert.Equal(count, ListCount);
         }
 
         [Fact]
@@ -84,14 +83,22 @@ namespace Zenvitor.Tests.Detect
         [Fact]
         public void Job4_LibraryTileShowsFinishedDownloads()
         {
+            var outputDir = AppSettings.DownloadOutputDir;
             AppSettings.DownloadOutputDir = Path.Combine(p.DataDir, "out");
-            Directory.CreateDirectory(AppSettings.DownloadOutputDir);
-            File.WriteAllBytes(Path.Combine(AppSettings.DownloadOutputDir, "finished clip.mp4"), new byte[2048]);
-            p.Ui(() => p.Field<MainTabTile>("tileLibrary").IsSelected = true);
-            var library = p.Field<LibraryTabPage>("libraryTabPage");
-            Assert.True(p.Ui(() => library.Visible));
-            var names = p.Ui(() => library.Controls.OfType<ListView>().Single().Items.Cast<ListViewItem>().Select(i => i.Text).ToArray());
-            Assert.Equal(new[] { "finished clip.mp4" }, names);
+            try
+            {
+                Directory.CreateDirectory(AppSettings.DownloadOutputDir);
+                File.WriteAllBytes(Path.Combine(AppSettings.DownloadOutputDir, "finished clip.mp4"), new byte[2048]);
+                p.Ui(() => p.Field<MainTabTile>("tileLibrary").IsSelected = true);
+                var library = p.Field<LibraryTabPage>("libraryTabPage");
+                Assert.True(p.Ui(() => library.Visible));
+                var names = p.Ui(() => library.Controls.OfType<ListView>().Single().Items.Cast<ListViewItem>().Select(i => i.Text).ToArray());
+                Assert.Equal(new[] { "finished clip.mp4" }, names);
+            }
+            finally
+            {
+                AppSettings.DownloadOutputDir = outputDir;
+            }
         }
 
         public void Dispose()

@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
 using Xunit;
@@ -41,12 +42,12 @@ namespace Zenvitor.Tests.Start
         /// Answers the trial windows the first copy shows (modal, they hold the window back) by
         /// clicking their Close buttons.
         /// </summary>
-        private static int Click(string buttonText)
+        private static string[] Click(string buttonText)
         {
             var ids = Run("xdotool", "search --name ^" + buttonText + "$").Split(new[] { '\n' }, StringSplitOptions.RemoveEmptyEntries);
             foreach (var id in ids)
                 Run("xdotool", "mousemove --window " + id + " 5 5 click 1");
-            return ids.Length;
+            return ids;
         }
 
         /// <summary>
@@ -67,21 +68,18 @@ namespace Zenvitor.Tests.Start
         public void SecondCopyBringsFirstForwardAndExitsWithCodeOne()
         {
             Directory.CreateDirectory(home);
-            var first = Start("");
+            var first = Start("autoStart");
             try
             {
-                // The trial windows (CheckLicense and the delayed WarnTrial) are answered first.
-                int trialWindows = 0;
-                ProgramSession.Wait(() => (trialWindows += Click("Close")) >= 2 && MainWindowState() == "shown", "first copy started", 60);
-                // The header's close button, then OK in the close dialog: hidden to the tray.
-                Run("xdotool", "mousemove --window " + handle + " 1180 23 click 1");
-                ProgramSession.Wait(() => Click("OK") > 0, "close dialog");
-                ProgramSession.Wait(() => MainWindowState() == "hidden", "first copy's window hidden");
+                // Started with Windows, the window hides itself after its first show; the trial
+                // windows (CheckLicense and the delayed WarnTrial) are answered first.
+                var trialWindows = new HashSet<string>();
+                ProgramSession.Wait(() => { var open = Click("Close"); trialWindows.UnionWith(open); return open.Length == 0 && trialWindows.Count >= 2 && MainWindowState() == "hidden"; }, "first copy started", 60);
 
                 var second = Start("");
                 Assert.True(second.WaitForExit(30000));
                 Assert.Equal(1, second.ExitCode);
-                ProgramSession.Wait(() => MainWindowState() == "shown", "first copy's window shown");
+                ProgramSession.Wait(() => { Click("Close"); return MainWindowState() == "shown"; }, "first copy's window shown");
 
                 var log = Path.Combine(home, ".config", "Zenvitor", "VideoDownloadCapture", "log", "vdc.log");
                 Assert.Contains("App starting...", File.ReadAllText(log));

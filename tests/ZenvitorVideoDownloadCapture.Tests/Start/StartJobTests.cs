@@ -98,7 +98,7 @@ namespace Zenvitor.Tests.Start
             AppSettings.CloseToTray = true;
             int asked = p.Count("CloseActionForm");
             p.Ui(() => p.Form.Close());
-            Assert.Equal(asked + 1, p.Count("CloseActionForm"));
+            Assert.True(asked + 1 == p.Count("CloseActionForm"), string.Join(",", p.Opened));
             Assert.False(p.Ui(() => p.Form.Visible));
             Assert.False(p.Exited);
             Assert.True(p.Ui(() => p.Field<NotifyIcon>("notifyIcon").Visible));

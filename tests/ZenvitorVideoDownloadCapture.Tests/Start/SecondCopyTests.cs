@@ -12,7 +12,7 @@ namespace Zenvitor.Tests.Start
     /// </summary>
     public class SecondCopyTests
     {
-        private readonly string home = Path.Combine(Path.GetTempPath(), "vdc-home-" + Guid.NewGuid().ToString("N"));
+        private readonly string home = Path.Combine(Path.GetTempPath(), "vdc-" + Guid.NewGuid().ToString("N").Substring(0, 8));
 
         private Process Start(string args)
         {

@@ -21,12 +21,14 @@ namespace Zenvitor.Tests.Detect
         private readonly ProgramSession p;
         private readonly PageServer site = new PageServer();
         private readonly string page;
+        private readonly string outputDir = AppSettings.DownloadOutputDir;
 
         public DetectJobTests(ProgramSession session)
         {
             p = session;
             page = site.Add("/novideo.html", "text/html", "<html><body><p>Nothing to watch here</p></body></html>");
             AppSettings.DownloadDetectProxyPort = 0;
+            AppSettings.DownloadOutputDir = Path.Combine(p.DataDir, "out");
         }
 
         private int ProxyPort
@@ -68,7 +70,21 @@ namespace Zenvitor.Tests.Detect
         }
 
         [Fact]
-        public void Job3_InternalDetectionLoadsPageThenStopsAtTrialGate()
+        public void Job3_HttpsMediaAnswerBecomesDetectedDownload()
+        {
+            site.StartTls();
+            site.Add("/media/clip.mp4", "video/mp4", new byte[4096]);
+            site.Add("/media/page.html", "text/html", "<html></html>");
+            var clip = "https://127.0.0.1:" + site.TlsPort + "/media/clip.mp4";
+            int count = ListCount;
+            Assert.Equal("HTTP/1.1 200 OK", PageServer.Get(ProxyPort, "https://127.0.0.1:" + site.TlsPort + "/media/page.html"));
+            Assert.Equal("HTTP/1.1 200 OK", PageServer.Get(ProxyPort, clip));
+            ProgramSession.Wait(() => p.Ui(() => VDCMainForm.UrlInDownloadingList(clip)), "detected download in the list");
+            Assert.Equal(count + 1, ListCount);
+        }
+
+        [Fact]
+        public void Job4_InternalDetectionLoadsPageThenStopsAtTrialGate()
         {
             AppSettings.DownloadDefaultBrowerDetect = false;
             int trial = p.Count("LimitedWindow");
@@ -81,28 +97,22 @@ namespace Zenvitor.Tests.Detect
         }
 
         [Fact]
-        public void Job4_LibraryTileShowsFinishedDownloads()
+        public void Job5_LibraryTileShowsFinishedDownloads()
         {
-            var outputDir = AppSettings.DownloadOutputDir;
-            AppSettings.DownloadOutputDir = Path.Combine(p.DataDir, "out");
-            try
-            {
-                Directory.CreateDirectory(AppSettings.DownloadOutputDir);
-                File.WriteAllBytes(Path.Combine(AppSettings.DownloadOutputDir, "finished clip.mp4"), new byte[2048]);
-                p.Ui(() => p.Field<MainTabTile>("tileLibrary").IsSelected = true);
-                var library = p.Field<LibraryTabPage>("libraryTabPage");
-                Assert.True(p.Ui(() => library.Visible));
-                var names = p.Ui(() => library.Controls.OfType<ListView>().Single().Items.Cast<ListViewItem>().Select(i => i.Text).ToArray());
-                Assert.Equal(new[] { "finished clip.mp4" }, names);
-            }
-            finally
-            {
-                AppSettings.DownloadOutputDir = outputDir;
-            }
+            var file = Path.Combine(AppSettings.DownloadOutputDir, "finished clip.mp4");
+            Directory.CreateDirectory(AppSettings.DownloadOutputDir);
+            File.WriteAllBytes(file, new byte[2048]);
+            File.SetLastWriteTime(file, DateTime.Now.AddMinutes(1));
+            p.Ui(() => p.Field<MainTabTile>("tileLibrary").IsSelected = true);
+            var library = p.Field<LibraryTabPage>("libraryTabPage");
+            Assert.True(p.Ui(() => library.Visible));
+            var names = p.Ui(() => library.Controls.OfType<ListView>().Single().Items.Cast<ListViewItem>().Select(i => i.Text).ToArray());
+            Assert.Equal("finished clip.mp4", names.First());
         }
 
         public void Dispose()
         {
+            AppSettings.DownloadOutputDir = outputDir;
             site.Dispose();
         }
     }

@@ -205,6 +205,7 @@ namespace Zenvitor.VideoDownloadCapture.Download
                     var audioPart = parts.First(p => p != videoPart);
                     AddToLogs(string.Format("Merging: {0} + {1} -> {2}", videoPart, audioPart, target));
                     var task = new ConvertTask { in_file = videoPart, out_file = target, external_audioinfo = new ExternalAudioInfo { audio_path = audioPart } };
+                    CommonClass.CheckInputMedia(task);
                     if (!VideoFileHelper.ConcatVideoAndAudio(task))
                     {
                         AddToLogs("Merging: failed.");

@@ -21,8 +21,12 @@ namespace Zenvitor.Tests.Start
     /// </summary>
     public sealed class ProgramSession : IDisposable
     {
-        public readonly string DataDir = Path.Combine(Path.GetTempPath(), "vdc-test-" + Guid.NewGuid().ToString("N"));
+        /// <summary>When set, the next session starts on this data folder (a restart).</summary>
+        public static string ReuseDataDir;
+        public readonly string DataDir = ReuseDataDir ?? Path.Combine(Path.GetTempPath(), "vdc-test-" + Guid.NewGuid().ToString("N"));
         public readonly List<string> Opened = new List<string>();
+        /// <summary>Windows for which this returns true are left open for the test to answer.</summary>
+        public Func<Form, bool> Keep;
         private readonly Thread ui;
         private readonly System.Threading.Timer watcher;
         private readonly HashSet<Form> seen = new HashSet<Form>();
@@ -30,6 +34,13 @@ namespace Zenvitor.Tests.Start
         public ProgramSession()
         {
             AppSettings.UserAppDataPath = DataDir;
+            // Each run starts as a new process would: no main window, hotkeys or log file of an earlier run.
+            typeof(VDCMainForm).GetField("instance", BindingFlags.Static | BindingFlags.NonPublic).SetValue(null, null);
+            Zenvitor.CommUtilities.HotkeyHelper.UnRegisterHotkeys();
+            Environment.SetEnvironmentVariable("VDCAppDataPath", DataDir);
+            var logs = log4net.LogManager.GetRepository(typeof(VDCMainForm).Assembly);
+            logs.ResetConfiguration();
+            log4net.Config.XmlConfigurator.Configure(logs, new FileInfo(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "log4net.config")));
             var main = typeof(VDCMainForm).Assembly.GetType("Zenvitor.VideoDownloadCapture.Program").GetMethod("Main", BindingFlags.Static | BindingFlags.NonPublic);
             ui = new Thread(() => main.Invoke(null, null));
             ui.SetApartmentState(ApartmentState.STA);
@@ -60,6 +71,9 @@ namespace Zenvitor.Tests.Start
                 if (f == Form || f is DisableMaskForm || !f.Visible || !seen.Add(f))
                     continue;
                 lock (Opened) Opened.Add(string.IsNullOrEmpty(f.Name) ? f.GetType().Name : f.Name);
+                var keep = Keep;
+                if (keep != null && keep(f))
+                    continue;
                 f.BeginInvoke((MethodInvoker)(() =>
                 {
                     var accept = f.AcceptButton as Button;

@@ -129,7 +129,7 @@ namespace Zenvitor.Tests.Download
             Assert.Equal(Status.Done, d.Status);
             Assert.Equal(clip, File.ReadAllBytes(Path.Combine(f.OutDir, "Job One.mp4")));
             ProgramSession.Wait(() => Cell(d, 4) == Text("dl_status_Done") && Cell(d, 0) == "Job One.mp4", "row done");
-            Assert.Equal(1, AppSettings.DownloadCompletedConcurrencyCus);
+            ProgramSession.Wait(() => AppSettings.DownloadCompletedConcurrencyCus == 1, "counted");
         }
 
         [Fact]
@@ -254,7 +254,7 @@ namespace Zenvitor.Tests.Download
                 var d = Downloaders.First(x => x.Url.EndsWith("/five" + i + ".html"));
                 WaitEnd(d);
                 Assert.Equal(Status.Done, d.Status);
-                Assert.Equal(i, AppSettings.DownloadCompletedConcurrencyCus);
+                ProgramSession.Wait(() => AppSettings.DownloadCompletedConcurrencyCus == i, "counted");
             }
             Assert.Equal(completed + 2, AppSettings.DownloadCompletedConcurrency);
 

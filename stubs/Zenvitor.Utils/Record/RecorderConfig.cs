@@ -1,12 +1,12 @@
 /*
  * Stand-in for the maker's screen-recorder engine settings (Zenvitor.Utils.ScreenRecorder.RecorderConfig).
- * The settings live in RecorderConfig.ini (key=value lines) in the program's app-data folder.
+ * The settings live in RecorderConfig.ini (key=value lines) in the engine's own app-data folder
+ * (Zenvitor/ScreenRecorder under the user's application data).
  */
 using System;
 using System.Collections.Generic;
 using System.Globalization;
 using System.IO;
-using System.Windows.Forms;
 
 namespace Zenvitor.Utils.ScreenRecorder
 {
@@ -23,7 +23,7 @@ namespace Zenvitor.Utils.ScreenRecorder
 
         public static string ConfigFile
         {
-            get { return Path.Combine(Application.UserAppDataPath, "RecorderConfig.ini"); }
+            get { return Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Zenvitor", "ScreenRecorder", "RecorderConfig.ini"); }
         }
 
         private static string DefaultOutputFolder
@@ -75,6 +75,7 @@ namespace Zenvitor.Utils.ScreenRecorder
 
         public static void SaveConfig()
         {
+            Directory.CreateDirectory(Path.GetDirectoryName(ConfigFile));
             File.WriteAllLines(ConfigFile, new[]
             {
                 "OutputFolder=" + OutputFolder,

@@ -9,8 +9,8 @@ namespace Zenvitor.VideoDownloadCapture
     /// The settings dialog. Its General page edits the settings the program reads: output folder,
     /// video or audio output and the audio format, the action after downloads, default-browser
     /// detection, what closing the window does, and the recording hotkeys. OK stores them in
-    /// AppSettings and saves; the hotkeys are let go while the dialog is open (so they can be
-    /// typed) and registered again when it closes.
+    /// AppSettings and saves. Over the main window, its hotkeys are let go while the dialog is open
+    /// (so they can be typed) and registered again when it closes.
     /// </summary>
     public class OptionsForm : DialogForm
     {
@@ -100,6 +100,7 @@ namespace Zenvitor.VideoDownloadCapture
             hkRecStop.Keys = AppSettings.HotkeyRecStop;
             hkRecPauseResume.Keys = AppSettings.HotkeyRecPauseResume;
             hkRecToolbar.Keys = AppSettings.HotkeyRecToolbarShowHide;
+            hkRecStart.Enabled = hkRecStop.Enabled = hkRecPauseResume.Enabled = hkRecToolbar.Enabled = chkHotkeys.Checked;
         }
 
         private void WriteSettings()
@@ -122,7 +123,8 @@ namespace Zenvitor.VideoDownloadCapture
         protected override void OnShown(EventArgs e)
         {
             base.OnShown(e);
-            HotkeyHelper.UnRegisterHotkeys();
+            if (Owner is VDCMainForm)
+                HotkeyHelper.UnRegisterHotkeys();
         }
 
         protected override void OnFormClosing(FormClosingEventArgs e)
@@ -139,7 +141,7 @@ namespace Zenvitor.VideoDownloadCapture
                 WriteSettings();
             }
             // True when the keys failed and the user wants to choose others: the dialog stays.
-            if (VDCMainForm.UpdateHotkeys() && DialogResult == DialogResult.OK)
+            if (Owner is VDCMainForm && VDCMainForm.UpdateHotkeys() && DialogResult == DialogResult.OK)
                 e.Cancel = true;
         }
 

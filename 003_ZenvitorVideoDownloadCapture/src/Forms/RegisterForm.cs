@@ -8,8 +8,8 @@ namespace Zenvitor.VideoDownloadCapture
     /// </summary>
     public class RegisterForm : DialogForm
     {
-        private readonly TextBox tbEmail = new TextBox { Width = 320 };
-        private readonly TextBox tbCode = new TextBox { Width = 320 };
+        private readonly TextBox tbEmail = new TextBox { Name = "tbEmail", Width = 320 };
+        private readonly TextBox tbCode = new TextBox { Name = "tbCode", Width = 320 };
 
         public RegisterForm()
         {

@@ -74,9 +74,12 @@ namespace Zenvitor.CommUtilities
         {
             get
             {
+                // Read from the file at each check, so a changed address counts without a restart.
                 try
                 {
-                    return ConfigurationManager.AppSettings["UpdateUrl"];
+                    var map = new ExeConfigurationFileMap { ExeConfigFilename = AppDomain.CurrentDomain.SetupInformation.ConfigurationFile };
+                    var setting = ConfigurationManager.OpenMappedExeConfiguration(map, ConfigurationUserLevel.None).AppSettings.Settings["UpdateUrl"];
+                    return setting == null ? null : setting.Value;
                 }
                 catch (ConfigurationErrorsException)
                 {

@@ -605,6 +605,8 @@ namespace Zenvitor.VideoDownloadCapture.Download
         private void Download()
         {
             Status = DownloadStatus.Downloading;
+            // Each run merges the streams it finished itself (a stop has joined the parts so far).
+            hlsFinishedFiles.Clear();
 
             // Output and temp paths are chosen and reserved only once. _specifyPath keeps a
             // restarted or restored task on the same paths.

@@ -124,7 +124,7 @@ namespace Zenvitor.Tests.Download
         }
 
         public const string TedPage = "https://www.ted.com/talks/local_test_talk";
-        public const string TedBase = "https://hls.ted.com/project_masters/7/";
+        public const string TedBase = "https://hls.ted.com/project_masters/local_test_talk/";
         public const string VimeoPage = "https://vimeo.com/76979871";
         public const string VimeoConfig = "https://player.vimeo.com/video/76979871/config";
         public const string VimeoMaster = "https://skyfire.vimeocdn.com/1/sep/video/a,b/master.json";
@@ -135,15 +135,18 @@ namespace Zenvitor.Tests.Download
         /// marked DEFAULT; the 640x480 video and the default audio are real HLS made by ffmpeg,
         /// seconds long, each segment delayed by delay ms.
         /// </summary>
-        public void AddTedTalk(int seconds = 4, int delay = 0)
+        public string AddTedTalk(string slug = "local_test_talk", int seconds = 4, int delay = 0)
         {
+            var page = TedPage.Replace("local_test_talk", slug);
+            var tedBase = TedBase.Replace("local_test_talk", slug);
             Ffmpeg("-f lavfi -i testsrc=size=640x480:rate=25:duration=" + seconds + " -c:v libx264 -preset ultrafast -g 25 -pix_fmt yuv420p -an -f hls -hls_time 1 -hls_list_size 0 -hls_segment_filename tv_%03d.ts tv.m3u8");
             Ffmpeg("-f lavfi -i sine=frequency=440:duration=" + seconds + " -c:a aac -f hls -hls_time 1 -hls_list_size 0 -hls_segment_filename ta_%03d.ts ta.m3u8");
-            AddFiles(TedBase + "video/", "tv", delay);
-            AddFiles(TedBase + "audio/", "ta", delay);
-            Add(TedPage, "<html><script>window.__INITIAL_DATA__ = {\"talks\":[{\"playerData\":\"{\\\"resources\\\":{\\\"hls\\\":{\\\"stream\\\":\\\""
-                + TedBase + "manifest.m3u8?intro=1\\\",\\\"metadata\\\":\\\"https://hls.ted.com/m.json\\\"}}}\"}]}</script></html>");
-            Add(TedBase + "manifest.m3u8", TedManifest("video/tv.m3u8", "audio/other.m3u8", "audio/ta.m3u8"), "application/vnd.apple.mpegurl");
+            AddFiles(tedBase + "video/", "tv", delay);
+            AddFiles(tedBase + "audio/", "ta", delay);
+            Add(page, "<html><script>window.__INITIAL_DATA__ = {\"talks\":[{\"playerData\":\"{\\\"resources\\\":{\\\"hls\\\":{\\\"stream\\\":\\\""
+                + tedBase + "manifest.m3u8?intro=1\\\",\\\"metadata\\\":\\\"https://hls.ted.com/m.json\\\"}}}\"}]}</script></html>");
+            Add(tedBase + "manifest.m3u8", TedManifest("video/tv.m3u8", "audio/other.m3u8", "audio/ta.m3u8"), "application/vnd.apple.mpegurl");
+            return page;
         }
 
         /// <summary>A Ted master playlist (LF endings): 320x240 and 640x480 video (and a 1280x720 I-frame one); audio1, then audio2 marked DEFAULT.</summary>
@@ -162,11 +165,12 @@ namespace Zenvitor.Tests.Download
         /// master.json, and master.json listing 640 and 1280 wide video (only the 1280 one, and the
         /// 128 kbit audio, are real files made by ffmpeg), each file sent 16 KB per delay ms.
         /// </summary>
-        public void AddVimeoClip(string title, int seconds = 3, int delay = 0)
+        public string AddVimeoClip(string title, int seconds = 3, int delay = 0, string id = "76979871")
         {
+            var page = VimeoPage.Replace("76979871", id);
             Ffmpeg("-f lavfi -i testsrc=size=1280x720:rate=25:duration=" + seconds + " -c:v libx264 -preset ultrafast -pix_fmt yuv420p -an vv.mp4");
             Ffmpeg("-f lavfi -i sine=frequency=660:duration=" + seconds + " -c:a aac -vn va.m4a");
-            Add(VimeoPage, "<html><script>window.vimeo.clip_page_config = " + Newtonsoft.Json.JsonConvert.SerializeObject(new
+            Add(page, "<html><script>window.vimeo.clip_page_config = " + Newtonsoft.Json.JsonConvert.SerializeObject(new
             {
                 clip = new { id = 76979871, title },
                 player = new { config_url = VimeoConfig + "?h=1&s=2" },
@@ -177,6 +181,7 @@ namespace Zenvitor.Tests.Download
             var media = "https://skyfire.vimeocdn.com/1/sep/video/media/";
             Add(media + "v720.mp4", File.ReadAllBytes(Path.Combine(Dir, "vv.mp4")), "video/mp4", delay);
             Add(media + "a128.m4a", File.ReadAllBytes(Path.Combine(Dir, "va.m4a")), "audio/mp4", delay);
+            return page;
         }
 
         /// <summary>master.json: video 640 (segments 10+20) and 1280 wide (the given size), audio 64k (5) and 128k (the given size).</summary>

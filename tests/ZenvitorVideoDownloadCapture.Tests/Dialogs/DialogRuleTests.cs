@@ -36,6 +36,8 @@ namespace Zenvitor.Tests.Dialogs
             AppSettings.Language = "English";
             Lang.Load("English");
             AppSettings.CloseToTray = AppSettings.ConfirmOnClose = AppSettings.HotkeyEnabled = true;
+            AppSettings.HotkeyRecStart = Keys.Control | Keys.F7;
+            AppSettings.HotkeyRecStop = Keys.Control | Keys.F8;
             AppSettings.DownloadOutputType = AppSettings.DownloadFinishTask = 0;
             AppSettings.DownloadAudioFormat = "mp3";
             AppSettings.DownloadDefaultBrowerDetect = false;
@@ -98,6 +100,7 @@ namespace Zenvitor.Tests.Dialogs
         [Fact]
         public void OptionsWriteEverySettingTheyShowAndReadItBack()
         {
+            AppSettings.HotkeyRecStart = Keys.Control | Keys.F7;
             OnUiThread(() => new OptionsForm(OptionsForm.PageIndex.General).ShowDialog(), f =>
             {
                 DialogJobTests.Find<TextBox>(f, "tbOutputDir").Text = "/tmp/videos";
@@ -105,16 +108,19 @@ namespace Zenvitor.Tests.Dialogs
                 DialogJobTests.Find<ComboBox>(f, "cbAudioFormat").SelectedItem = "flac";
                 DialogJobTests.Find<ComboBox>(f, "cbFinishTask").SelectedIndex = (int)DownloadFinishTask.Quit;
                 DialogJobTests.Find<CheckBox>(f, "chkBrowserDetect").Checked = true;
+                var stop = DialogJobTests.Find<TextBox>(f, "hkRecStop");
+                stop.GetType().GetProperty("Keys").SetValue(stop, Keys.Alt | Keys.S);
                 foreach (var name in new[] { "chkConfirmOnClose", "chkCloseToTray", "chkHotkeys" })
                     DialogJobTests.Find<CheckBox>(f, name).Checked = false;
                 ((Button)f.AcceptButton).PerformClick();
             });
-            var expected = new object[] { "/tmp/videos", 1, "flac", (int)DownloadFinishTask.Quit, true, false, false, false };
+            var expected = new object[] { "/tmp/videos", 1, "flac", (int)DownloadFinishTask.Quit, true, false, false, false, Keys.Control | Keys.F7, Keys.Alt | Keys.S };
             AppSettings.DownloadOutputDir = "";
             AppSettings.DownloadOutputType = AppSettings.DownloadFinishTask = 0;
+            AppSettings.HotkeyRecStart = AppSettings.HotkeyRecStop = Keys.None;
             AppSettings.Load();
             Assert.Equal(expected, new object[] { AppSettings.DownloadOutputDir, AppSettings.DownloadOutputType, AppSettings.DownloadAudioFormat, AppSettings.DownloadFinishTask,
-                AppSettings.DownloadDefaultBrowerDetect, AppSettings.ConfirmOnClose, AppSettings.CloseToTray, AppSettings.HotkeyEnabled });
+                AppSettings.DownloadDefaultBrowerDetect, AppSettings.ConfirmOnClose, AppSettings.CloseToTray, AppSettings.HotkeyEnabled, AppSettings.HotkeyRecStart, AppSettings.HotkeyRecStop });
 
             // A new dialog shows what was saved, and Cancel leaves it.
             OnUiThread(() => new OptionsForm(OptionsForm.PageIndex.General).ShowDialog(), f =>

@@ -109,6 +109,7 @@ namespace Zenvitor.Tests.Download
         [Fact]
         public void Job1_PastedAddressShowsProgressAndEndsDoneInOutputFolderUnderPageTitle()
         {
+            FreshTrial();
             var clip = site.Media("one.mp4", "-f lavfi -i testsrc=size=640x360:rate=25 -t 8 -c:v libx264 -pix_fmt yuv420p");
             site.Add("/one.mp4", clip, "video/mp4", 250);
             var url = site.AddPage("/one.html", "Job One", "one.mp4");

@@ -34,6 +34,8 @@ namespace Zenvitor.Tests.Start
         public ProgramSession()
         {
             AppSettings.UserAppDataPath = DataDir;
+            if (ReuseDataDir == null) // fresh settings, as in a new process: the trial's counts start at 0
+                AppSettings.DownloadCompletedConcurrency = AppSettings.DownloadCompletedConcurrencyCus = AppSettings.DownloadCompletedConcurrencyDec = 0;
             // Each run starts as a new process would: no main window, hotkeys or log file of an earlier run.
             typeof(VDCMainForm).GetField("instance", BindingFlags.Static | BindingFlags.NonPublic).SetValue(null, null);
             Zenvitor.CommUtilities.HotkeyHelper.UnRegisterHotkeys();

@@ -150,7 +150,7 @@ namespace Zenvitor.Tests.Record
 
             // The tray icon blinks between the recording and the app icon.
             var seen = new HashSet<Icon>();
-            ProgramSession.Wait(() => seen.Add(TrayIcon) && seen.Contains(ResMgr.Table.RecordingIcon) && seen.Contains(ResMgr.Table.AppIcon), "tray icon blinking", 10);
+            ProgramSession.Wait(() => (seen.Add(TrayIcon) || true) && seen.Contains(ResMgr.Table.RecordingIcon) && seen.Contains(ResMgr.Table.AppIcon), "tray icon blinking", 30);
             Thread.Sleep(500);
 
             Click("btnPause");

@@ -31,6 +31,13 @@ namespace Zenvitor.Tests.Start
         private readonly System.Threading.Timer watcher;
         private readonly HashSet<Form> seen = new HashSet<Form>();
 
+        static ProgramSession()
+        {
+            // The test servers and the program's engines of earlier classes keep pool threads busy;
+            // the tray's blink timer and the converter's worker must not wait for new ones.
+            ThreadPool.SetMinThreads(64, 64);
+        }
+
         public ProgramSession()
         {
             AppSettings.UserAppDataPath = DataDir;

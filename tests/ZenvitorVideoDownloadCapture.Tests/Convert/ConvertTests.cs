@@ -36,6 +36,8 @@ namespace Zenvitor.Tests.Convert
         public ConvertTests(ProgramSession session)
         {
             p = session;
+            // An earlier program run in this process that ends late releases FFmpeg at its exit.
+            CommonClass.InitFFMpegDll(false);
             // The trial windows after start are answered before the page is used.
             ProgramSession.Wait(() => p.Count("LimitedWindow") >= 2, "trial windows after start");
             // (one the session's watcher closed too early may still stand)

@@ -113,7 +113,7 @@ namespace Zenvitor.Tests.Start
         public void Dispose()
         {
             if (!Exited) Form.BeginInvoke((MethodInvoker)(() => VDCMainForm.QuitApp()));
-            ui.Join(120000);
+            ui.Join(30000);
             watcher.Dispose();
         }
     }

@@ -189,8 +189,8 @@ namespace Zenvitor.VideoDownloadCapture
 
         /// <summary>
         /// Does nothing for an empty url or when App.IsChineseSimplified is set. When the
-        /// default-browser setting is on, or the internal Detect page was not built, the url opens
-        /// in the external browser and detection starts instead, so this path never reaches a null
+        /// default-browser setting is on, or the internal Detect page was not built, detection starts
+        /// and then the url opens in the external browser instead, so this path never reaches a null
         /// detectTabPage.
         /// </summary>
         public static void OpenUrlDetecting(string url, bool showDetectPage = true)
@@ -201,8 +201,8 @@ namespace Zenvitor.VideoDownloadCapture
                 return;
             if (AppSettings.DownloadDefaultBrowerDetect || !Program.EnableInternalDetectAndLib)
             {
-                FileManager.OpenWebUrl(url);
                 DownloadDetecter.StartDetect(true);
+                FileManager.OpenWebUrl(url);
                 return;
             }
 
@@ -1230,10 +1230,12 @@ namespace Zenvitor.VideoDownloadCapture
         protected override void Dispose(bool disposing)
         {
             // Disposing the designer container also disposes the tray icon and the three context
-            // menus created with it.
+            // menus created with it. Mono's NotifyIcon does not join the container, so the icon is
+            // disposed itself: left to the finalizer, it holds the process up at exit.
             if (disposing && (components != null))
             {
                 components.Dispose();
+                notifyIcon.Dispose();
             }
             base.Dispose(disposing);
         }

@@ -714,7 +714,7 @@ namespace Zenvitor.VideoDownloadCapture.Download
                     }
 
                     // When a conversion has to run, completion is reported through the converter
-                    // callbacks. This method then returns Failed as its immediate result.
+                    // callbacks, which set Status; this method returns the status they set.
                     if (notNeedConvert)
                     {
                         AddToLogs("Converting: finished, no coverting needed.");
@@ -722,6 +722,7 @@ namespace Zenvitor.VideoDownloadCapture.Download
                         SetCompleteTimeAndDuration();
                         return DownloadStatus.Done;
                     }
+                    return Status;
                 }
                 catch (Exception ex)
                 {

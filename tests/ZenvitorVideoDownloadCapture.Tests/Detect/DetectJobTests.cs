@@ -1,6 +1,7 @@
 using System;
 using System.IO;
 using System.Linq;
+using System.Reflection;
 using System.Windows.Forms;
 using Xunit;
 using Zenvitor.Tests.Start;
@@ -41,12 +42,35 @@ namespace Zenvitor.Tests.Detect
             get { return p.Ui(() => VDCMainForm.Downloaders.Count); }
         }
 
+        /// <summary>An address typed on the Download page and its Download button pressed.</summary>
+        private void Type(string url)
+        {
+            var downloadPage = p.Field<DownloadTabPage>("downloadTabPage");
+            p.Ui(() =>
+            {
+                downloadPage.Controls.Find("txtUrl", true)[0].Text = url;
+                typeof(Button).GetMethod("OnClick", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(downloadPage.Controls.Find("btnDownload", true)[0], new object[] { EventArgs.Empty });
+            });
+        }
+
         [Fact]
-        public void Job1_FailedDownloadStartsDetectionWhoseHttpsTunnelShowsCertificateTipOnce()
+        public void Job1_FailedTypedDownloadOpensBrowserThroughProxyWhoseHttpsTunnelShowsCertificateTipOnce()
         {
             AppSettings.DownloadDefaultBrowerDetect = true;
-            VDCMainForm.DownloadActiveUrl(null, page, true);
-            ProgramSession.Wait(() => DownloadDetecter.Detecting, "detection started after the failed download", 90);
+            string path;
+            var opened = p.FakeXdgOpen("$1 $http_proxy $https_proxy", out path);
+            try
+            {
+                Type(page);
+                ProgramSession.Wait(() => File.Exists(opened), "browser opened after the failed download", 90);
+            }
+            finally
+            {
+                Environment.SetEnvironmentVariable("PATH", path);
+            }
+            Assert.True(DownloadDetecter.Detecting);
+            var proxy = "http://127.0.0.1:" + ProxyPort;
+            Assert.Equal(page + " " + proxy + " " + proxy, File.ReadAllText(opened).Trim());
 
             int tips = p.Count("MessageBoxForm");
             PageServer.Curl(ProxyPort, "https://127.0.0.1:" + site.Port + "/");
@@ -84,15 +108,17 @@ namespace Zenvitor.Tests.Detect
         }
 
         [Fact]
-        public void Job4_InternalDetectionLoadsPageThenStopsAtTrialGate()
+        public void Job4_FailedTypedDownloadLoadsPageInDetectPageThenStopsAtTrialGate()
         {
             AppSettings.DownloadDefaultBrowerDetect = false;
+            var other = site.Add("/novideo4.html", "text/html", "<html><body><p>Nothing to watch here either</p></body></html>");
             int trial = p.Count("LimitedWindow");
-            p.Ui(() => VDCMainForm.OpenUrlDetecting(page));
+            Type(other);
             var browser = p.Ui(() => p.Field<DetectTabPage>("detectTabPage").Controls.OfType<DetectBrowser>().Single());
-            ProgramSession.Wait(() => p.Ui(() => browser.PageText).Contains("Nothing to watch here"), "page text in the Detect page");
-            Assert.Equal(page, p.Ui(() => browser.Url));
-            Assert.Equal(trial + 1, p.Count("LimitedWindow"));
+            ProgramSession.Wait(() => p.Ui(() => browser.PageText).Contains("Nothing to watch here either"), "page text in the Detect page", 90);
+            Assert.Equal(other, p.Ui(() => browser.Url));
+            // The trial window before the download, then the Detect page's gate.
+            ProgramSession.Wait(() => p.Count("LimitedWindow") == trial + 2, "the Detect page's trial gate");
             Assert.False(p.Ui(() => p.Field<DetectTabPage>("detectTabPage").Visible));
         }
 

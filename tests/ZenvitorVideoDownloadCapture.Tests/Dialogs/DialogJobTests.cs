@@ -138,13 +138,8 @@ namespace Zenvitor.Tests.Dialogs
         [Fact]
         public void Job3_AboutAppsWebPagesStoreAndAccountOpenWhatTheyShould()
         {
-            var bin = Path.Combine(p.DataDir, "bin");
-            var opened = Path.Combine(p.DataDir, "opened.txt");
-            Directory.CreateDirectory(bin);
-            File.WriteAllText(Path.Combine(bin, "xdg-open"), "#!/bin/sh\necho \"$1\" >> '" + opened + "'\n");
-            System.Diagnostics.Process.Start("chmod", "+x " + Path.Combine(bin, "xdg-open")).WaitForExit();
-            var path = Environment.GetEnvironmentVariable("PATH");
-            Environment.SetEnvironmentVariable("PATH", bin + ":" + path);
+            string path;
+            var opened = p.FakeXdgOpen("$1", out path);
             p.Keep = null;
             try
             {

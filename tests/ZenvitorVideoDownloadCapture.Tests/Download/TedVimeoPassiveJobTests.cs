@@ -234,5 +234,24 @@ namespace Zenvitor.Tests.Download
             Array.ForEach(back, WaitEnd);
             AssertWholeAndResumed(back, "restart5");
         }
+
+        [Fact]
+        public void Job6_TedTalkWithAudioOutputEndsDoneAsMp3()
+        {
+            var page = site.AddTedTalk("audio6_talk");
+            AppSettings.DownloadOutputType = 1;
+            AppSettings.DownloadAudioFormat = "mp3";
+            try
+            {
+                var d = AddUrl(page);
+                WaitEnd(d);
+                Assert.Equal(Path.Combine(f.OutDir, "audio6_talk.mp3"), d.OutFile);
+                Assert.StartsWith("mp3,audio;", Probe(d.OutFile));
+            }
+            finally
+            {
+                AppSettings.DownloadOutputType = 0;
+            }
+        }
     }
 }

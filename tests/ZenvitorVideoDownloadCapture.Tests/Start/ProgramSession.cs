@@ -100,6 +100,22 @@ namespace Zenvitor.Tests.Start
             return Ui(() => (T)field.GetValue(Form));
         }
 
+        /// <summary>
+        /// Puts an xdg-open first on PATH that appends the words it is given (shell words such as
+        /// "$1") to the file it returns; the PATH as it was comes back in oldPath.
+        /// </summary>
+        public string FakeXdgOpen(string words, out string oldPath)
+        {
+            var bin = Path.Combine(DataDir, "bin");
+            var opened = Path.Combine(DataDir, "opened.txt");
+            Directory.CreateDirectory(bin);
+            File.WriteAllText(Path.Combine(bin, "xdg-open"), "#!/bin/sh\necho \"" + words + "\" >> '" + opened + "'\n");
+            System.Diagnostics.Process.Start("chmod", "+x " + Path.Combine(bin, "xdg-open")).WaitForExit();
+            oldPath = Environment.GetEnvironmentVariable("PATH");
+            Environment.SetEnvironmentVariable("PATH", bin + ":" + oldPath);
+            return opened;
+        }
+
         public static void Wait(Func<bool> condition, string what, int seconds = 30)
         {
             var end = DateTime.Now.AddSeconds(seconds);

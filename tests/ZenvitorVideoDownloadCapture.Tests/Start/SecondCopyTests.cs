@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
+using System.Linq;
 using Xunit;
 
 namespace Zenvitor.Tests.Start
@@ -67,7 +68,10 @@ namespace Zenvitor.Tests.Start
         [Fact]
         public void SecondCopyBringsFirstForwardAndExitsWithCodeOne()
         {
-            Directory.CreateDirectory(home);
+            // Closing the window quits at once; a tray takes the program's icon.
+            Directory.CreateDirectory(Path.Combine(home, ".config", "Zenvitor", "VideoDownloadCapture"));
+            File.WriteAllText(Path.Combine(home, ".config", "Zenvitor", "VideoDownloadCapture", "settings.json"), "{\"ConfirmOnClose\": false, \"CloseToTray\": false}");
+            var tray = Process.Start(new ProcessStartInfo("trayer", "--edge bottom --align right --width 10") { UseShellExecute = false });
             var first = Start("autoStart");
             try
             {
@@ -83,11 +87,18 @@ namespace Zenvitor.Tests.Start
 
                 var log = Path.Combine(home, ".config", "Zenvitor", "VideoDownloadCapture", "log", "vdc.log");
                 Assert.Contains("App starting...", File.ReadAllText(log));
+
+                // The frame's close button, 11 pixels from the right and 14 from the top, 18 square.
+                var width = int.Parse(Run("xwininfo", "-id " + handle).Split('\n').First(l => l.Trim().StartsWith("Width:")).Split(':')[1]);
+                Run("xdotool", "mousemove --window " + handle + " " + (width - 20) + " 23 click 1");
+                Assert.True(first.WaitForExit(5000), "the program ends within 5 s of quitting");
             }
             finally
             {
-                first.Kill();
+                if (!first.HasExited)
+                    first.Kill();
                 first.WaitForExit();
+                tray.Kill();
             }
         }
     }

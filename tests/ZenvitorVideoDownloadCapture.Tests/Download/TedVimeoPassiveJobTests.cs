@@ -239,6 +239,8 @@ namespace Zenvitor.Tests.Download
         public void Job6_TedTalkWithAudioOutputEndsDoneAsMp3()
         {
             var page = site.AddTedTalk("audio6_talk");
+            // The run before the restart (Job5) that ends late releases FFmpeg at its exit.
+            Zenvitor.Media.FFMpeg.CommonClass.InitFFMpegDll(false);
             AppSettings.DownloadOutputType = 1;
             AppSettings.DownloadAudioFormat = "mp3";
             try

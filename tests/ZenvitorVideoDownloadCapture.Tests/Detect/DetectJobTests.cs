@@ -1,7 +1,6 @@
 using System;
 using System.IO;
 using System.Linq;
-using System.Reflection;
 using System.Windows.Forms;
 using Xunit;
 using Zenvitor.Tests.Start;
@@ -49,7 +48,7 @@ namespace Zenvitor.Tests.Detect
             p.Ui(() =>
             {
                 downloadPage.Controls.Find("txtUrl", true)[0].Text = url;
-                typeof(Button).GetMethod("OnClick", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(downloadPage.Controls.Find("btnDownload", true)[0], new object[] { EventArgs.Empty });
+                ProgramSession.Click((Button)downloadPage.Controls.Find("btnDownload", true)[0]);
             });
         }
 

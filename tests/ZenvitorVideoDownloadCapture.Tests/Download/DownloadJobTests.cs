@@ -69,18 +69,12 @@ namespace Zenvitor.Tests.Download
         private VideoDownloader[] Downloaders { get { return p.Ui(() => Page.Downloaders.ToArray()); } }
         private string Message { get { return p.Ui(() => Find<Label>("lblMessage").Text); } }
 
-        /// <summary>A click on the button (PerformClick would ask for focus the test display may not give).</summary>
-        private static void Click(Button button)
-        {
-            typeof(Button).GetMethod("OnClick", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(button, new object[] { EventArgs.Empty });
-        }
-
         private void Paste(string url)
         {
             p.Ui(() =>
             {
                 Find<TextBox>("txtUrl").Text = url;
-                Click(Find<Button>("btnDownload"));
+                ProgramSession.Click(Find<Button>("btnDownload"));
             });
         }
 
@@ -170,7 +164,7 @@ namespace Zenvitor.Tests.Download
                 var grid = Find<DataGridView>("gridDownloads");
                 grid.ClearSelection();
                 grid.Rows.Cast<DataGridViewRow>().First(r => r.Tag == d).Selected = true;
-                Click(Find<Button>(name));
+                ProgramSession.Click(Find<Button>(name));
             });
 
             ProgramSession.Wait(() => d.Status == Status.Downloading && d.Progress > 0.05, "downloading", 90);
@@ -207,7 +201,7 @@ namespace Zenvitor.Tests.Download
             p.Keep = w => w is VideoAnalyzeForm;
             try
             {
-                p.Form.BeginInvoke((MethodInvoker)(() => Click(Find<Button>("btnAnalyze"))));
+                p.Form.BeginInvoke((MethodInvoker)(() => ProgramSession.Click(Find<Button>("btnAnalyze"))));
                 VideoAnalyzeForm form = null;
                 ProgramSession.Wait(() => (form = p.Ui(() => Application.OpenForms.OfType<VideoAnalyzeForm>().FirstOrDefault(x => x.Visible))) != null, "analyze dialog");
                 Func<string, object> field = name => typeof(VideoAnalyzeForm).GetField(name, BindingFlags.Instance | BindingFlags.NonPublic).GetValue(form);

@@ -100,6 +100,12 @@ namespace Zenvitor.Tests.Start
             return Ui(() => (T)field.GetValue(Form));
         }
 
+        /// <summary>A click on the button (PerformClick would ask for focus the test display may not give).</summary>
+        public static void Click(Button button)
+        {
+            typeof(Button).GetMethod("OnClick", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(button, new object[] { EventArgs.Empty });
+        }
+
         /// <summary>
         /// Puts an xdg-open first on PATH that appends the words it is given (shell words such as
         /// "$1") to the file it returns; the PATH as it was comes back in oldPath.

@@ -14,6 +14,8 @@ namespace Zenvitor.Tests.Start
     public class SecondCopyTests
     {
         private readonly string home = Path.Combine(Path.GetTempPath(), "vdc-" + Guid.NewGuid().ToString("N").Substring(0, 8));
+        /// <summary>The program's settings and log folder in that home.</summary>
+        private string DataDir { get { return Path.Combine(home, ".config", "Zenvitor", "VideoDownloadCapture"); } }
 
         private Process Start(string args)
         {
@@ -58,7 +60,7 @@ namespace Zenvitor.Tests.Start
 
         private string MainWindowState()
         {
-            var settings = Path.Combine(home, ".config", "Zenvitor", "VideoDownloadCapture", "settings.json");
+            var settings = Path.Combine(DataDir, "settings.json");
             try { handle = (int)Newtonsoft.Json.Linq.JObject.Parse(File.ReadAllText(settings))["MainWindowHandle"]; }
             catch (Exception) { return "none"; }
             var output = Run("xwininfo", "-id " + handle);
@@ -69,8 +71,8 @@ namespace Zenvitor.Tests.Start
         public void SecondCopyBringsFirstForwardAndExitsWithCodeOne()
         {
             // Closing the window quits at once; a tray takes the program's icon.
-            Directory.CreateDirectory(Path.Combine(home, ".config", "Zenvitor", "VideoDownloadCapture"));
-            File.WriteAllText(Path.Combine(home, ".config", "Zenvitor", "VideoDownloadCapture", "settings.json"), "{\"ConfirmOnClose\": false, \"CloseToTray\": false}");
+            Directory.CreateDirectory(DataDir);
+            File.WriteAllText(Path.Combine(DataDir, "settings.json"), "{\"ConfirmOnClose\": false, \"CloseToTray\": false}");
             var tray = Process.Start(new ProcessStartInfo("trayer", "--edge bottom --align right --width 10") { UseShellExecute = false });
             var first = Start("autoStart");
             try
@@ -85,7 +87,7 @@ namespace Zenvitor.Tests.Start
                 Assert.Equal(1, second.ExitCode);
                 ProgramSession.Wait(() => { Click("Close"); return MainWindowState() == "shown"; }, "first copy's window shown");
 
-                var log = Path.Combine(home, ".config", "Zenvitor", "VideoDownloadCapture", "log", "vdc.log");
+                var log = Path.Combine(DataDir, "log", "vdc.log");
                 Assert.Contains("App starting...", File.ReadAllText(log));
 
                 // The frame's close button, 11 pixels from the right and 14 from the top, 18 square.

@@ -36,17 +36,9 @@ namespace Zenvitor.Tests.Convert
         public ConvertTests(ProgramSession session)
         {
             p = session;
-            // An earlier program run in this process that ends late releases FFmpeg at its exit.
-            CommonClass.InitFFMpegDll(false);
             // The trial windows after start are answered before the page is used.
             ProgramSession.Wait(() => p.Count("LimitedWindow") >= 2, "trial windows after start");
-            // (one the session's watcher closed too early may still stand)
-            ProgramSession.Wait(() => p.Ui(() =>
-            {
-                var open = Application.OpenForms.Cast<Form>().Where(f => f.Visible && f.GetType().Name == "StandInWindow").ToList();
-                open.ForEach(f => f.Close());
-                return open.Count == 0;
-            }), "trial windows closed");
+            ProgramSession.Wait(() => p.Ui(() => p.Form.Enabled), "trial windows closed");
         }
 
         /// <summary>

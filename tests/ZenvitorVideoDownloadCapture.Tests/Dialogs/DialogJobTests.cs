@@ -72,7 +72,7 @@ namespace Zenvitor.Tests.Dialogs
         private string ReadMessage()
         {
             var box = WaitForm("MessageBoxForm");
-            var text = (string)box.Invoke((Func<string>)(() => string.Join("\n", Controls(box).OfType<Label>().Select(l => l.Text))));
+            var text = p.Ui(() => string.Join("\n", Controls(box).OfType<Label>().Select(l => l.Text)));
             box.BeginInvoke((MethodInvoker)(() => ((Button)box.AcceptButton).PerformClick()));
             ProgramSession.Wait(() => box.IsDisposed, "message closed");
             return text;

@@ -208,17 +208,17 @@ namespace Zenvitor.Tests.Download
                 Action<string> call = name => typeof(VideoAnalyzeForm).GetMethod(name, BindingFlags.Instance | BindingFlags.NonPublic).Invoke(form, new object[] { null, EventArgs.Empty });
                 var video = (DataGridView)field("dgvVideo");
                 var audio = (DataGridView)field("dgvAudio");
-                form.Invoke((MethodInvoker)(() => { ((TextBox)field("txtText")).Text = url; call("btnAnalyze_RegionClick"); }));
-                ProgramSession.Wait(() => (bool)form.Invoke((Func<bool>)(() => video.Rows.Count + audio.Rows.Count == 2)), "formats listed", 90);
+                p.Ui(() => { ((TextBox)field("txtText")).Text = url; call("btnAnalyze_RegionClick"); });
+                ProgramSession.Wait(() => p.Ui(() => video.Rows.Count + audio.Rows.Count == 2), "formats listed", 90);
 
-                form.Invoke((MethodInvoker)(() =>
+                p.Ui(() =>
                 {
                     Assert.Contains("640x360", (string)video.Rows[0].Cells[1].Value);
                     Assert.Equal("128", audio.Rows[0].Cells[1].Value);
                     video.Rows[0].Selected = true;
                     audio.Rows[0].Selected = true;
                     call("btnOK_Click");
-                }));
+                });
             }
             finally
             {

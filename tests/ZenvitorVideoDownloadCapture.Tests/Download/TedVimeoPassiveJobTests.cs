@@ -68,7 +68,7 @@ namespace Zenvitor.Tests.Download
         private VideoDownloader AddUrl(string url)
         {
             AppSettings.DownloadCompletedConcurrencyCus = 0;
-            VDCMainForm.DownloadActiveUrl("", url, false);
+            p.Ui(() => VDCMainForm.DownloadActiveUrl("", url, false));
             return Listed(url);
         }
 
@@ -78,7 +78,7 @@ namespace Zenvitor.Tests.Download
             var name = Path.GetFileName(path);
             var route = site.Get(url);
             route.Delay = delay;
-            VDCMainForm.DownloadPassive(new VideoDownloadInformation
+            p.Ui(() => VDCMainForm.DownloadPassive(new VideoDownloadInformation
             {
                 Url = "http://127.0.0.1:" + site.Port + "/watch.html",
                 RealUrl = url,
@@ -86,7 +86,7 @@ namespace Zenvitor.Tests.Download
                 VideoType = type,
                 Size = route.Body.Length / 1024.0 / 1024.0,
                 Request = "GET " + path + " HTTP/1.1\r\nHost: 127.0.0.1:" + site.Port + "\r\nUser-Agent: Test/1.0\r\nReferer: http://127.0.0.1/watch.html",
-            });
+            }));
             return Listed(url);
         }
 
@@ -165,24 +165,35 @@ namespace Zenvitor.Tests.Download
             Assert.Equal(2, AppSettings.DownloadCompletedConcurrencyDec);
         }
 
-        /// <summary>A slow Ted talk, Vimeo clip and detected file, named after the job, each stopped once it is downloading.</summary>
+        /// <summary>
+        /// A slow Ted talk, Vimeo clip and detected file, named after the job, each stopped once it
+        /// is downloading; the site holds the Vimeo video and the detected file half-way until their
+        /// stop has been seen, so the resume has to ask for the rest.
+        /// </summary>
         private VideoDownloader[] StartAndStopTrio(string job)
         {
+            lock (site.Log) site.Log.Clear();
             var tedPage = site.AddTedTalk(job + "_talk", 8, 300);
             var vimeoPage = site.AddVimeoClip("Clip " + job, 6, 400, job);
             site.Ffmpeg("-f lavfi -i testsrc=size=320x240:rate=25:duration=8 -c:v libx264 -b:v 500k -pix_fmt yuv420p " + job + ".mp4");
             site.Add("http://127.0.0.1/media/" + job + ".mp4", File.ReadAllBytes(Path.Combine(site.Dir, job + ".mp4")), "video/mp4");
+            var held = new[] { site.Get("https://skyfire.vimeocdn.com/1/sep/video/media/v720.mp4"), site.Get("http://127.0.0.1/media/" + job + ".mp4") };
+            foreach (var route in held)
+                route.HoldAt = route.Body.Length / 2;
             var tasks = new[] { AddUrl(tedPage), AddUrl(vimeoPage), AddPassive("/media/" + job + ".mp4", enumProtocolType.Common, 300) };
+            Func<VideoDownloader, bool> stoppable = d => d == tasks[0] ? d.Status == Status.Downloading && d.Progress > 0 : held[Array.IndexOf(tasks, d) - 1].Held.IsSet;
             var running = tasks.ToList();
             ProgramSession.Wait(() =>
             {
-                foreach (var d in running.Where(x => x.Status == Status.Downloading && x.Progress > 0).ToArray())
+                foreach (var d in running.Where(stoppable).ToArray())
                 {
                     p.Ui(() => d.Stop(true));
                     running.Remove(d);
                 }
                 return running.Count == 0;
             }, "each stopped while downloading", 90);
+            ProgramSession.Wait(() => !tasks.Any(d => d.IsRunning), "each stop seen");
+            Array.ForEach(held, route => route.Released.Set());
             Assert.All(tasks, d => Assert.Contains(d.Status, new[] { Status.Stopped, Status.Inited }));
             Assert.All(tasks, d => Assert.InRange(d.Progress, 0.0001, 0.999));
             return tasks;
@@ -239,8 +250,6 @@ namespace Zenvitor.Tests.Download
         public void Job6_TedTalkWithAudioOutputEndsDoneAsMp3()
         {
             var page = site.AddTedTalk("audio6_talk");
-            // The run before the restart (Job5) that ends late releases FFmpeg at its exit.
-            Zenvitor.Media.FFMpeg.CommonClass.InitFFMpegDll(false);
             AppSettings.DownloadOutputType = 1;
             AppSettings.DownloadAudioFormat = "mp3";
             try

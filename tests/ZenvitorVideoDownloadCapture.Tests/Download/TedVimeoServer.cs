@@ -17,7 +17,8 @@ namespace Zenvitor.Tests.Download
     /// answers absolute-form requests (http://host/...), direct requests, and CONNECT tunnels, whose
     /// TLS it ends with a certificate made at start for the hosts given, so the fixed https
     /// addresses of the Ted and Vimeo code reach it. Pages are kept by address (query dropped);
-    /// Range requests are answered with 206, and a route may be slowed to let a test stop it.
+    /// Range requests are answered with 206, and a route may be slowed, or held part-way, to let a
+    /// test stop it.
     /// </summary>
     public sealed class TedVimeoServer : IDisposable
     {
@@ -27,6 +28,9 @@ namespace Zenvitor.Tests.Download
             public string Type = "application/octet-stream";
             /// <summary>Pause in ms before the answer, and after each 16 KB of the body.</summary>
             public int Delay;
+            /// <summary>Where the body's answer stops (Held set) until Released is set; -1: nowhere.</summary>
+            public long HoldAt = -1;
+            public readonly ManualResetEventSlim Held = new ManualResetEventSlim(), Released = new ManualResetEventSlim();
         }
 
         private readonly TcpListener listener = new TcpListener(IPAddress.Loopback, 0);
@@ -282,6 +286,11 @@ namespace Zenvitor.Tests.Download
             if (head) return;
             for (long i = from; i < length; i += 16384)
             {
+                if (route.HoldAt >= 0 && i >= route.HoldAt && !route.Released.IsSet)
+                {
+                    route.Held.Set();
+                    route.Released.Wait(TimeSpan.FromMinutes(2));
+                }
                 stream.Write(route.Body, (int)i, (int)Math.Min(16384, length - i));
                 stream.Flush();
                 if (route.Delay > 0 && i + 16384 < length) Thread.Sleep(route.Delay);

@@ -17,12 +17,16 @@ namespace Zenvitor.Tests.Start
     /// <summary>
     /// The program started in this process through Program.Main, on its own UI thread, with its
     /// data folder in a temp folder. Windows the program opens are noted by Name (or type name);
-    /// trial and close dialogs are answered so the run goes on.
+    /// trial and close dialogs are answered so the run goes on. A run that does not end within
+    /// Limit fails its class, and no later run starts beside it; so does a call to the program's
+    /// UI thread that does not come back (a window left open).
     /// </summary>
     public sealed class ProgramSession : IDisposable
     {
         /// <summary>When set, the next session starts on this data folder (a restart).</summary>
         public static string ReuseDataDir;
+        public static readonly TimeSpan Limit = TimeSpan.FromMinutes(2);
+        private static ProgramSession last;
         public readonly string DataDir = ReuseDataDir ?? Path.Combine(Path.GetTempPath(), "vdc-test-" + Guid.NewGuid().ToString("N"));
         public readonly List<string> Opened = new List<string>();
         /// <summary>Windows for which this returns true are left open for the test to answer.</summary>
@@ -30,6 +34,7 @@ namespace Zenvitor.Tests.Start
         private readonly Thread ui;
         private readonly System.Threading.Timer watcher;
         private readonly HashSet<Form> seen = new HashSet<Form>();
+        private readonly Dictionary<Form, DateTime> answered = new Dictionary<Form, DateTime>();
 
         static ProgramSession()
         {
@@ -40,6 +45,8 @@ namespace Zenvitor.Tests.Start
 
         public ProgramSession()
         {
+            if (last != null && !last.Exited)
+                throw new InvalidOperationException("An earlier program run in this test host has not ended.");
             AppSettings.UserAppDataPath = DataDir;
             if (ReuseDataDir == null) // fresh settings, as in a new process: the trial's counts start at 0
                 AppSettings.DownloadCompletedConcurrency = AppSettings.DownloadCompletedConcurrencyCus = AppSettings.DownloadCompletedConcurrencyDec = 0;
@@ -55,6 +62,7 @@ namespace Zenvitor.Tests.Start
             ui.SetApartmentState(ApartmentState.STA);
             ui.IsBackground = true;
             ui.Start();
+            last = this;
             watcher = new System.Threading.Timer(_ => { lock (seen) AnswerDialogs(); }, null, 100, 100);
             Wait(() => Form != null && Form.Visible, "main window shown");
         }
@@ -70,6 +78,10 @@ namespace Zenvitor.Tests.Start
 
         public int Count(string name) { lock (Opened) return Opened.Count(n => n == name); }
 
+        /// <summary>
+        /// Notes each window once and answers it; one that stays open (an answer that came before
+        /// its dialog loop began is lost) is answered again each second until it hides.
+        /// </summary>
         private void AnswerDialogs()
         {
             Form[] forms;
@@ -77,12 +89,21 @@ namespace Zenvitor.Tests.Start
             catch (InvalidOperationException) { return; }
             foreach (var f in forms)
             {
-                if (f == Form || f is DisableMaskForm || !f.Visible || !seen.Add(f))
+                if (f == Form || f is DisableMaskForm || !f.Visible)
                     continue;
-                lock (Opened) Opened.Add(string.IsNullOrEmpty(f.Name) ? f.GetType().Name : f.Name);
-                var keep = Keep;
-                if (keep != null && keep(f))
+                if (seen.Add(f))
+                {
+                    lock (Opened) Opened.Add(string.IsNullOrEmpty(f.Name) ? f.GetType().Name : f.Name);
+                    var keep = Keep;
+                    if (keep != null && keep(f))
+                        continue;
+                    answered[f] = DateTime.MinValue;
+                    f.BeginInvoke((MethodInvoker)(() => f.VisibleChanged += (s, e) => { lock (seen) answered.Remove(f); }));
+                }
+                DateTime at;
+                if (!answered.TryGetValue(f, out at) || DateTime.Now - at < TimeSpan.FromSeconds(1))
                     continue;
+                answered[f] = DateTime.Now;
                 f.BeginInvoke((MethodInvoker)(() =>
                 {
                     var accept = f.AcceptButton as Button;
@@ -91,8 +112,15 @@ namespace Zenvitor.Tests.Start
             }
         }
 
-        public T Ui<T>(Func<T> func) { return (T)Form.Invoke(func); }
-        public void Ui(Action action) { Form.Invoke(action); }
+        public T Ui<T>(Func<T> func)
+        {
+            if (!Form.InvokeRequired) return func();
+            var call = Form.BeginInvoke(func);
+            if (!call.AsyncWaitHandle.WaitOne(Limit))
+                throw new TimeoutException("Waited for: the program's UI thread (a window left open?)");
+            return (T)Form.EndInvoke(call);
+        }
+        public void Ui(Action action) { Ui<object>(() => { action(); return null; }); }
 
         public T Field<T>(string name)
         {
@@ -134,9 +162,25 @@ namespace Zenvitor.Tests.Start
 
         public void Dispose()
         {
-            if (!Exited) Form.BeginInvoke((MethodInvoker)(() => VDCMainForm.QuitApp()));
-            ui.Join(30000);
+            var end = DateTime.Now + Limit;
+            try
+            {
+                // A quit that comes while a dialog holds the main window is lost: it is sent
+                // again while the window is free and the run goes on.
+                while (!Exited && DateTime.Now < end)
+                {
+                    if (Ui(() => Form.Enabled && !Form.IsDisposed))
+                        Form.BeginInvoke((MethodInvoker)(() => VDCMainForm.QuitApp()));
+                    ui.Join(2000);
+                }
+            }
+            catch (InvalidOperationException)
+            {
+                // The window is gone: the run is ending.
+            }
+            var ended = ui.Join(Limit);
             watcher.Dispose();
+            if (!ended) throw new TimeoutException("Waited for: the program run to end");
         }
     }
 

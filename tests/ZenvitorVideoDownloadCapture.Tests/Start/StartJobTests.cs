@@ -103,7 +103,7 @@ namespace Zenvitor.Tests.Start
             Assert.False(p.Exited);
             Assert.True(p.Ui(() => p.Field<NotifyIcon>("notifyIcon").Visible));
 
-            VDCMainForm.ShowForm();
+            p.Ui(VDCMainForm.ShowForm);
             Assert.True(p.Ui(() => p.Form.Visible));
         }
 

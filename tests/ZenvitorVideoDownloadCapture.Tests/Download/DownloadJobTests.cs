@@ -157,6 +157,7 @@ namespace Zenvitor.Tests.Download
             FreshTrial();
             var clip = site.Media("three.mp4", "-f lavfi -i testsrc=size=640x360:rate=25 -t 8 -c:v libx264 -pix_fmt yuv420p");
             site.Add("/three.mp4", clip, "video/mp4", 150);
+            site.HoldPath = "/three.mp4";
             Paste(site.AddPage("/three.html", "Job Three", "three.mp4"));
             var d = Downloaders.First(x => x.Url.EndsWith("/three.html"));
             Action<string> press = name => p.Ui(() =>
@@ -167,16 +168,17 @@ namespace Zenvitor.Tests.Download
                 ProgramSession.Click(Find<Button>(name));
             });
 
-            ProgramSession.Wait(() => d.Status == Status.Downloading && d.Progress > 0.05, "downloading", 90);
+            ProgramSession.Wait(() => site.Held.IsSet && d.Status == Status.Downloading, "downloading half-way", 90);
             press("btnStop");
             Assert.Equal(Status.Stopped, d.Status);
-            ProgramSession.Wait(() => Cell(d, 4) == Text("dl_status_Stopped"), "row stopped");
+            ProgramSession.Wait(() => Cell(d, 4) == Text("dl_status_Stopped") && !d.IsRunning, "row stopped");
+            site.Released.Set();
 
             press("btnResume");
             WaitEnd(d);
             Assert.Equal(Status.Done, d.Status);
             Assert.Equal(clip, File.ReadAllBytes(d.OutFile));
-            Assert.Contains(site.Ranges, r => r.StartsWith("/three.mp4 bytes="));
+            Assert.Contains(site.Ranges, r => System.Text.RegularExpressions.Regex.IsMatch(r, "^/three.mp4 bytes=[1-9]"));
 
             press("btnDelete");
             Assert.DoesNotContain(d, Downloaders);

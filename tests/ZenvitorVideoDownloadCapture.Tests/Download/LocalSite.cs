@@ -12,13 +12,17 @@ namespace Zenvitor.Tests.Download
     /// <summary>
     /// A web site on 127.0.0.1 for the download tests, answering by path whatever the host, so it
     /// also serves as the http_proxy that yt-dlp is pointed at for other host names. Range requests
-    /// get 206; a slow route sends its body in small steps so a test can stop it.
+    /// get 206; a slow route sends its body in small steps, and one path may be held half-way, so a
+    /// test can stop it.
     /// </summary>
     public sealed class LocalSite : IDisposable
     {
         private readonly TcpListener listener = new TcpListener(IPAddress.Loopback, 0);
         private readonly Dictionary<string, Tuple<byte[], string, int>> routes = new Dictionary<string, Tuple<byte[], string, int>>();
         public readonly List<string> Ranges = new List<string>();
+        /// <summary>The path whose first answer stops half-way (Held set) until Released is set.</summary>
+        public string HoldPath;
+        public readonly ManualResetEventSlim Held = new ManualResetEventSlim(), Released = new ManualResetEventSlim();
         public readonly string Dir = Path.Combine(Path.GetTempPath(), "vdc-site-" + Guid.NewGuid().ToString("N"));
 
         public LocalSite()
@@ -108,6 +112,11 @@ namespace Zenvitor.Tests.Download
                     if (parts[0] == "HEAD") return;
                     for (long at = from; at < body.Length; at += 8192)
                     {
+                        if (path == HoldPath && at >= body.Length / 2 && !Released.IsSet)
+                        {
+                            Held.Set();
+                            Released.Wait(TimeSpan.FromMinutes(2));
+                        }
                         stream.Write(body, (int)at, (int)Math.Min(8192, body.Length - at));
                         if (route.Item3 > 0) Thread.Sleep(route.Item3);
                     }

@@ -206,8 +206,9 @@ namespace Zenvitor.Tests.Download
             Assert.StartsWith("h264,video;aac,audio;", Probe(tasks[1].OutFile));
             Assert.InRange(Duration(tasks[1].OutFile), 5.9, 6.2);
             Assert.Equal(File.ReadAllBytes(Path.Combine(site.Dir, job + ".mp4")), File.ReadAllBytes(tasks[2].OutFile));
-            Assert.Contains(site.Log, l => l.StartsWith("https://skyfire.vimeocdn.com/1/sep/video/media/v720.mp4 bytes="));
-            Assert.Contains(site.Log, l => l.StartsWith("http://127.0.0.1/media/" + job + ".mp4 bytes="));
+            // The resume asks for the rest of the part the stop kept.
+            Assert.Contains(site.Log, l => System.Text.RegularExpressions.Regex.IsMatch(l, "^https://skyfire.vimeocdn.com/1/sep/video/media/v720.mp4 bytes=[1-9]"));
+            Assert.Contains(site.Log, l => System.Text.RegularExpressions.Regex.IsMatch(l, "^http://127.0.0.1/media/" + job + ".mp4 bytes=[1-9]"));
         }
 
         [Fact]

@@ -38,7 +38,7 @@ namespace Zenvitor.Tests.Start
 
         static ProgramSession()
         {
-            // The test servers and the program's engines of earlier classes keep pool threads busy;
+            // The test servers and the program's engines keep pool threads busy;
             // the tray's blink timer and the converter's worker must not wait for new ones.
             ThreadPool.SetMinThreads(64, 64);
         }

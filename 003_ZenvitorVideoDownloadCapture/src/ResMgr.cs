@@ -28,6 +28,7 @@ namespace Zenvitor.VideoDownloadCapture
     public abstract class ResourceTable
     {
         protected abstract int Scale { get; }
+        // Locked: the tray's blink timer asks for its icons on a pool thread.
         private readonly Dictionary<string, object> cache = new Dictionary<string, object>();
         protected static readonly Color HoverFill = Color.FromArgb(60, 255, 255, 255);
         protected static readonly Color DownFill = Color.FromArgb(120, 255, 255, 255);
@@ -36,18 +37,24 @@ namespace Zenvitor.VideoDownloadCapture
 
         protected Image Art(string name, int width, int height, Color line, Color fill)
         {
-            object art;
-            if (!cache.TryGetValue(name, out art))
-                cache[name] = art = Resources.Placeholder(width * Scale, height * Scale, line, fill);
-            return (Image)art;
+            lock (cache)
+            {
+                object art;
+                if (!cache.TryGetValue(name, out art))
+                    cache[name] = art = Resources.Placeholder(width * Scale, height * Scale, line, fill);
+                return (Image)art;
+            }
         }
 
         protected Icon IconArt(string name, Color fill)
         {
-            object art;
-            if (!cache.TryGetValue(name, out art))
-                cache[name] = art = Resources.PlaceholderIcon(16 * Scale, fill);
-            return (Icon)art;
+            lock (cache)
+            {
+                object art;
+                if (!cache.TryGetValue(name, out art))
+                    cache[name] = art = Resources.PlaceholderIcon(16 * Scale, fill);
+                return (Icon)art;
+            }
         }
 
         public virtual Color MainHeaderBackColor { get { return Color.FromArgb(42, 130, 228); } }

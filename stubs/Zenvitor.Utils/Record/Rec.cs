@@ -274,25 +274,8 @@ namespace Zenvitor.Utils.Record
 
             var started = new ManualResetEvent(false);
             var errors = new StringBuilder();
-            var p = new Process { StartInfo = psi, EnableRaisingEvents = true };
-            p.OutputDataReceived += (o, e) =>
-            {
-                if (e.Data != null && e.Data.StartsWith("progress="))
-                {
-                    started.Set();
-                }
-            };
-            p.ErrorDataReceived += (o, e) =>
-            {
-                if (e.Data != null)
-                {
-                    lock (errors)
-                    {
-                        errors.AppendLine(e.Data);
-                    }
-                }
-            };
-            p.Exited += (o, e) =>
+            var p = new Process { StartInfo = psi };
+            Action exited = () =>
             {
                 started.Set();
                 lock (sync)
@@ -324,8 +307,26 @@ namespace Zenvitor.Utils.Record
             {
                 return "Cannot run ffmpeg: " + ex.Message;
             }
-            p.BeginOutputReadLine();
-            p.BeginErrorReadLine();
+            // ffmpeg's output is read by threads of their own, not pool threads: it runs as long
+            // as the recording, and Mono's pool then stalls the program's timers (the tray's blink).
+            ReadLines(p.StandardOutput, line =>
+            {
+                if (line.StartsWith("progress="))
+                {
+                    started.Set();
+                }
+            }, () =>
+            {
+                p.WaitForExit();
+                exited();
+            });
+            ReadLines(p.StandardError, line =>
+            {
+                lock (errors)
+                {
+                    errors.AppendLine(line);
+                }
+            }, () => { });
 
             if (!started.WaitOne(15000) || p.HasExited)
             {
@@ -344,6 +345,27 @@ namespace Zenvitor.Utils.Record
             }
             s.Watch.Start();
             return null;
+        }
+
+        /// <summary>Hands each line of the stream on, on a thread of its own, then calls ended.</summary>
+        private static void ReadLines(StreamReader reader, Action<string> line, Action ended)
+        {
+            new Thread(() =>
+            {
+                try
+                {
+                    string text;
+                    while ((text = reader.ReadLine()) != null)
+                    {
+                        line(text);
+                    }
+                    ended();
+                }
+                catch (Exception ex) when (ex is IOException || ex is InvalidOperationException)
+                {
+                    // The segment was ended and its process let go meanwhile.
+                }
+            }) { IsBackground = true }.Start();
         }
 
         /// <summary>Asks ffmpeg to finish the current segment ('q') and keeps the file.</summary>

@@ -34,7 +34,7 @@ namespace Zenvitor.Tests.Start
         private readonly Thread ui;
         private readonly System.Threading.Timer watcher;
         private readonly HashSet<Form> seen = new HashSet<Form>();
-        private readonly Dictionary<Form, DateTime> answered = new Dictionary<Form, DateTime>();
+        private readonly System.Collections.Concurrent.ConcurrentDictionary<Form, DateTime> answered = new System.Collections.Concurrent.ConcurrentDictionary<Form, DateTime>();
 
         static ProgramSession()
         {
@@ -63,7 +63,13 @@ namespace Zenvitor.Tests.Start
             ui.IsBackground = true;
             ui.Start();
             last = this;
-            watcher = new System.Threading.Timer(_ => { lock (seen) AnswerDialogs(); }, null, 100, 100);
+            // A tick that finds the last one still busy passes (no pool thread waits on it).
+            watcher = new System.Threading.Timer(_ =>
+            {
+                if (!Monitor.TryEnter(seen)) return;
+                try { AnswerDialogs(); }
+                finally { Monitor.Exit(seen); }
+            }, null, 100, 100);
             Wait(() => Form != null && Form.Visible, "main window shown");
         }
 
@@ -98,7 +104,7 @@ namespace Zenvitor.Tests.Start
                     if (keep != null && keep(f))
                         continue;
                     answered[f] = DateTime.MinValue;
-                    f.BeginInvoke((MethodInvoker)(() => f.VisibleChanged += (s, e) => { lock (seen) answered.Remove(f); }));
+                    f.BeginInvoke((MethodInvoker)(() => f.VisibleChanged += (s, e) => answered.TryRemove(f, out _)));
                 }
                 DateTime at;
                 if (!answered.TryGetValue(f, out at) || DateTime.Now - at < TimeSpan.FromSeconds(1))

@@ -121,10 +121,18 @@ namespace Zenvitor.Tests.Start
         public T Ui<T>(Func<T> func)
         {
             if (!Form.InvokeRequired) return func();
-            var call = Form.BeginInvoke(func);
+            // What the call throws is thrown here (an exception of a BeginInvoke goes to the program).
+            Exception error = null;
+            var call = Form.BeginInvoke((Func<T>)(() =>
+            {
+                try { return func(); }
+                catch (Exception e) { error = e; return default(T); }
+            }));
             if (!call.AsyncWaitHandle.WaitOne(Limit))
                 throw new TimeoutException("Waited for: the program's UI thread (a window left open?)");
-            return (T)Form.EndInvoke(call);
+            var result = (T)Form.EndInvoke(call);
+            if (error != null) System.Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(error).Throw();
+            return result;
         }
         public void Ui(Action action) { Ui<object>(() => { action(); return null; }); }
 

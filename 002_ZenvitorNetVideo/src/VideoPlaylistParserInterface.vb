@@ -28,8 +28,7 @@ Class VevoPlaylistParser
             If Not String.IsNullOrEmpty(html) Then
                 Dim rx = Zenvitor.CommUtilities.Utils.RegexGetGroup(html, "window.__INITIAL_STORE__\s+=\s+(\{.*\})", 1, True)
                 If String.IsNullOrEmpty(rx) Then
-                    ' Returning here leaves ErrorMessage empty, unlike the other failure
-                    ' paths, so a page without the store yields an empty result with no error.
+                    ret.ErrorMessage = "Invalid Playlist URL"
                     Return ret
                 End If
                 Dim json As JObject = JObject.Parse(rx)
@@ -61,8 +60,9 @@ Class VevoPlaylistParser
                         If IsNumeric(duration) Then
                             d = Zenvitor.CommUtilities.Utils.FormatTimeFromSecond2String(duration, True)
                         End If
-                        If DateTime.TryParse(date1, date1) Then
-                            date1 = date1.ToString
+                        Dim releaseDate As DateTime
+                        If DateTime.TryParse(date1, releaseDate) Then
+                            date1 = releaseDate.ToString
                         End If
                         ' Add throws on a repeated id, and the catch then reports the
                         ' exception message instead of returning a partial list.
@@ -266,8 +266,9 @@ Class LyndaPlaylistParser
                                 If IsNumeric(durationSrc) Then
                                     duration = Zenvitor.CommUtilities.Utils.FormatTimeFromSecond2String(durationSrc, True)
                                 End If
-                                If DateTime.TryParse(date1, date1) Then
-                                    date1 = date1.ToString
+                                Dim releaseDate As DateTime
+                                If DateTime.TryParse(date1, releaseDate) Then
+                                    date1 = releaseDate.ToString
                                 End If
                                 ' A video id repeated across chapters makes Add throw, and the
                                 ' whole course is reported as an error.

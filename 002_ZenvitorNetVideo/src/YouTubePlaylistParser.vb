@@ -134,7 +134,7 @@ Friend Class YouTubePlaylistParser
         Dim ts As TimeSpan = TimeSpan.FromSeconds(seconds)
         durationStr = String.Format("{0:D2}:{1:D2}", CInt(Math.Floor(ts.TotalMinutes)), ts.Seconds)
         If seconds > 3600 Then
-            durationStr = String.Format("{0:D2}:{1:D2}:{2:D2}", ts.Hours, ts.Minutes, ts.Seconds)
+            durationStr = String.Format("{0:D2}:{1:D2}:{2:D2}", CInt(Math.Floor(ts.TotalHours)), ts.Minutes, ts.Seconds)
         End If
         Return durationStr
     End Function
@@ -210,12 +210,11 @@ Friend Class YouTubePlaylistParser
                     channelId = Utils.GetJsonValue(snippet, "channelId", True)
                 End If
                 Dim _t As String = date_
-                Dim _d As DateTime = date_
+                Dim _d As DateTime
                 Dim _r = DateTime.TryParse(_t, _d)
-                date_ = _d
                 If _r Then
                     ' A parsed date is rewritten in the current culture's default format.
-                    date_ = date_.ToString
+                    date_ = _d.ToString
                 End If
 
                 ' Repeated videos are kept once, and TotalCount drops by one for each repeat.

@@ -8,7 +8,7 @@ Namespace VideoInfoParser
 Public Class NHKOrJP 
 Implements VideoInfoParserInterface
     
-    Public Function GetExampleUrls() As String() Implements VideoInfoParserInterface.GetExampleUrls
+    Public Function GetExampleUrls() As String()
         Dim str As String() = {} 
 
         Return str
@@ -29,7 +29,7 @@ Implements VideoInfoParserInterface
             Dim queryStr As String = webpage.Query
             Dim xmlFile As String = HttpUtility.ParseQueryString(queryStr).Get("f")
             Dim chapter_id As String = HttpUtility.ParseQueryString(queryStr).Get("chapter")
-            Dim videoName As String = Zenvitor.CommUtilities.Utils.RemoveInvalidChars(HttpUtility.UrlDecode(HttpUtility.ParseQueryString(queryStr).Get("title")))
+            Dim videoName As String = Zenvitor.CommUtilities.Utils.RemoveInvalidChars(HttpUtility.ParseQueryString(queryStr).Get("title"))
             
             If Not String.IsNullOrEmpty(videoName) Then
                 info.Title = videoName
@@ -41,7 +41,6 @@ Implements VideoInfoParserInterface
 
                 Dim source As String = XWebClient.GetHtmlFromCache(GetParentUriString(webpage) & "archive/" + xmlFile)
 
-                ' An empty chapter list leaves both the video link and the error message unset.
                 If Not String.IsNullOrEmpty(source) Then
 
                     ' Only the text matched from this chapter's group tag onward is searched for
@@ -65,6 +64,8 @@ Implements VideoInfoParserInterface
                         info.ErrorMessage = "Sorry about that, the video you have requested Is Not available."
                     End If
 
+                Else
+                    info.ErrorMessage = "Sorry about that, the video you have requested Is Not available."
                 End If
 
 

@@ -8,6 +8,7 @@ namespace Zenvitor.Media.FFMpeg
         AV_CODEC_ID_MPEG1VIDEO = 1,
         AV_CODEC_ID_MPEG2VIDEO = 2,
         AV_CODEC_ID_H263 = 4,
+        AV_CODEC_ID_MJPEG = 7,
         AV_CODEC_ID_MPEG4 = 12,
         AV_CODEC_ID_RAWVIDEO = 13,
         AV_CODEC_ID_MSMPEG4V3 = 16,

@@ -210,16 +210,14 @@ namespace Zenvitor.Media.FFMpeg
 
 
         /// <summary>
-        /// Positive values round half up, 2.5 becomes 3. Negative values subtract only 0.4 before
-        /// truncating toward zero, so -2.5 becomes -2 and -2.6 becomes -3. This is not symmetric
-        /// with rint below, which subtracts 0.5.
+        /// Rounds half away from zero, like rint below: 2.5 becomes 3 and -2.5 becomes -3.
         /// </summary>
         public static int lrint(Double f)
         {
             if (f >= 0)
                 return (int)(f + 0.5);
             else
-                return (int)(f - 0.4);
+                return (int)(f - 0.5);
         }
 
         public static int lrintf(Double f)
@@ -227,7 +225,7 @@ namespace Zenvitor.Media.FFMpeg
             if (f >= 0)
                 return (int)(f + 0.5);
             else
-                return (int)(f - 0.4f);
+                return (int)(f - 0.5);
         }
 
         public static Int64 llrintf(Double f)
@@ -235,14 +233,14 @@ namespace Zenvitor.Media.FFMpeg
             if (f >= 0)
                 return (long)(f + 0.5);
             else
-                return (long)(f - 0.4);
+                return (long)(f - 0.5);
         }
         public static Int64 llrint(Double f)
         {
             if (f >= 0)
                 return (long)(f + 0.5);
             else
-                return (long)(f - 0.4f);
+                return (long)(f - 0.5);
         }
 
         #region covret string to long function
@@ -281,6 +279,7 @@ namespace Zenvitor.Media.FFMpeg
                 else if (str[0] == '0')
                 {
                     a = 8;
+                    dict = "01234567";
                     i = 1;
                 }
                 else if (str[0] == '-' || str[0] == '+')
@@ -297,15 +296,16 @@ namespace Zenvitor.Media.FFMpeg
             else
             {
                 // For a one- or two-character string starting with '0', base 8 is chosen and the
-                // scan starts at 0.
+                // scan starts at 0. A sign is skipped, as in the longer branch.
                 if (str[0] == '0')
                 {
                     a = 8;
+                    dict = "01234567";
                 }
                 else
                 {
                     a = 10;
-                    i = 0;
+                    i = (str[0] == '-' || str[0] == '+') ? 1 : 0;
                 }
             }
             for (; i < str.Length; i++)
@@ -586,9 +586,8 @@ namespace Zenvitor.Media.FFMpeg
         {
             if (microseconds < 0) return "";
             long total_seconds = microseconds / 1000000;
-            // The fractional milliseconds part is not zero-padded: 1005000 µs gives "1.5", not
-            // "1.005".
-            return "" + total_seconds + "." + ((microseconds % 1000000) / 1000).ToString();
+            // The fractional milliseconds part is zero-padded: 1005000 µs gives "1.005".
+            return "" + total_seconds + "." + ((microseconds % 1000000) / 1000).ToString("D3");
         }
         /**
          * modulo operation with only positive remainders.
@@ -598,10 +597,9 @@ namespace Zenvitor.Media.FFMpeg
          */
         public static int compute_mod(int a, int b)
         {
-            // The result is in [0, b) for b > 0. For example compute_mod(-1, 5) = 4 + 5... in fact
-            // -1 % 5 = -1, plus 5 gives 4. When a is an exact negative multiple of b the result is
-            // b rather than 0, for example (-5, 5) gives 5.
-            return a >= 0 ? a % b : a % b + b;
+            // The result is in [0, b) for b > 0. For example -1 % 5 = -1, plus 5 gives 4; (-5, 5)
+            // gives 0.
+            return a >= 0 ? a % b : (a % b + b) % b;
         }
         /**
          * Return integer value of the double d
@@ -674,9 +672,8 @@ namespace Zenvitor.Media.FFMpeg
 
             // Bytes per pixel, obtained by asking for the line size of a 1-pixel-wide image.
             byte_pixel = AVUtil.av_image_get_linesize(pix_fmt, 1, 0);
-            // The source stride is derived by treating linesize[0] as a pixel width. This is
-            // correct only when the stored linesize is expressed in pixels rather than bytes.
-            src_linesize = AVUtil.av_image_get_linesize(pix_fmt, src_pic.linesize[0], 0);
+            // The source stride is linesize[0], already in bytes.
+            src_linesize = src_pic.linesize[0];
             dst_linesize = AVUtil.av_image_get_linesize(pix_fmt, width, 0);
 
             for (i = top; i < top + height; i++)
@@ -738,9 +735,9 @@ namespace Zenvitor.Media.FFMpeg
                 return false;
         }
         /// <summary>
-        /// Writes to the machine-level environment, which needs administrator rights. The whole
-        /// variable is replaced with pathValue rather than appended, when pathValue is not already
-        /// one of its ';'-separated entries. Returns true when a write was made.
+        /// Writes to the machine-level environment, which needs administrator rights. pathValue is
+        /// appended as a ';'-separated entry when it is not already one of the variable's entries.
+        /// Returns true when a write was made.
         /// </summary>
         public static bool SetPath(string lpName,string pathValue)
         {
@@ -759,7 +756,7 @@ namespace Zenvitor.Media.FFMpeg
             }
             if (!isExist)
             {
-                Environment.SetEnvironmentVariable(lpName, pathValue, EnvironmentVariableTarget.Machine);
+                Environment.SetEnvironmentVariable(lpName, string.IsNullOrEmpty(oldPath) ? pathValue : oldPath + ";" + pathValue, EnvironmentVariableTarget.Machine);
             }
             var utf8 = Encoding.UTF8;
              utf8.GetBytes("哈哈哈");
@@ -934,10 +931,10 @@ namespace Zenvitor.Media.FFMpeg
                 Log.E("error on avformat_open_input");
                 return -1;
             }
-            // When this fails the opened format context is not closed before returning.
             if (Lock_Avformat_Find_Stream_Info(avformatcontext, null) < 0)
             {
                 Log.E("error on avformat_find_stream_info");
+                AVFormatDll.avformat_close_input(ref avformatcontext);
                 return -1;
             }
 
@@ -1064,6 +1061,7 @@ namespace Zenvitor.Media.FFMpeg
             if (task.audio_stream == -1 && task.video_stream == -1 && task.subtitle_stream == -1)
             {
                 Log.E("file " + in_file_name + " doesn't contain any valid video or audio stream");
+                AVFormatDll.avformat_close_input(ref avformatcontext);
                 return -1;
             }
             if (task.video_stream != -1)
@@ -1224,10 +1222,10 @@ namespace Zenvitor.Media.FFMpeg
                 Log.E("error on avformat_open_input");
                 return -1;
             }
-            // When probing fails the context opened above is not closed.
             if (Lock_Avformat_Find_Stream_Info(AVContext, null) < 0)
             {
                 Log.E("error on avformat_find_stream_info");
+                AVFormatDll.avformat_close_input(ref AVContext);
                 return -1;
             }
             AVFormatContext FormatContext = (AVFormatContext)Marshal.PtrToStructure(AVContext, typeof(AVFormatContext));
@@ -1367,7 +1365,7 @@ namespace Zenvitor.Media.FFMpeg
                 case "pcm_s16be":
                     return AVCodecID.AV_CODEC_ID_PCM_S16BE;
                 case "mjpeg":
-                    return AVCodecID.AV_CODEC_ID_MPEG4;
+                    return AVCodecID.AV_CODEC_ID_MJPEG;
                 default:
                     return AVCodecID.AV_CODEC_ID_NONE;
             }
@@ -2326,9 +2324,8 @@ namespace Zenvitor.Media.FFMpeg
         /// <returns></returns>
         public static int GetImageSize(String path, ref int width, ref int height)
         {
-            // Returns -1 only when the path is both empty and missing; a non-empty path to a
-            // missing file continues to MediaInfo.
-            if (String.IsNullOrEmpty(path) && !File.Exists(path))
+            // Returns -1 when the path is empty or missing.
+            if (String.IsNullOrEmpty(path) || !File.Exists(path))
             {
                 Log.E(String.Format("ImageWidthAndHeight {0} error", path));
                 return -1;
@@ -2343,6 +2340,7 @@ namespace Zenvitor.Media.FFMpeg
             if (!int.TryParse(f, NumberStyles.Number, CultureInfo.InvariantCulture, out width))
             {
                 Log.E(String.Format("ImageWidthAndHeight {0} width error", path));
+                mi.Close();
                 return -1;
             }
             // Each dimension is capped separately at 1920 and 1080, which can change the aspect
@@ -2352,6 +2350,7 @@ namespace Zenvitor.Media.FFMpeg
             f = mi.Get(StreamKind.Image, 0, "Height");
             if (String.IsNullOrEmpty(f))
                 f = mi.Get(StreamKind.Video, 0, "Height");
+            mi.Close();
             if (!int.TryParse(f, NumberStyles.Number, CultureInfo.InvariantCulture, out height))
             {
                 Log.E(String.Format("ImageWidthAndHeight {0} height error", path));

@@ -1267,7 +1267,7 @@ namespace Zenvitor.Media.FFMpeg
                         }
                         else if (string.IsNullOrEmpty(end_flag) || !end_flag.Contains("a"))
                         {
-                            cmdargv.Add(string.Format(CultureInfo.InvariantCulture, "0:a:{0}", audio_index));
+                            cmdargv.Add(string.Format(CultureInfo.InvariantCulture, "0:a:{0}", audio_index >= 0 ? audio_index : 0));
                         }
                         else
                         {
@@ -1803,9 +1803,8 @@ namespace Zenvitor.Media.FFMpeg
 
                         // Trim bounds are in seconds; adelay and duration are divided by
                         // 1,000,000. With adelay 2,000,000 and duration 10,000,000 the filter is
-                        // trim=2:8. A negative adelay takes the integer-division branch, so the
-                        // upper bound loses its fractional seconds.
-                        complex_filter_v = complex_filter_v + sep1 + string.Format(CultureInfo.InvariantCulture, "trim={0}:{1},setpts=PTS-STARTPTS", task.adelay > 0 ? task.adelay / 1000000.0 : 0, task.adelay > 0 ? (duraton - task.adelay) / 1000000.0 : (duraton + adelay) / 1000000);
+                        // trim=2:10; with adelay -1,500,000 it is trim=0:8.5.
+                        complex_filter_v = complex_filter_v + sep1 + string.Format(CultureInfo.InvariantCulture, "trim={0}:{1},setpts=PTS-STARTPTS", task.adelay > 0 ? task.adelay / 1000000.0 : 0, task.adelay > 0 ? duraton / 1000000.0 : (duraton + adelay) / 1000000.0);
                         // A labelled separator closes the current filter with an output pad and
                         // opens the next filter with the same pad, for example "[trim0],[trim0]".
                         sep1 = string.Format(CultureInfo.InvariantCulture, "[trim{0}],[trim{0}]",index1);
@@ -2161,8 +2160,8 @@ namespace Zenvitor.Media.FFMpeg
                         // The audio trim mirrors the video trim. A positive adelay keeps audio
                         // from 0 and ends it early. A negative adelay starts audio at -adelay
                         // seconds. With adelay -1,500,000 and duration 10,000,000 this gives
-                        // atrim=1.5:8, because the upper bound uses long division.
-                        complex_filter_a = complex_filter_a + sep + string.Format(CultureInfo.InvariantCulture, "atrim={0}:{1},asetpts=PTS-STARTPTS", task.adelay > 0 ? 0 : -_adelay / 1000000.0, task.adelay > 0 ? (duration - task.adelay) / 1000000 : (duration + adelay) / 1000000, index1);
+                        // atrim=1.5:10, the same length as the video's trim=0:8.5.
+                        complex_filter_a = complex_filter_a + sep + string.Format(CultureInfo.InvariantCulture, "atrim={0}:{1},asetpts=PTS-STARTPTS", task.adelay > 0 ? 0 : -_adelay / 1000000.0, task.adelay > 0 ? (duration - task.adelay) / 1000000 : duration / 1000000, index1);
                         sep = string.Format("[adelay{0}],[adelay{0}]",index1);
                     }
                     if (bapad)

@@ -69,6 +69,29 @@ namespace Zenvitor.Tests.FFMpeg
             Assert.Contains("-filter_complex [0:v:0]split[l][r];[l][r]hstack,stereo3d=sbsl:arcg", Cmd(task));
         }
 
+        [Theory]
+        [InlineData(500000, "[0:v:0]trim=0.5:2,", "atrim=0:1.5,")]
+        [InlineData(-500000, "[0:v:0]trim=0:1.5,", "atrim=0.5:2,")]
+        public void GetCmdargv_AudioDelay_TrimsVideoAndAudioToOneLength(long adelay, string trim, string atrim)
+        {
+            ConvertTask task = MediaFixture.Probe(media.Video);
+            task.out_file = "out.mp4";
+            task.out_vcname = "libx264";
+            task.out_acname = "aac";
+            task.duration = 2000000;
+            task.adelay = adelay;
+            string cmd = Cmd(task);
+            Assert.Contains(trim, cmd);
+            Assert.Contains(atrim, cmd);
+        }
+
+        [Fact]
+        public void GetCodecIDbyName_Mjpeg_IsTheIdOfAnMjpegStream()
+        {
+            media.Make("-f lavfi -i testsrc=size=64x48:rate=5:duration=1 -c:v mjpeg mjpeg.avi");
+            Assert.Equal(MediaFixture.Probe(media.Path("mjpeg.avi")).video_info.codec_id, CommonClass.GetCodecIDbyName("mjpeg"));
+        }
+
         [Fact]
         public void Adapt_FitsTheCommandToFFmpeg51()
         {

@@ -233,6 +233,9 @@ namespace Zenvitor.VideoDownloadCapture.Download
                             catch
                             {
                             }
+                            // Not taken over: the address is released so a later request is read again.
+                            object unused;
+                            VideoDownloader.ProcessingUrls.TryRemove(address, out unused);
                         }
                     }
                     else if (string.Equals(destUrl.Scheme, Uri.UriSchemeHttps, StringComparison.OrdinalIgnoreCase))

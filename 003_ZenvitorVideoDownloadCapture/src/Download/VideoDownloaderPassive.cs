@@ -55,12 +55,12 @@ namespace Zenvitor.VideoDownloadCapture.Download
 			log.Info("video to _videoPassive : " + video.OutFile);
 
 			// RTMP always uses Mode 0; other types use Mode 1 unless Mode is already 0 and the
-			// host is not in the exception list.
+			// host (none for an empty address) is not in the exception list.
 			if (video.VideoType == enumProtocolType.RTMP)
 			{
 				Mode = 0;
 			}
-			else if (Mode == 0 && GetHost(_videoPassive.Url) == false)
+			else if (Mode == 0 && (string.IsNullOrWhiteSpace(Url) || GetHost(_videoPassive.Url) == false))
 			{
 				Mode = 0;
 			}
@@ -131,7 +131,7 @@ namespace Zenvitor.VideoDownloadCapture.Download
 					// goes through. TickCount can wrap around, so the difference is used rather
 					// than a comparison of absolute values.
 					if (this.lastReportStatus != status.Status
-						|| this.lastPassiveUpdate <= 0 || Environment.TickCount - this.lastPassiveUpdate >= 400)
+						|| this.lastPassiveUpdate == 0 || Environment.TickCount - this.lastPassiveUpdate >= 400)
 					{
 						this.lastReportStatus = status.Status;
 						this.lastPassiveUpdate = Environment.TickCount;

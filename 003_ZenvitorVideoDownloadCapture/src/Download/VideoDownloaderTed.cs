@@ -140,7 +140,7 @@ namespace Zenvitor.VideoDownloadCapture.Download
             {
                 // Progress is pushed at most once per 400 ms while the status stays the same; a
                 // status change, or the first report (lastTedUpdate still 0), always goes through.
-                if (lastReportStatus != status.Status || lastTedUpdate <= 0 || Environment.TickCount - lastTedUpdate >= 400)
+                if (lastReportStatus != status.Status || lastTedUpdate == 0 || Environment.TickCount - lastTedUpdate >= 400)
                 {
                     lastReportStatus = status.Status;
                     lastTedUpdate = Environment.TickCount;
@@ -203,12 +203,12 @@ namespace Zenvitor.VideoDownloadCapture.Download
             {
                 try
                 {
-                    // The joined file is added only when some part files exist. If neither stream
-                    // produced one, hlsFinishedFiles stays empty.
+                    // The joined file is added only when some part files exist, the video's ahead
+                    // of the audio's whichever stream ends first. If neither stream produced one,
+                    // hlsFinishedFiles stays empty.
                     var fileName = HandleHlsFinish(filesOfM3u8, isVideoStatus);
-                    if(!string.IsNullOrEmpty(fileName)) hlsFinishedFiles.Add(fileName);
-                    // The done flag is set only when joining succeeds. After an exception the flag
-                    // stays false, and Download() then waits until cancellation.
+                    if(!string.IsNullOrEmpty(fileName)) hlsFinishedFiles.Insert(isVideoStatus ? 0 : hlsFinishedFiles.Count, fileName);
+                    // The done flag is set after an exception too, so Download() stops waiting.
                     if (isVideoStatus)
                     {
                         videoDone = true;
@@ -223,6 +223,7 @@ namespace Zenvitor.VideoDownloadCapture.Download
                     log.Error($"Error in handle hls finish: {ex.Message}");
                     Exception = new AggregateException(ex);
                     Status = DownloadStatus.Failed;
+                    if (isVideoStatus) videoDone = true; else audioDone = true;
                 }
             }
         }
@@ -312,7 +313,7 @@ namespace Zenvitor.VideoDownloadCapture.Download
             }
 
             // Two files are treated as the video and audio tracks and muxed. A single file is just
-            // moved. The temp folder is deleted only after the move or mux succeeds.
+            // moved. No file fails. The temp folder is deleted only after the move or mux succeeds.
             if (fileList.Count == 1)
             {
                 try
@@ -338,6 +339,10 @@ namespace Zenvitor.VideoDownloadCapture.Download
                     return DownloadStatus.Failed;
                 }
                 Progress = 1;
+            }
+            else
+            {
+                return DownloadStatus.Failed;
             }
 
             try
@@ -664,8 +669,7 @@ namespace Zenvitor.VideoDownloadCapture.Download
         {
             Status = DownloadStatus.Merging;
 
-            // The joined files are listed in the order the streams finished, not in a fixed
-            // video-then-audio order.
+            // The joined files are listed video first, then audio.
             var filesDownloaded = this.hlsFinishedFiles;
             string tempFolder = this.TempPath;
 
@@ -812,6 +816,7 @@ namespace Zenvitor.VideoDownloadCapture.Download
             try
             {
                 videoTed.Dispose();
+                audioTed?.Dispose();
             }
             catch
             {

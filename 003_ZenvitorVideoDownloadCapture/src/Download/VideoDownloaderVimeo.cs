@@ -625,8 +625,10 @@ namespace Zenvitor.VideoDownloadCapture.Download
                                         // The write position is moved back one byte so the first
                                         // byte returned by the ranged request, which starts at
                                         // length - 1, overwrites the last stored byte instead of
-                                        // duplicating it.
-                                        fs.Seek(-1, SeekOrigin.End);
+                                        // duplicating it. A server that ignored the range sends
+                                        // the whole file (no Content-Range), which replaces it.
+                                        if (string.IsNullOrEmpty(result.Parameters.Client.ResponseHeaders["Content-Range"])) fs.SetLength(0);
+                                        else fs.Seek(-1, SeekOrigin.End);
                                     }
                                     var buffer = new byte[1024 * 16];
                                     while (!state.CTS.IsCancellationRequested)
@@ -656,7 +658,7 @@ namespace Zenvitor.VideoDownloadCapture.Download
                                                 }
                                             }
                                         }
-                                        catch { }
+                                        catch { break; }
                                     }
                                 }
                                 if (finished)
@@ -737,7 +739,9 @@ namespace Zenvitor.VideoDownloadCapture.Download
                         else
                         {
                             // Without Content-Range the server sent the whole file, so
-                            // Content-Length is the full size of this part.
+                            // Content-Length is the full size of this part, and the partial
+                            // file counted at the start is no longer kept.
+                            if (webclient.RangeFrom > 0) Interlocked.Add(ref _allExistSize, -webclient.RangeFrom);
                             stringLength = webclient.ResponseHeaders["Content-Length"];
                             if (!string.IsNullOrEmpty(stringLength))
                             {
@@ -751,6 +755,13 @@ namespace Zenvitor.VideoDownloadCapture.Download
                         }
                     }
 
+                    if (args.Cancelled || args.Error != null)
+                    {
+                        // The read continuation, which releases the addresses, runs only on success.
+                        object removed;
+                        ProcessingUrls.TryRemove(new Uri(url).ForceCanonical().AbsoluteUri, out removed);
+                        if (webclient?.ResponseUri != null) ProcessingUrls.TryRemove(webclient.ResponseUri.AbsoluteUri, out removed);
+                    }
                     if (args.Cancelled)
                     {
                         AddToLogs($"Start: Index={index}, Cancelled");

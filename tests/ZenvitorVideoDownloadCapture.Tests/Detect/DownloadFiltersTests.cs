@@ -84,5 +84,21 @@ namespace Zenvitor.Tests.Detect
             }
             Assert.Equal(FilterResult.NeedFilter, Test("GET " + address + " HTTP/1.1"));
         }
+
+        [Fact]
+        public void InfoRequestNotTakenOverIsReadAgainNextTime()
+        {
+            using (var site = new Zenvitor.Tests.Download.TedVimeoServer())
+            {
+                site.BeProxy();
+                site.Add("http://api.letvcloud.com/gpc.php", "<r><code>1</code></r>", "text/xml");
+                // A non-zero code, then a failed request (no such page).
+                foreach (var request in new[] { "GET http://api.letvcloud.com/gpc.php?page_url=p HTTP/1.1", "GET http://api.letvcloud.com/none/gpc.php?page_url=p HTTP/1.1" })
+                {
+                    Assert.Equal(FilterResult.LetGo, Test(request));
+                    Assert.Equal(FilterResult.LetGo, Test(request));
+                }
+            }
+        }
     }
 }

@@ -139,6 +139,14 @@ namespace Zenvitor.Tests.Download
             Assert.Equal(p.ToXml().Attribute("Passive.OutFile").Value, back.ToXml().Attribute("Passive.OutFile").Value);
         }
 
+        [Fact]
+        public void TaskWithoutPageAddressIsMadeAndComesBack()
+        {
+            var info = new VideoDownloadInformation { Url = "", RealUrl = "http://127.0.0.1/media.mp4", OutFile = Path.Combine(dir, "temp", "media.mp4"), VideoType = enumProtocolType.Common };
+            var back = Assert.IsType<VideoDownloaderPassive>(VideoDownloader.FromXml(new VideoDownloaderPassive(info).ToXml(), null));
+            Assert.True(back.IsMyUrl("http://127.0.0.1/media.mp4"));
+        }
+
         public void Dispose()
         {
             AppSettings.DownloadOutputDir = oldOutDir;

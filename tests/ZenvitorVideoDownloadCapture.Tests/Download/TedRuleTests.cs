@@ -72,6 +72,21 @@ namespace Zenvitor.Tests.Download
         }
 
         [Fact]
+        public void TalkWhoseStreamsGiveNoPartsFails()
+        {
+            // The playlists the master names are not on the site: both streams end with no part.
+            site.Add(TedVimeoServer.TedBase + "manifest.m3u8", TedVimeoServer.TedManifest("video/v480.m3u8", "audio/es.m3u8", "audio/en.m3u8"), "application/vnd.apple.mpegurl");
+            AppSettings.UserAppDataPath = Path.Combine(site.Dir, "data");
+            AppSettings.DownloadOutputDir = Path.Combine(site.Dir, "out");
+            var ted = new VideoDownloaderTed(TedVimeoServer.TedPage, enumVideoQuality.SD);
+            ted.Start();
+            var end = DateTime.Now.AddSeconds(30);
+            while (ted.IsRunning && DateTime.Now < end) System.Threading.Thread.Sleep(100);
+            Assert.Equal(VideoDownloader.DownloadStatus.Failed, ted.Status);
+            ted.Delete(false);
+        }
+
+        [Fact]
         public void SavedTaskComesBackWithItsPathsAndStatus()
         {
             var ted = new VideoDownloaderTed(TedVimeoServer.TedPage, enumVideoQuality.HD)

@@ -30,6 +30,8 @@ namespace Zenvitor.Tests.Download
             public int Delay;
             /// <summary>Where the body's answer stops (Held set) until Released is set; -1: nowhere.</summary>
             public long HoldAt = -1;
+            /// <summary>Range headers are ignored: the whole body is sent with 200.</summary>
+            public bool NoRanges;
             public readonly ManualResetEventSlim Held = new ManualResetEventSlim(), Released = new ManualResetEventSlim();
         }
 
@@ -271,7 +273,7 @@ namespace Zenvitor.Tests.Download
             long from = 0, length = route.Body.Length;
             var status = "200 OK";
             var extra = "Accept-Ranges: bytes\r\n";
-            if (range != null && range.StartsWith("bytes="))
+            if (range != null && range.StartsWith("bytes=") && !route.NoRanges)
             {
                 from = long.Parse(range.Substring(6).Split('-')[0]);
                 if (from >= length)

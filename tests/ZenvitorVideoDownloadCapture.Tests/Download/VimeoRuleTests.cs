@@ -1,7 +1,10 @@
 using System;
 using System.IO;
+using System.Linq;
+using System.Threading;
 using Xunit;
 using Zenvitor.Net.Video;
+using Zenvitor.VideoDownloadCapture;
 using Zenvitor.VideoDownloadCapture.Download;
 
 namespace Zenvitor.Tests.Download
@@ -68,6 +71,37 @@ namespace Zenvitor.Tests.Download
             Assert.Equal(vimeo.TempPath, back.TempPath);
             Assert.Equal(99, back.Size);
             Assert.Equal(VideoDownloader.DownloadStatus.Failed, back.Status);
+        }
+
+        [Fact]
+        public void KeptPartIsReplacedWhenTheServerIgnoresTheRange()
+        {
+            var cache = Path.Combine(site.Dir, "cache");
+            Directory.CreateDirectory(cache);
+            var video = File.ReadAllBytes(Path.Combine(site.Dir, "vv.mp4"));
+            File.WriteAllBytes(Path.Combine(cache, "000000.temp_"), video.Take(video.Length / 2).ToArray());
+            site.Get("https://skyfire.vimeocdn.com/1/sep/video/media/v720.mp4").NoRanges = true;
+            AppSettings.DownloadOutputType = 0;
+            Zenvitor.Media.FFMpeg.CommonClass.InitFFMpegDll(false);
+            // Saved with its temp folder, as a stopped task comes back after a restart.
+            var xml = new VideoDownloaderVimeo(TedVimeoServer.VimeoPage) { FileName = "clip.mp4", OutFile = Path.Combine(site.Dir, "clip.mp4"), TempPath = cache }.ToXml();
+            xml.SetAttributeValue("Specify", "1");
+            var vimeo = VideoDownloader.FromXml(xml, null);
+            var helper = Path.Combine(System.Windows.Forms.Application.StartupPath, "vsffmpeg.exe");
+            var helperAdded = !File.Exists(helper);
+            if (helperAdded) File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "vsffmpeg.exe"), helper);
+            try
+            {
+                vimeo.Start();
+                var end = DateTime.Now.AddSeconds(60);
+                while (vimeo.IsRunning && DateTime.Now < end) Thread.Sleep(100);
+            }
+            finally
+            {
+                if (helperAdded) File.Delete(helper);
+            }
+            Assert.Equal(VideoDownloader.DownloadStatus.Done, vimeo.Status);
+            Assert.Equal(3, vimeo.Duration);
         }
 
         public void Dispose()

@@ -238,7 +238,7 @@ namespace Zenvitor.VideoDownloadCapture
         protected override void OnVisibleChanged(EventArgs e)
         {
             base.OnVisibleChanged(e);
-            if (!Visible)
+            if (!Visible && disableMask != null)
             {
                 disableMask.Visible = false;
             }
@@ -662,7 +662,10 @@ namespace Zenvitor.VideoDownloadCapture
                     // image.
                     string colorString = MouseDownBtnFreeVip ? "#4196EC" : (MouseHoverBtnFreeVip ? "#64a8ec" : "#85888F");
                     string str = Lang.Get("FreeVip");
-                    graphics.DrawString(str, Font, new SolidBrush(ColorTranslator.FromHtml(colorString)), GetFreeVipTextRect());
+                    using (var brush = new SolidBrush(ColorTranslator.FromHtml(colorString)))
+                    {
+                        graphics.DrawString(str, Font, brush, GetFreeVipTextRect());
+                    }
                     graphics.DrawImage(freeVipImg, GetFreeVipImageRect());
                 }
             }
@@ -778,7 +781,7 @@ namespace Zenvitor.VideoDownloadCapture
                 return Rectangle.Empty;
             }
             var dx = DpiHelper.GetScaledValue(10, ScaleXY.X);
-            Rectangle rect = Account.UseAccount ? GetAccountButtonRect() : Account.ShowAcountMessages ? GetMenuButtonRect() : GetAppsButtonRect();
+            Rectangle rect = ShowAccountButton ? GetAccountButtonRect() : Account.ShowAcountMessages ? GetMessageButtonRect() : GetAppsButtonRect();
             rect.X -= dx + buttonSize.Width;
             return rect;
         }

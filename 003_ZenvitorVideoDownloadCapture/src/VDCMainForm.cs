@@ -561,8 +561,8 @@ namespace Zenvitor.VideoDownloadCapture
 
         protected override void OnAccountButtonClicked()
         {
-            AutoDisableMask = false;
             if (!Account.UseAccount) return;
+            AutoDisableMask = false;
             if (App.IsIxdador)
             {
                 if (Account.IsLogged || Account.IsActived)
@@ -998,8 +998,11 @@ namespace Zenvitor.VideoDownloadCapture
         {
             notifyIconTimer = new System.Timers.Timer();
             notifyIconTimer.Interval = 400;
+            // Ticks run on the UI thread, and a tick queued before the timer stopped is dropped.
+            notifyIconTimer.SynchronizingObject = this;
             notifyIconTimer.Elapsed += (s, e) =>
             {
+                if (s != notifyIconTimer) return;
                 this.notifyIconTimerTickCount++;
                 UpdateNotifyIcon();
             };

@@ -19,6 +19,7 @@ namespace Zenvitor.VideoDownloadCapture
 
         private string url;
         private SpideredVideoInfo videoInfo;
+        private bool analyzing;
 
         public VideoDownloaderActive Downloader { get; private set; }
 
@@ -67,6 +68,7 @@ namespace Zenvitor.VideoDownloadCapture
             lblTip.Text = Lang.Get("analyzing");
             lblTip.Visible = true;
             btnAnalyze.Enabled = false;
+            analyzing = true;
             // Dropping the previous result keeps OK from building a job from an earlier address
             // while a new analysis is running or after it fails.
             videoInfo = null;
@@ -90,6 +92,7 @@ namespace Zenvitor.VideoDownloadCapture
                         lblTip.Text = error;
                         lblTip.Visible = true;
                     }
+                    analyzing = false;
                     btnAnalyze.Enabled = true;
                 });
             });
@@ -117,7 +120,7 @@ namespace Zenvitor.VideoDownloadCapture
 
         private void txtText_TextChanged(object sender, EventArgs e)
         {
-            btnAnalyze.Enabled = !string.IsNullOrEmpty(txtText.Text) && txtText.Text.Length > 8;
+            btnAnalyze.Enabled = !analyzing && !string.IsNullOrEmpty(txtText.Text) && txtText.Text.Length > 8;
         }
 
         #endregion

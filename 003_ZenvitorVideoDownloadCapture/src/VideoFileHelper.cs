@@ -30,7 +30,7 @@ namespace Zenvitor.VideoDownloadCapture
             ConvertTask task = new ConvertTask()
             {
                 in_file = filePath,
-                out_file = Path.GetTempFileName()
+                out_file = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
             };
             if (CommonClass.CheckInputMedia(task, true) < 0)
             {
@@ -100,9 +100,8 @@ namespace Zenvitor.VideoDownloadCapture
                     {
                         //合成单个文件
                         string p = dir.GetValidPath(Guid.NewGuid().ToString("N"), outExt);
-                        // Files that no longer exist are skipped. A group that fails to join is
-                        // left out of the result instead of stopping the whole join.
-                        var filesToContact = files.Where(File.Exists).ToList();
+                        // A missing file or a group that fails to join fails the whole join.
+                        var filesToContact = files.ToList();
                         // A last group of one file needs no join (ContactFiles takes two or more).
                         if (filesToContact.Count == 1)
                         {
@@ -117,6 +116,10 @@ namespace Zenvitor.VideoDownloadCapture
                             //回调通知总体进度变化
                             progress += 1.0 / progressParts;
                             progressCallback?.Invoke(progress);
+                        }
+                        else
+                        {
+                            throw new IOException($"Failed to join a group into {p}.");
                         }
                         return list;
                     }).ToArray();
@@ -319,10 +322,12 @@ namespace Zenvitor.VideoDownloadCapture
                     WindowStyle = ProcessWindowStyle.Hidden
                 };
 
-                Process pro = Process.Start(info);
-                // Waits without a time limit. The tool's exit code is not checked, and success is
-                // judged only by a non-empty output file.
-                pro.WaitForExit();
+                using (Process pro = Process.Start(info))
+                {
+                    // Waits without a time limit. The tool's exit code is not checked, and success
+                    // is judged only by a non-empty output file.
+                    pro.WaitForExit();
+                }
 
                 if (File.Exists(outFile) && new FileInfo(outFile).Length > 0)
                 {

@@ -210,7 +210,14 @@ namespace Zenvitor.Tests.Download
                 Action<string> call = name => typeof(VideoAnalyzeForm).GetMethod(name, BindingFlags.Instance | BindingFlags.NonPublic).Invoke(form, new object[] { null, EventArgs.Empty });
                 var video = (DataGridView)field("dgvVideo");
                 var audio = (DataGridView)field("dgvAudio");
-                p.Ui(() => { ((TextBox)field("txtText")).Text = url; call("btnAnalyze_RegionClick"); });
+                p.Ui(() =>
+                {
+                    ((TextBox)field("txtText")).Text = url;
+                    call("btnAnalyze_RegionClick");
+                    // Editing the address while it is read does not start a second reading.
+                    ((TextBox)field("txtText")).Text = url + "?t=1";
+                    Assert.False(((Control)field("btnAnalyze")).Enabled);
+                });
                 ProgramSession.Wait(() => p.Ui(() => video.Rows.Count + audio.Rows.Count == 2), "formats listed", 90);
 
                 p.Ui(() =>

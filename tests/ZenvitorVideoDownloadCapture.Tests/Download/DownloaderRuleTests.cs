@@ -183,6 +183,10 @@ namespace Zenvitor.Tests.Download
                 var duration = double.Parse(p.StandardOutput.ReadToEnd().Trim(), System.Globalization.CultureInfo.InvariantCulture);
                 Assert.InRange(duration, 8.0, 8.5);
             }
+
+            // A missing segment fails the join instead of leaving a gap in it.
+            File.Delete(segments[3]);
+            Assert.False(VideoFileHelper.ConcatVideos(Path.Combine(site.Dir, "gap.ts"), segments));
         }
     }
 }

@@ -1,5 +1,7 @@
 using System;
+using System.Drawing;
 using Xunit;
+using Zenvitor.CommUtilities;
 using Zenvitor.VideoDownloadCapture;
 
 namespace Zenvitor.Tests.Start
@@ -51,6 +53,32 @@ namespace Zenvitor.Tests.Start
 
             UseAppType("vol-velredex-jp");
             Assert.False(RegisterMgr.ShowRegEntry);
+        }
+
+        private class Header : MainFrameForm
+        {
+            public Rectangle Apps { get { return GetAppsButtonRect(); } }
+            public Rectangle Store { get { return GetStoreButtonRect(); } }
+        }
+
+        [Fact]
+        public void StoreButtonSitsLeftOfAppsWhenTheAccountButtonIsHidden()
+        {
+            UseAppType("");
+            var unlimited = typeof(Program).GetProperty("StartedByUnlimited");
+            unlimited.SetValue(null, true);
+            try
+            {
+                using (var header = new Header { Width = 1000 })
+                {
+                    Assert.False(header.ShowAccountButton);
+                    Assert.Equal(header.Apps.X - DpiHelper.GetScaledValue(10, ScaleXY.X) - header.Apps.Width, header.Store.X);
+                }
+            }
+            finally
+            {
+                unlimited.SetValue(null, false);
+            }
         }
 
         [Fact]

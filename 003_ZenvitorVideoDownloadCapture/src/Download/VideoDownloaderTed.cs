@@ -208,6 +208,15 @@ namespace Zenvitor.VideoDownloadCapture.Download
                     // hlsFinishedFiles stays empty.
                     var fileName = HandleHlsFinish(filesOfM3u8, isVideoStatus);
                     if(!string.IsNullOrEmpty(fileName)) hlsFinishedFiles.Insert(isVideoStatus ? 0 : hlsFinishedFiles.Count, fileName);
+                }
+                catch (Exception ex)
+                {
+                    log.Error($"Error in handle hls finish: {ex.Message}");
+                    Exception = new AggregateException(ex);
+                    Status = DownloadStatus.Failed;
+                }
+                finally
+                {
                     // The done flag is set after an exception too, so Download() stops waiting.
                     if (isVideoStatus)
                     {
@@ -217,13 +226,6 @@ namespace Zenvitor.VideoDownloadCapture.Download
                     {
                         audioDone = true;
                     }
-                }
-                catch (Exception ex)
-                {
-                    log.Error($"Error in handle hls finish: {ex.Message}");
-                    Exception = new AggregateException(ex);
-                    Status = DownloadStatus.Failed;
-                    if (isVideoStatus) videoDone = true; else audioDone = true;
                 }
             }
         }

@@ -22,18 +22,10 @@ namespace Zenvitor.Tests.Download
         public ProgramSession Restarted;
         public readonly string OutDir;
 
-        private readonly string helper = Path.Combine(Application.StartupPath, "vsffmpeg.exe");
-        private readonly bool helperAdded;
+        private readonly VsffmpegInProgramFolder helper = new VsffmpegInProgramFolder();
 
         public DownloadJobFixture()
         {
-            // The program runs vsffmpeg.exe from its own folder: for the program in this process,
-            // the test host's.
-            if (!File.Exists(helper))
-            {
-                File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "vsffmpeg.exe"), helper);
-                helperAdded = true;
-            }
             OutDir = Path.Combine(Site.Dir, "out");
             AppSettings.DownloadOutputDir = OutDir;
             // The trial windows of the start (CheckLicense and the delayed WarnTrial) come first.
@@ -45,8 +37,7 @@ namespace Zenvitor.Tests.Download
             P.Dispose();
             Restarted?.Dispose();
             Site.Dispose();
-            if (helperAdded)
-                File.Delete(helper);
+            helper.Dispose();
         }
     }
 

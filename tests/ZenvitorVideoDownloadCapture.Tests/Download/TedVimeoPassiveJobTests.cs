@@ -21,18 +21,10 @@ namespace Zenvitor.Tests.Download
         public readonly TedVimeoServer Site = new TedVimeoServer("www.ted.com", "hls.ted.com", "vimeo.com", "player.vimeo.com", "skyfire.vimeocdn.com");
         public readonly string OutDir;
         public ProgramSession P;
-        private readonly string helper = Path.Combine(System.Windows.Forms.Application.StartupPath, "vsffmpeg.exe");
-        private readonly bool helperAdded;
+        private readonly VsffmpegInProgramFolder helper = new VsffmpegInProgramFolder();
 
         public TedVimeoPassiveFixture()
         {
-            // The program runs vsffmpeg.exe from its own folder, which for the program in this
-            // process is the test host's: the helper is put there for the run.
-            if (!File.Exists(helper))
-            {
-                File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "vsffmpeg.exe"), helper);
-                helperAdded = true;
-            }
             Site.BeProxy();
             P = new ProgramSession();
             OutDir = Path.Combine(Site.Dir, "out");
@@ -44,8 +36,7 @@ namespace Zenvitor.Tests.Download
         {
             P.Dispose();
             Site.Dispose();
-            if (helperAdded)
-                File.Delete(helper);
+            helper.Dispose();
         }
     }
 

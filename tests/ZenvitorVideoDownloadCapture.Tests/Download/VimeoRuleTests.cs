@@ -87,18 +87,11 @@ namespace Zenvitor.Tests.Download
             var xml = new VideoDownloaderVimeo(TedVimeoServer.VimeoPage) { FileName = "clip.mp4", OutFile = Path.Combine(site.Dir, "clip.mp4"), TempPath = cache }.ToXml();
             xml.SetAttributeValue("Specify", "1");
             var vimeo = VideoDownloader.FromXml(xml, null);
-            var helper = Path.Combine(System.Windows.Forms.Application.StartupPath, "vsffmpeg.exe");
-            var helperAdded = !File.Exists(helper);
-            if (helperAdded) File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "vsffmpeg.exe"), helper);
-            try
+            using (new VsffmpegInProgramFolder())
             {
                 vimeo.Start();
                 var end = DateTime.Now.AddSeconds(60);
                 while (vimeo.IsRunning && DateTime.Now < end) Thread.Sleep(100);
-            }
-            finally
-            {
-                if (helperAdded) File.Delete(helper);
             }
             Assert.Equal(VideoDownloader.DownloadStatus.Done, vimeo.Status);
             Assert.Equal(3, vimeo.Duration);

@@ -136,8 +136,8 @@ namespace Zenvitor.Media.FFMpeg
             return -1;
         }
 
-        public static event VideoProgressEventHandler InitFish = null;
-        private static VideoProgressEventHandler temp;
+        public static event VideoProgressEventHandler InitFinish = null;
+        private static VideoProgressEventHandler merge_progress_event;
         internal static bool bb = false;
         public static readonly object pic_lock = new object();
         internal static readonly object codec_lock = new object();
@@ -257,7 +257,7 @@ namespace Zenvitor.Media.FFMpeg
             // Otherwise it holds the position of the first character outside the accepted digit
             // set.
             index = -1;
-            int a = 0;
+            int detected_base = 0;
             string dict;
             if (string.IsNullOrEmpty(str)) return 0;
             int i = 0;
@@ -272,24 +272,24 @@ namespace Zenvitor.Media.FFMpeg
                 if (str[0] == '0' && (str[1] == 'x' || str[1] == 'X'))
                 {
                     //16进制
-                    a = 16;
+                    detected_base = 16;
                     dict = "0123456789abcdefABCDEF";
                     i = 2;
                 }
                 else if (str[0] == '0')
                 {
-                    a = 8;
+                    detected_base = 8;
                     dict = "01234567";
                     i = 1;
                 }
                 else if (str[0] == '-' || str[0] == '+')
                 {
-                    a = 10;
+                    detected_base = 10;
                     i = 1;
                 }
                 else
                 {
-                    a = 10;
+                    detected_base = 10;
                     i = 0;
                 }
             }
@@ -299,12 +299,12 @@ namespace Zenvitor.Media.FFMpeg
                 // scan starts at 0. A sign is skipped, as in the longer branch.
                 if (str[0] == '0')
                 {
-                    a = 8;
+                    detected_base = 8;
                     dict = "01234567";
                 }
                 else
                 {
-                    a = 10;
+                    detected_base = 10;
                     i = (str[0] == '-' || str[0] == '+') ? 1 : 0;
                 }
             }
@@ -328,7 +328,7 @@ namespace Zenvitor.Media.FFMpeg
                 // An explicit nbase overrides the detected base, but the digit dictionary is still
                 // the one chosen from the prefix.
                 if (nbase == 0)
-                    return System.Convert.ToInt64(str.Substring(0, i), a);
+                    return System.Convert.ToInt64(str.Substring(0, i), detected_base);
                 else
                     return System.Convert.ToInt64(str.Substring(0, i), nbase);
             }
@@ -467,7 +467,7 @@ namespace Zenvitor.Media.FFMpeg
                                 // Version 5.2 is shared by XP x64 and Server 2003. A workstation
                                 // product type (1) on a 64-bit OS means XP x64; otherwise the
                                 // SM_SERVERR2 metric decides between Server 2003 and its R2.
-                                if ((osvi.wProductType == 1) && (System.Environment.Is64BitOperatingSystem == true))
+                                if ((osvi.wProductType == VER_NT_WORKSTATION) && (System.Environment.Is64BitOperatingSystem == true))
                                     system_name = "Microsoft Windows XP Professional x64 Edition";
                                 else if (GetSystemMetrics(CommonClass.SM_SERVERR2) == 0)
                                 {
@@ -488,7 +488,7 @@ namespace Zenvitor.Media.FFMpeg
                             case 0:
                                 // Product type 1 is VER_NT_WORKSTATION; any other value is treated
                                 // as a server edition and sets server_flag.
-                                if (osvi.wProductType == 1)
+                                if (osvi.wProductType == VER_NT_WORKSTATION)
                                     system_name = "Microsoft Windows Vista";
                                 else
                                 {
@@ -497,7 +497,7 @@ namespace Zenvitor.Media.FFMpeg
                                 }
                                 break;
                             case 1:
-                                if (osvi.wProductType == 1)
+                                if (osvi.wProductType == VER_NT_WORKSTATION)
                                     system_name = "Microsoft Windows 7";
                                 else
                                 {
@@ -506,7 +506,7 @@ namespace Zenvitor.Media.FFMpeg
                                 }
                                 break;
                             case 2:
-                                if (osvi.wProductType == 1)
+                                if (osvi.wProductType == VER_NT_WORKSTATION)
                                     system_name = "Microsoft Windows 8";
                                 else
                                 {
@@ -515,7 +515,7 @@ namespace Zenvitor.Media.FFMpeg
                                 }
                                 break;
                             case 3:
-                                if (osvi.wProductType == 1)
+                                if (osvi.wProductType == VER_NT_WORKSTATION)
                                     system_name = "Microsoft Windows 8.1";
                                 else
                                 {
@@ -526,7 +526,7 @@ namespace Zenvitor.Media.FFMpeg
                             // Minor version 4 with the workstation product type is reported as
                             // Windows 10. A server at 6.4 leaves system_name unchanged.
                             case 4:
-                                if (osvi.wProductType == 1)
+                                if (osvi.wProductType == VER_NT_WORKSTATION)
                                     system_name = "Microsoft Windows 10";
                                 break;
                         }
@@ -535,7 +535,7 @@ namespace Zenvitor.Media.FFMpeg
                         switch (osvi.dwMinorVersion)
                         {
                             case 0:
-                                if (osvi.wProductType == 1)
+                                if (osvi.wProductType == VER_NT_WORKSTATION)
                                     system_name = "Microsoft Windows 10";
                                 break;
                         }
@@ -706,11 +706,8 @@ namespace Zenvitor.Media.FFMpeg
                 available_display_width = scr_width;
                 available_display_height = (int)(rint(available_display_width / aspect_ratio)) & (~1);
             }
-            int x, y;
-            x = (scr_width - available_display_width) / 2;
-            y = (scr_height - available_display_height) / 2;
-            rect.X = x;
-            rect.Y = y;
+            rect.X = (scr_width - available_display_width) / 2;
+            rect.Y = (scr_height - available_display_height) / 2;
             // A minimum of 1 keeps the size non-zero when the aspect ratio is extreme.
             rect.Width = CommonClass.FFMAX<int>(available_display_width, 1);
             rect.Height = CommonClass.FFMAX<int>(available_display_height, 1);
@@ -720,15 +717,15 @@ namespace Zenvitor.Media.FFMpeg
 
         #region image transfer
         /// <summary>
-        /// Subtitle codecs that decode to bitmaps rather than text. AV_CODEC_ID_FIRST_SUBTITLE
+        /// Subtitle codecs that decode to bitmaps rather than text. AV_CODEC_ID_DVD_SUBTITLE
         /// appears twice.
         /// </summary>
         internal static bool IS_SUBTITLE_BITMAP(AVCodecID id)
         {
             if (id == AVCodecID.AV_CODEC_ID_DVB_SUBTITLE ||
                 id == AVCodecID.AV_CODEC_ID_HDMV_PGS_SUBTITLE ||
-                id == AVCodecID.AV_CODEC_ID_FIRST_SUBTITLE ||
-                id == AVCodecID.AV_CODEC_ID_FIRST_SUBTITLE ||
+                id == AVCodecID.AV_CODEC_ID_DVD_SUBTITLE ||
+                id == AVCodecID.AV_CODEC_ID_DVD_SUBTITLE ||
                 id == AVCodecID.AV_CODEC_ID_XSUB)
                 return true;
             else
@@ -758,8 +755,6 @@ namespace Zenvitor.Media.FFMpeg
             {
                 Environment.SetEnvironmentVariable(lpName, string.IsNullOrEmpty(oldPath) ? pathValue : oldPath + ";" + pathValue, EnvironmentVariableTarget.Machine);
             }
-            var utf8 = Encoding.UTF8;
-             utf8.GetBytes("哈哈哈");
             return !isExist;
         }
         #region b g r a  macros
@@ -813,7 +808,7 @@ namespace Zenvitor.Media.FFMpeg
         /// </summary>
         public static int FIX(double x)
         {
-            return (int)(x * (1 << 10) + 0.5);
+            return (int)(x * (1 << SCALEBITS) + 0.5);
         }
         /// <summary>
         /// Studio-range luma from RGB. Scaled coefficients give 16 for black and about 235 for
@@ -874,7 +869,7 @@ namespace Zenvitor.Media.FFMpeg
                 Log.E("file " + in_file_name + " doesn't exist");
                 return -1;
             }
-            int n = 0;
+            int video_count = 0;
 
             #region MediaInfo
             // MediaInfo is the first pass. It rejects files with neither audio nor video and
@@ -887,9 +882,9 @@ namespace Zenvitor.Media.FFMpeg
                     MediaInfo mi = new MediaInfo();
                     mi.Open(in_file_name);
                     int audio_count = mi.Count_Get(StreamKind.Audio);
-                    n = mi.Count_Get(StreamKind.Video);
+                    video_count = mi.Count_Get(StreamKind.Video);
                     int subtitle_count = mi.Count_Get(StreamKind.Text);
-                    if (audio_count <= 0 && n <= 0)
+                    if (audio_count <= 0 && video_count <= 0)
                     {
                         mi.Close();
                         Log.E("file " + in_file_name + " doesn't contain any video or audio stream");
@@ -910,19 +905,19 @@ namespace Zenvitor.Media.FFMpeg
                 }
                 else
                 {
-                    n = 1;
+                    video_count = 1;
                 }
             }
             else
             {
-                n = 1;
+                video_count = 1;
             }
             #endregion
 
             IntPtr avformatcontext = IntPtr.Zero ;
-            AVCodecContext avcodecontext;
+            AVCodecContext video_codeccontext;
             AVCodecContext audio_codeccontext;
-            avcodecontext = new AVCodecContext();
+            video_codeccontext = new AVCodecContext();
             audio_codeccontext = new AVCodecContext();
             Byte[] buffer = System.Text.Encoding.UTF8.GetBytes(in_file_name);
             // The path is passed as UTF-8 bytes so non-ASCII file names reach FFmpeg intact.
@@ -954,7 +949,7 @@ namespace Zenvitor.Media.FFMpeg
             int analysis_video = -1;
             // The best video stream is only queried when the MediaInfo pass saw video. Otherwise
             // analysis_video stays -1 and no video stream is selected.
-            if(n>0)
+            if(video_count>0)
                 analysis_video = AVFormatDll.av_find_best_stream(avformatcontext, AVMediaType.AVMEDIA_TYPE_VIDEO, -1, -1, IntPtr.Zero, 0);
             int analysis_audio = AVFormatDll.av_find_best_stream(avformatcontext, AVMediaType.AVMEDIA_TYPE_AUDIO, -1, -1, IntPtr.Zero, 0);
             StreamInfo stream_info = new StreamInfo();
@@ -1014,12 +1009,12 @@ namespace Zenvitor.Media.FFMpeg
                             {
                                 if (task.audioList == null)
                                     task.audioList = new List<StreamInfo>();
-                                StreamInfo sinfo = new AudioStreamInfo() { stream_index = i, index = audio_stream_index, language = language, codec_name = codec_name, codec_id = avcodeccontext.codec_id, Profile = avcodeccontext.profile, Level = avcodeccontext.level };
-                                task.audioList.Add(sinfo);
+                                StreamInfo audio_info = new AudioStreamInfo() { stream_index = i, index = audio_stream_index, language = language, codec_name = codec_name, codec_id = avcodeccontext.codec_id, Profile = avcodeccontext.profile, Level = avcodeccontext.level };
+                                task.audioList.Add(audio_info);
                             }
                             break;
                         case AVMediaType.AVMEDIA_TYPE_VIDEO:
-                            if (n > 0)
+                            if (video_count > 0)
                             {
                                 video_stream_index++;
                                 if (i == analysis_video)
@@ -1029,12 +1024,12 @@ namespace Zenvitor.Media.FFMpeg
                                     // video_info.stream_index.
                                     task.video_stream = video_stream_index;
                                     stream = st;
-                                    avcodecontext = avcodeccontext;
+                                    video_codeccontext = avcodeccontext;
                                     task.video_info = new VideoStreamInfo() { stream_index = i, language = language, codec_name = codec_name, codec_id = avcodeccontext.codec_id, Profile = avcodeccontext.profile, Level = avcodeccontext.level };
                                     // tbc, tbn and tbr are the codec time base, the stream time
                                     // base and the real frame rate. They are compared across clips
                                     // later to decide whether a join must re-encode.
-                                    task.video_info.in_framerate_tbc = AVUtil.IsValid(avcodecontext.time_base) ? (double)avcodecontext.time_base.den / avcodecontext.time_base.num : 0;
+                                    task.video_info.in_framerate_tbc = AVUtil.IsValid(video_codeccontext.time_base) ? (double)video_codeccontext.time_base.den / video_codeccontext.time_base.num : 0;
                                     task.video_info.in_framerate_tbn = AVUtil.IsValid(stream.time_base) ? (double)stream.time_base.den / stream.time_base.num : 0;
                                     task.video_info.in_framerate_tbr = AVUtil.IsValid(stream.r_frame_rate) ? (double)stream.r_frame_rate.num / stream.r_frame_rate.den : 0;
                                     break;
@@ -1052,8 +1047,8 @@ namespace Zenvitor.Media.FFMpeg
                                 task.subtitle_stream = i;
                             if (task.subList == null)
                                 task.subList = new List<StreamInfo>();
-                            StreamInfo sinfo2 = new StreamInfo() { stream_index = i, index = subtitle_stream_index, language = language, codec_name = codec_name, codec_id = avcodeccontext.codec_id };
-                            task.subList.Add(sinfo2);
+                            StreamInfo subtitle_info = new StreamInfo() { stream_index = i, index = subtitle_stream_index, language = language, codec_name = codec_name, codec_id = avcodeccontext.codec_id };
+                            task.subList.Add(subtitle_info);
                             break;
                     }
                 }
@@ -1069,15 +1064,15 @@ namespace Zenvitor.Media.FFMpeg
                 // Prefers the average frame rate and falls back to r_frame_rate, then to 25 when
                 // neither is valid.
                 AVRational framerate = AVUtil.IsValid(stream.avg_frame_rate) ? stream.avg_frame_rate : stream.r_frame_rate;
-                task.in_reso_h = avcodecontext.height;
-                task.in_reso_w = avcodecontext.width;
-                task.in_vbitrate = avcodecontext.bit_rate;
-                task.in_vcname = Marshal.PtrToStringAnsi(AVCodecDll.avcodec_get_name(avcodecontext.codec_id));
+                task.in_reso_h = video_codeccontext.height;
+                task.in_reso_w = video_codeccontext.width;
+                task.in_vbitrate = video_codeccontext.bit_rate;
+                task.in_vcname = Marshal.PtrToStringAnsi(AVCodecDll.avcodec_get_name(video_codeccontext.codec_id));
                 task.in_framerate = AVUtil.IsValid(framerate) ? (Double)framerate.num / framerate.den : 25;
                 //sampling aspect
-                if (avcodecontext.height > 0 && avcodecontext.width > 0 && avcodecontext.sample_aspect_ratio.den > 0 && avcodecontext.sample_aspect_ratio.num > 0)
+                if (video_codeccontext.height > 0 && video_codeccontext.width > 0 && video_codeccontext.sample_aspect_ratio.den > 0 && video_codeccontext.sample_aspect_ratio.num > 0)
                 {
-                    task.in_display_aspect_ratio = (Double)avcodecontext.width * avcodecontext.sample_aspect_ratio.num / avcodecontext.sample_aspect_ratio.den / avcodecontext.height;
+                    task.in_display_aspect_ratio = (Double)video_codeccontext.width * video_codeccontext.sample_aspect_ratio.num / video_codeccontext.sample_aspect_ratio.den / video_codeccontext.height;
                 }
                 // Sources above 60 fps are set to output 25 fps.
                 if (task.in_framerate > 60)
@@ -1090,7 +1085,7 @@ namespace Zenvitor.Media.FFMpeg
                 IntPtr buf = Marshal.AllocHGlobal(128);
                 // Renders the channel layout as text, such as "stereo", into a 128-byte native
                 // buffer that is freed right after.
-                AVUtil.av_get_channel_layout_string(buf, 128, AVUtil.av_get_channel_layout_nb_channels((UInt64)audio_codeccontext.channel_layout), audio_codeccontext.channel_layout);
+                AVUtil.av_get_channel_layout_string(buf, 128, AVUtil.av_get_channel_layout_nb_channels(audio_codeccontext.channel_layout), audio_codeccontext.channel_layout);
                 task.in_channel_layout = Marshal.PtrToStringAnsi(buf);
                 Marshal.FreeHGlobal(buf);
                 task.in_abitrate = audio_codeccontext.bit_rate;
@@ -1113,7 +1108,7 @@ namespace Zenvitor.Media.FFMpeg
             }
 
             if (task.video_stream != -1)
-                AVCodecDll.avcodec_close(ref avcodecontext);
+                AVCodecDll.avcodec_close(ref video_codeccontext);
             if (task.audio_stream != -1)
                 AVCodecDll.avcodec_close(ref audio_codeccontext);
             AVFormatDll.avformat_close_input(ref avformatcontext);
@@ -1345,9 +1340,8 @@ namespace Zenvitor.Media.FFMpeg
                     return AVCodecID.AV_CODEC_ID_MSMPEG4V3;
                 case "dvvideo":
                     return AVCodecID.AV_CODEC_ID_DVVIDEO;
-                // AV_CODEC_ID_FIRST_AUDIO has the same value as PCM_S16LE in FFmpeg's enum.
                 case "pcm_s16le":
-                    return AVCodecID.AV_CODEC_ID_FIRST_AUDIO;
+                    return AVCodecID.AV_CODEC_ID_PCM_S16LE;
                 case "mpeg2video":
                     return AVCodecID.AV_CODEC_ID_MPEG2VIDEO;
                 case "mp2":
@@ -1495,15 +1489,15 @@ namespace Zenvitor.Media.FFMpeg
             bool profileconvert = false;
             bool bforcequalconvert = false;
 
-            foreach (ConvertTask task2 in list_task)
+            foreach (ConvertTask task in list_task)
             {
-                if (task2 != null)
+                if (task != null)
                 {
-                    if (CommonClass.CheckMergeVideoAudioConvertState(task2))
+                    if (CommonClass.CheckMergeVideoAudioConvertState(task))
                     {
-                        if (task2.bConvert_Audio_Merge)
+                        if (task.bConvert_Audio_Merge)
                             bAudioConvert = true;
-                        if (task2.bConvert_Video_Merge)
+                        if (task.bConvert_Video_Merge)
                             bVideoConvert = true;
                         bConvert = true;
                     }
@@ -1615,24 +1609,24 @@ namespace Zenvitor.Media.FFMpeg
 
                 if (bConvert)//设置絮乱转换里的转换状态
                 {
-                    foreach (ConvertTask task2 in list_task)
+                    foreach (ConvertTask task in list_task)
                     {
                         index_audio1 = -1;
                         //rate convert case video need converting
-                        if (!profileconvert && bVideoConvert && task2.video_info != null && !task2.bConvert_Video_Merge && CheckStateByProfileLevel(task2.video_info) == 1)
+                        if (!profileconvert && bVideoConvert && task.video_info != null && !task.bConvert_Video_Merge && CheckStateByProfileLevel(task.video_info) == 1)
                         {
-                            task2.bConvert_Video_Merge = true;
-                            task2.bConvert = true;
+                            task.bConvert_Video_Merge = true;
+                            task.bConvert = true;
                         }
                         //case audio need converting
-                        if (bAudioConvert && !task2.bConvert_Audio_Merge)
+                        if (bAudioConvert && !task.bConvert_Audio_Merge)
                         {
-                            ConvertTask.GetAudioIndex(task2, out index_audio1);
+                            ConvertTask.GetAudioIndex(task, out index_audio1);
                             if (index_audio1 >= 0
-                                && CheckStateByProfileLevel(task2.audioList[index_audio1]) == 1)
+                                && CheckStateByProfileLevel(task.audioList[index_audio1]) == 1)
                             {
-                                task2.bConvert_Audio_Merge = true;
-                                task2.bConvert = true;
+                                task.bConvert_Audio_Merge = true;
+                                task.bConvert = true;
                             }
                         }
                     }
@@ -1676,17 +1670,17 @@ namespace Zenvitor.Media.FFMpeg
             int ret = -1;
             if (stream_info is AudioStreamInfo)
             {
-                AudioStreamInfo info = (AudioStreamInfo)stream_info;
+                AudioStreamInfo audio_info = (AudioStreamInfo)stream_info;
                 switch (stream_info.codec_id)
                 {
                     case AVCodecID.AV_CODEC_ID_AAC:
-                        if (info.Profile == 1)
+                        if (audio_info.Profile == 1)
                             ret = 0;
                         else
                             ret = 1;
                         break;
                     case AVCodecID.AV_CODEC_ID_DTS:
-                        if (info.Profile == 20)
+                        if (audio_info.Profile == 20)
                             ret = 0;
                         else
                             ret = 1;
@@ -1695,31 +1689,31 @@ namespace Zenvitor.Media.FFMpeg
             }
             else if (stream_info is VideoStreamInfo)
             {
-                VideoStreamInfo info1 = (VideoStreamInfo)stream_info;
+                VideoStreamInfo video_info = (VideoStreamInfo)stream_info;
                 //profile=3;level=8;hdtv_58678_ntsc 720*480@29.94
                 switch (stream_info.codec_id)
                 {
                     //mpeg2 video
                     case AVCodecID.AV_CODEC_ID_MPEG2VIDEO:
-                        if (info1.Profile == 4 && info1.Level == 8)
+                        if (video_info.Profile == 4 && video_info.Level == 8)
                             ret = 0;
                         else
                             ret = 1;
                         break;
                     case AVCodecID.AV_CODEC_ID_H264:
-                        if (info1.Profile == 578 && info1.Level == 30)
+                        if (video_info.Profile == 578 && video_info.Level == 30)
                             ret = 0;
                         else
                             ret = 1;
                         break;
                     case AVCodecID.AV_CODEC_ID_MPEG4:
-                        if (info1.Profile == 0 && (info1.Level == 3 || info1.Level == 1))
+                        if (video_info.Profile == 0 && (video_info.Level == 3 || video_info.Level == 1))
                             ret = 0;
                         else
                             ret = 1;
                         break;
                     case AVCodecID.AV_CODEC_ID_HEVC:
-                        if (info1.Profile == 1 && info1.Level == 90)
+                        if (video_info.Profile == 1 && video_info.Level == 90)
                             ret = 0;
                         else
                             ret = 1;
@@ -1765,23 +1759,23 @@ namespace Zenvitor.Media.FFMpeg
                     }
                 }
                 Int64 duration = 0;
-                List<String> ll_error = new List<string>();
+                List<String> failed_files = new List<string>();
                 foreach (string f in in_file_list)
                 {
-                    long du = GetMediaDuration(f, false);
-                    if (du <= 0)
+                    long file_duration = GetMediaDuration(f, false);
+                    if (file_duration <= 0)
                     {
                         Log.E(String.Format("concat files error:get {0}'s duration fail", f));
-                        ll_error.Add(f);
+                        failed_files.Add(f);
                     }
                     else
                     {
-                        duration += du;
+                        duration += file_duration;
                     }
                 }
-                if (ll_error.Count > 0)
+                if (failed_files.Count > 0)
                 {
-                    in_file_list.RemoveAll(s => ll_error.Contains(s));
+                    in_file_list.RemoveAll(s => failed_files.Contains(s));
                     if (in_file_list.Count <= 0)
                     {
                         Log.E("files duration all err");
@@ -1854,9 +1848,9 @@ namespace Zenvitor.Media.FFMpeg
         /// </summary>
         static void SetContactVideoAndAudio_ConvertProgress(Progress_EventData data, EventArgs e)
         {
-            if (data.duration > 0 && data.currentTime >= 0 && temp != null && !video_finish)//转化视频时用
+            if (data.duration > 0 && data.currentTime >= 0 && merge_progress_event != null && !video_finish)//转化视频时用
             {
-                temp(new Progress_EventData() 
+                merge_progress_event(new Progress_EventData() 
                 {
                     currentTime = data.currentTime * (1 - video_audio_ratio), 
                     duration = data.duration, 
@@ -1867,9 +1861,9 @@ namespace Zenvitor.Media.FFMpeg
                 // Elapsed time from the first pass is carried into the second pass's report.
                 used_time = data.elapsed_time;
             }
-            if (data.duration > 0 && data.currentTime >= 0 && temp != null && video_finish)//转化音频时用
+            if (data.duration > 0 && data.currentTime >= 0 && merge_progress_event != null && video_finish)//转化音频时用
             {
-                temp(new Progress_EventData() 
+                merge_progress_event(new Progress_EventData() 
                 {
                     currentTime = data.currentTime * video_audio_ratio + data.duration * (1 - video_audio_ratio), 
                     duration = data.duration, 
@@ -1879,11 +1873,11 @@ namespace Zenvitor.Media.FFMpeg
                 }, null);
             }
         }
-        static void SetContactVideoAndAudio_ConvertProgress1(Progress_EventData data, EventArgs e)
+        static void SetContactVideoAndAudioNoConvert_ConvertProgress(Progress_EventData data, EventArgs e)
         {
-            if (data.duration > 0 && data.currentTime >= 0 && temp != null && !video_finish)//转化视频时用
+            if (data.duration > 0 && data.currentTime >= 0 && merge_progress_event != null && !video_finish)//转化视频时用
             {
-                temp(new Progress_EventData() 
+                merge_progress_event(new Progress_EventData() 
                 { 
                     currentTime = data.currentTime, 
                     duration = data.duration, 
@@ -1894,41 +1888,41 @@ namespace Zenvitor.Media.FFMpeg
         /// <summary>
         /// 为视频文件添加特定音频流
         /// </summary>
-        /// <param name="task1">转化参数</param>
+        /// <param name="source_task">转化参数</param>
         /// <param name="VideoConvertProgressEvent">进度条</param>
         /// <returns></returns>
-        public static int ContactVideoAndAudio(ConvertTask task1, VideoProgressEventHandler VideoConvertProgressEvent, ref VideoConvert vc, bool bconvert = true)
+        public static int ContactVideoAndAudio(ConvertTask source_task, VideoProgressEventHandler VideoConvertProgressEvent, ref VideoConvert vc, bool bconvert = true)
         {
             #region check convert param
-            if (task1 == null || task1.video_stream == -1)
+            if (source_task == null || source_task.video_stream == -1)
                 return -1;
-            if (task1.external_audioinfo == null || String.IsNullOrEmpty(task1.external_audioinfo.audio_path) || task1.duration <= 0)
+            if (source_task.external_audioinfo == null || String.IsNullOrEmpty(source_task.external_audioinfo.audio_path) || source_task.duration <= 0)
                 return -1;
             #endregion
             int ret = 0;
             // Works on a deep copy so the caller's task is not changed.
-            ConvertTask task = task1.DeepClone();
+            ConvertTask task = source_task.DeepClone();
             if (bconvert)
             {
                 //若视频并不存在，转换codec或对视频参数进行调整，则先要进行转化
-                string[] ss = task.out_file.Split(new char[] { '.' });
-                if (ss == null || ss.Length <= 1)
+                string[] out_file_parts = task.out_file.Split(new char[] { '.' });
+                if (out_file_parts == null || out_file_parts.Length <= 1)
                     return -1;
-                string out_file1 = task.out_file == null ? "" : task.out_file;
+                string final_out_file = task.out_file == null ? "" : task.out_file;
                 Int64 clip_duration = 0;
                 String temp_in_file = null;
-                String temp_out_file = null;
+                String temp_dir = null;
                 // When the video needs re-encoding, it is first converted alone (audio disabled)
                 // into a temp folder beside the output, then muxed with the external audio by
                 // stream copy.
                 bool bVideoConvert = CommonClass.CheckMergeVideoConvertState(task);
                 if (bVideoConvert)
                 {
-                    string ext = ss[ss.Length - 1];
-                    temp_out_file = Path.Combine(Path.GetDirectoryName(task.out_file), "temp");
-                    if (!Directory.Exists(temp_out_file))
-                        Directory.CreateDirectory(temp_out_file);
-                    temp_in_file = Path.Combine(temp_out_file, "temp." + ext);
+                    string ext = out_file_parts[out_file_parts.Length - 1];
+                    temp_dir = Path.Combine(Path.GetDirectoryName(task.out_file), "temp");
+                    if (!Directory.Exists(temp_dir))
+                        Directory.CreateDirectory(temp_dir);
+                    temp_in_file = Path.Combine(temp_dir, "temp." + ext);
                     task.audio_stream = -1;
                     video_finish = false;
 
@@ -1959,7 +1953,7 @@ namespace Zenvitor.Media.FFMpeg
                         video_audio_ratio = (double)task.external_audioinfo.duration / (clip_duration + task.external_audioinfo.duration);
                     }
                     vc = new VideoConvert();
-                    temp = VideoConvertProgressEvent;
+                    merge_progress_event = VideoConvertProgressEvent;
                     vc.VideoConvertProgressEvent += SetContactVideoAndAudio_ConvertProgress;
                     vc.ResourceCleanupRegister(task);
                     ret = vc.VideoConvertInit(task);
@@ -1981,33 +1975,33 @@ namespace Zenvitor.Media.FFMpeg
                     video_audio_ratio = 1;
                 }
                 //extract audio and video from origin video
-                task.out_file = out_file1;
+                task.out_file = final_out_file;
                 task.convert_type = ConvertType.ContactVideoandAudio;
-                ConvertTask vtask = task.DeepClone();
-                if (vtask == null)
+                ConvertTask mux_task = task.DeepClone();
+                if (mux_task == null)
                     return -1;
-                vtask.convert_type = ConvertType.ContactVideoandAudio;
+                mux_task.convert_type = ConvertType.ContactVideoandAudio;
 
                 // The duration is reprobed from the intermediate file because clipping may have
                 // changed it.
                 clip_duration = GetMediaDuration(temp_in_file, false);
 
-                vtask.duration = clip_duration;
-                vtask.in_file = temp_in_file;
-                vtask.out_vcname = "copy";
+                mux_task.duration = clip_duration;
+                mux_task.in_file = temp_in_file;
+                mux_task.out_vcname = "copy";
                 // Clips, subtitles and the in-file audio are dropped for the mux pass, which only
                 // copies the video and adds the external audio.
-                if (vtask.clip_time_list != null)
-                    vtask.clip_time_list.Clear();
-                vtask.subtitle_stream = -1;
-                vtask.sub_info = null;
-                if (vtask.subList != null)
+                if (mux_task.clip_time_list != null)
+                    mux_task.clip_time_list.Clear();
+                mux_task.subtitle_stream = -1;
+                mux_task.sub_info = null;
+                if (mux_task.subList != null)
                 {
-                    vtask.subList.Clear();
-                    vtask.subList = null;
+                    mux_task.subList.Clear();
+                    mux_task.subList = null;
                 }
-                vtask.audio_stream = 0;//audio
-                vtask.out_file = out_file1;
+                mux_task.audio_stream = 0;//audio
+                mux_task.out_file = final_out_file;
 
                 if (bVideoConvert)
                 {
@@ -2021,18 +2015,18 @@ namespace Zenvitor.Media.FFMpeg
                         return 0;
                 }
                 vc = new VideoConvert();
-                temp = VideoConvertProgressEvent;
+                merge_progress_event = VideoConvertProgressEvent;
                 vc.VideoConvertProgressEvent += SetContactVideoAndAudio_ConvertProgress;
-                vc.ResourceCleanupRegister(vtask);
+                vc.ResourceCleanupRegister(mux_task);
 
-                ret = vc.VideoConvertInit(vtask);
+                ret = vc.VideoConvertInit(mux_task);
 
 
                 // Resets the shared static flag so the next call starts in the video phase.
                 video_finish = false;
                 //delete temp file
-                if (Directory.Exists(temp_out_file))
-                    Directory.Delete(temp_out_file, true);
+                if (Directory.Exists(temp_dir))
+                    Directory.Delete(temp_dir, true);
             }
             else
             {
@@ -2047,12 +2041,7 @@ namespace Zenvitor.Media.FFMpeg
         private static int ContactVideoAndAudioNoConvert(ConvertTask task, VideoProgressEventHandler VideoConvertProgressEvent, ref VideoConvert vc)
         {
             task.convert_type = ConvertType.ContactVideoandAudio;
-            Int64 duration = 0;
-
-            duration = GetMediaDuration(task.in_file, false);
-
-
-            task.duration = duration;
+            task.duration = GetMediaDuration(task.in_file, false);
 
             task.out_vcname = "copy";//video
             task.out_acname = "copy";//audio
@@ -2069,8 +2058,8 @@ namespace Zenvitor.Media.FFMpeg
             }
             task.audio_stream = 0;//audio
             vc = new VideoConvert();
-            temp = VideoConvertProgressEvent;
-            vc.VideoConvertProgressEvent += SetContactVideoAndAudio_ConvertProgress1;
+            merge_progress_event = VideoConvertProgressEvent;
+            vc.VideoConvertProgressEvent += SetContactVideoAndAudioNoConvert_ConvertProgress;
             vc.ResourceCleanupRegister(task);
             return vc.VideoConvertInit(task);
         }
@@ -2100,17 +2089,17 @@ namespace Zenvitor.Media.FFMpeg
             try
             {
                 StreamReader sr = new StreamReader(path);
-                String sizestr = "";
+                String line = "";
                 int pos = -1;
-                while ((sizestr = sr.ReadLine()) != null)
+                while ((line = sr.ReadLine()) != null)
                 {
-                    if ((pos = sizestr.IndexOf("<cachedir>")) >= 0)
+                    if ((pos = line.IndexOf("<cachedir>")) >= 0)
                     {
                         sr.Close();
-                        sizestr = sizestr.Substring(pos + "<cachedir>".Length);//"<cachedir>".Length=10,
-                        pos = sizestr.IndexOf("</cachedir>");
-                        sizestr = sizestr.Substring(0, pos);
-                        return sizestr;
+                        line = line.Substring(pos + "<cachedir>".Length);//"<cachedir>".Length=10,
+                        pos = line.IndexOf("</cachedir>");
+                        line = line.Substring(0, pos);
+                        return line;
                     }
                 }
                 sr.Close();
@@ -2149,8 +2138,8 @@ namespace Zenvitor.Media.FFMpeg
                 ret = SDL.SDL_Init(SDL.SDL_INIT_VIDEO);
                 if (ret < 0)
                 {
-                    if (InitFish != null)
-                        InitFish(new Progress_EventData() { taskstate = Taskstate.TASK_ERROR }, null);
+                    if (InitFinish != null)
+                        InitFinish(new Progress_EventData() { taskstate = Taskstate.TASK_ERROR }, null);
                     return ret;
                 }
                 // SYSWM and user events are disabled so SDL's queue does not fill with events that
@@ -2173,8 +2162,8 @@ namespace Zenvitor.Media.FFMpeg
             // test.srt is resolved against the current directory, not the startup path.
             if (!File.Exists("test.srt"))
             {
-                if (InitFish != null)
-                    InitFish(new Progress_EventData() { taskstate = Taskstate.TASK_ERROR }, null);
+                if (InitFinish != null)
+                    InitFinish(new Progress_EventData() { taskstate = Taskstate.TASK_ERROR }, null);
                 Log.E("InitFonts error:test.srt does not exit!");
                 return -1;
             }
@@ -2184,7 +2173,7 @@ namespace Zenvitor.Media.FFMpeg
                 {
                     SetCachePath(cache_path);
                     IntPtr avfilter_graph = AVFilterDll.avfilter_graph_alloc();
-                    SubtitleInfo tsub = new SubtitleInfo() { subtitles_path = "test.srt" };
+                    SubtitleInfo test_sub = new SubtitleInfo() { subtitles_path = "test.srt" };
 
                     IntPtr last_filter = IntPtr.Zero;
                     IntPtr filt_asink = IntPtr.Zero;
@@ -2194,18 +2183,18 @@ namespace Zenvitor.Media.FFMpeg
                     if (ret >= 0)
                     {
                         last_filter = filt_asink;
-                        ret = AVUtil.init_ass_new2(avfilter_graph, "subtitles", "test.srt", ref tsub.subtitle_params, ref last_filter, 0, 0, 1);
+                        ret = AVUtil.init_ass_new2(avfilter_graph, "subtitles", "test.srt", ref test_sub.subtitle_params, ref last_filter, 0, 0, 1);
                     }
                     // The filter graph exists only to trigger the cache build and is freed right
                     // away.
                     AVFilterDll.avfilter_graph_free(ref avfilter_graph);
-                    if (InitFish != null)
-                        InitFish(new Progress_EventData() { taskstate = (ret >= 0 ? Taskstate.TASK_FINISH : Taskstate.TASK_ERROR) }, null);
+                    if (InitFinish != null)
+                        InitFinish(new Progress_EventData() { taskstate = (ret >= 0 ? Taskstate.TASK_FINISH : Taskstate.TASK_ERROR) }, null);
                 }
                 else
                 {
-                    if (InitFish != null)
-                        InitFish(new Progress_EventData() { taskstate = Taskstate.TASK_FINISH }, null);
+                    if (InitFinish != null)
+                        InitFinish(new Progress_EventData() { taskstate = Taskstate.TASK_FINISH }, null);
                 }
             }
 
@@ -2292,14 +2281,14 @@ namespace Zenvitor.Media.FFMpeg
             task.video_stream = 0;
             // The aspect ratio is stored as an invariant-culture string, so the decimal separator
             // is always '.'.
-            task.aspect_ratio = ((Double)info.Back_Width / (Double)info.Back_Height).ToString(CultureInfo.InvariantCulture);
+            task.aspect_ratio = ((Double)info.Back_Width / info.Back_Height).ToString(CultureInfo.InvariantCulture);
             if (!info.PresentOneImage && !String.IsNullOrEmpty(info.Audio_Path))
             {
                 // Generated slideshows put audio in stream 1 as 16-bit PCM when an audio path is
                 // set and more than one image is shown.
                 task.audio_stream = 1;
                 StreamInfo sinfo = new StreamInfo()
-                { stream_index = 1, language = null, codec_name = "pcm_s16le", codec_id = AVCodecID.AV_CODEC_ID_FIRST_AUDIO };
+                { stream_index = 1, language = null, codec_name = "pcm_s16le", codec_id = AVCodecID.AV_CODEC_ID_PCM_S16LE };
                 task.audioList = new List<StreamInfo>();
                 task.audioList.Add(sinfo);
             }
@@ -2333,11 +2322,11 @@ namespace Zenvitor.Media.FFMpeg
             MediaInfo mi = new MediaInfo();
             mi.Open(path);
 
-            string f = mi.Get(StreamKind.Image, 0, "Width");
-            if (String.IsNullOrEmpty(f))
-                f = mi.Get(StreamKind.Video, 0, "Width");
+            string size_text = mi.Get(StreamKind.Image, 0, "Width");
+            if (String.IsNullOrEmpty(size_text))
+                size_text = mi.Get(StreamKind.Video, 0, "Width");
 
-            if (!int.TryParse(f, NumberStyles.Number, CultureInfo.InvariantCulture, out width))
+            if (!int.TryParse(size_text, NumberStyles.Number, CultureInfo.InvariantCulture, out width))
             {
                 Log.E(String.Format("ImageWidthAndHeight {0} width error", path));
                 mi.Close();
@@ -2347,11 +2336,11 @@ namespace Zenvitor.Media.FFMpeg
             // ratio.
             if (width > 1920)
                 width = 1920;
-            f = mi.Get(StreamKind.Image, 0, "Height");
-            if (String.IsNullOrEmpty(f))
-                f = mi.Get(StreamKind.Video, 0, "Height");
+            size_text = mi.Get(StreamKind.Image, 0, "Height");
+            if (String.IsNullOrEmpty(size_text))
+                size_text = mi.Get(StreamKind.Video, 0, "Height");
             mi.Close();
-            if (!int.TryParse(f, NumberStyles.Number, CultureInfo.InvariantCulture, out height))
+            if (!int.TryParse(size_text, NumberStyles.Number, CultureInfo.InvariantCulture, out height))
             {
                 Log.E(String.Format("ImageWidthAndHeight {0} height error", path));
                 return -1;
@@ -2376,27 +2365,27 @@ namespace Zenvitor.Media.FFMpeg
 
                 sw = new StreamWriter(temp_cmd_path, false, new System.Text.UTF8Encoding(false));
 
-                foreach (VFDrawText text1 in list_texts)
+                foreach (VFDrawText draw_text in list_texts)
                 {
-                    if (text1 != null)
+                    if (draw_text != null)
                     {
-                        text = text1.GetDrawText();
+                        text = draw_text.GetDrawText();
                         if (!String.IsNullOrEmpty(text))
                         {
                             // A timed range adds an enter command that sets the text and a leave
                             // command that clears it. An end time of 0 means the text stays from
                             // its start. Entries whose end is before their start are skipped.
-                            if (CommonClass.CompareDouble(text1.EndTime, text1.StartTime) > 0)
+                            if (CommonClass.CompareDouble(draw_text.EndTime, draw_text.StartTime) > 0)
                             {
-                                cmd_line = String.Format("{0}-{1} [enter] drawtext reinit '{2}',", text1.StartTime, text1.EndTime
+                                cmd_line = String.Format("{0}-{1} [enter] drawtext reinit '{2}',", draw_text.StartTime, draw_text.EndTime
                                     , text);
                                 sw.WriteLine(cmd_line);
                                 cmd_line = String.Format("        [leave] drawtext reinit 'text=';");
                                 sw.WriteLine(cmd_line);
                             }
-                            else if (CommonClass.CompareDouble(text1.EndTime, 0) == 0)
+                            else if (CommonClass.CompareDouble(draw_text.EndTime, 0) == 0)
                             {
-                                cmd_line = String.Format("{0} [enter] drawtext reinit '{1}';", text1.StartTime
+                                cmd_line = String.Format("{0} [enter] drawtext reinit '{1}';", draw_text.StartTime
                                     , text);
                                 sw.WriteLine(cmd_line);
                             }

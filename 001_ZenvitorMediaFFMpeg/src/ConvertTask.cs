@@ -756,33 +756,33 @@ namespace Zenvitor.Media.FFMpeg
             cmdargv.Add(s_param);
 
             // Each conversion type appends its own options. The output path is always added last.
-            if ((int)this.convert_type == (int)ConvertType.CaptureImage)
+            if (this.convert_type == ConvertType.CaptureImage)
             {
                 //任务时间参数
                 SetTaskTimes(cmdargv);
 
                 SetCaptureParams(cmdargv);
             }
-            else if ((int)this.convert_type == (int)ConvertType.ExtracSubtitle)
+            else if (this.convert_type == ConvertType.ExtracSubtitle)
             {
                 SetExtractSubtitleParam(this, cmdargv);
             }
-            else if ((int)this.convert_type == (int)ConvertType.ContactFiles)
+            else if (this.convert_type == ConvertType.ContactFiles)
             {
                 SetContactFilesParam(this, cmdargv);
             }
-            else if ((int)this.convert_type == (int)ConvertType.ContactVideoandAudio)
+            else if (this.convert_type == ConvertType.ContactVideoandAudio)
             {
                 SetExternalAudioParam(this, cmdargv);
             }
-            else if ((int)this.convert_type == (int)ConvertType.Convert3D)
+            else if (this.convert_type == ConvertType.Convert3D)
             {
                 if (Set3DParam(this, cmdargv) < 0)
                 {
                     return null;
                 }
             }
-            else if (this.convert_type == ConvertType.Normal || (int)this.convert_type == (int)ConvertType.VideotoGIF)
+            else if (this.convert_type == ConvertType.Normal || this.convert_type == ConvertType.VideotoGIF)
             {
                 if (SetConvertParam(this, cmdargv) < 0)
                 {
@@ -1095,22 +1095,22 @@ namespace Zenvitor.Media.FFMpeg
             {
                 GetAudioIndex(task, out audio_index);
             }
-            // dr is the total output length: the whole duration without clips, or the sum of clip
+            // output_duration is the total output length: the whole duration without clips, or the sum of clip
             // durations. It is used in the same units for -t and the generated sources.
-            long dr = 0;
+            long output_duration = 0;
             if (task.clip_time_list == null || task.clip_time_list.Count == 0)
             {
-                dr = task.duration;
+                output_duration = task.duration;
             }
             else
             {
                 foreach (ClipTime item in task.clip_time_list)
                 {
-                    dr += item.clip_duration;
+                    output_duration += item.clip_duration;
                 }
             }
 
-            string index_s = null;
+            string generated_stream = null;
 
             // This runs only for a single segment. With index > 1 the concat string has already
             // been added after -filter_complex.
@@ -1125,7 +1125,7 @@ namespace Zenvitor.Media.FFMpeg
                 {
                     s_param = "-t";
                     cmdargv.Add(s_param);
-                    cmdargv.Add(dr.ToString(CultureInfo.InvariantCulture));
+                    cmdargv.Add(output_duration.ToString(CultureInfo.InvariantCulture));
                 }
             }
 
@@ -1146,17 +1146,17 @@ namespace Zenvitor.Media.FFMpeg
                             // output has both streams. The frame rate falls back from
                             // out_framerate to in_framerate and then to 25. The duration is
                             // divided by pts_rate so that it matches the speed-changed audio.
-                            s_param = string.Format("color=c=black:s={0}x{1}:r={2}:sar={0}/{1}:duration={3}", task.out_reso_w, task.out_reso_h, (Math.Abs(task.out_framerate - 0.0) > 0.000001) ? task.out_framerate : (Math.Abs(task.in_framerate - 0.0) > 0.000001) ? task.in_framerate : 25d, ((long)(dr / pts_rate)).ConvertToSeconds());
+                            s_param = string.Format("color=c=black:s={0}x{1}:r={2}:sar={0}/{1}:duration={3}", task.out_reso_w, task.out_reso_h, (Math.Abs(task.out_framerate - 0.0) > 0.000001) ? task.out_framerate : (Math.Abs(task.in_framerate - 0.0) > 0.000001) ? task.in_framerate : 25d, ((long)(output_duration / pts_rate)).ConvertToSeconds());
                             cmdargv.Add(s_param);
-                            index_s = "v";
+                            generated_stream = "v";
                         }
                         if (task.audio_stream == -1)
                         {
                             // Generates silent audio for a video-only input. Its length is the
-                            // same dr / pts_rate value used for the black video.
-                            s_param = string.Format("aevalsrc=0:duration={0}", ((long)(dr / pts_rate)).ConvertToSeconds());
+                            // same output_duration / pts_rate value used for the black video.
+                            s_param = string.Format("aevalsrc=0:duration={0}", ((long)(output_duration / pts_rate)).ConvertToSeconds());
                             cmdargv.Add(s_param);
-                            index_s = "a";
+                            generated_stream = "a";
                         }
                     }
                     break;
@@ -1172,7 +1172,7 @@ namespace Zenvitor.Media.FFMpeg
                         // This source is not divided by pts_rate, unlike the VideoAndAudio case.
                         // Setting video_stream to 0 afterwards makes the generated input count as
                         // the video stream in the mapping below.
-                        s_param = string.Format("color=c=black:s={0}x{1}:r={2}:sar={0}/{1}:duration={3}", task.out_reso_w, task.out_reso_h, (Math.Abs(task.out_framerate - 0.0) > 0.000001) ? task.out_framerate : (Math.Abs(task.in_framerate - 0.0) > 0.000001) ? task.in_framerate : 25d, dr.ConvertToSeconds());
+                        s_param = string.Format("color=c=black:s={0}x{1}:r={2}:sar={0}/{1}:duration={3}", task.out_reso_w, task.out_reso_h, (Math.Abs(task.out_framerate - 0.0) > 0.000001) ? task.out_framerate : (Math.Abs(task.in_framerate - 0.0) > 0.000001) ? task.in_framerate : 25d, output_duration.ConvertToSeconds());
                         cmdargv.Add(s_param);
                         task.video_stream = 0;
                     }
@@ -1188,7 +1188,7 @@ namespace Zenvitor.Media.FFMpeg
                         cmdargv.Add(s_param);
                         // Setting audio_stream to 0 afterwards lets the mapping and
                         // SetCommonParams treat the generated silence as the audio stream.
-                        s_param = string.Format("aevalsrc=0:duration={0}", dr.ConvertToSeconds());
+                        s_param = string.Format("aevalsrc=0:duration={0}", output_duration.ConvertToSeconds());
                         cmdargv.Add(s_param);
                         task.audio_stream = 0;
                     }
@@ -1196,7 +1196,7 @@ namespace Zenvitor.Media.FFMpeg
             }
 
             //流自动映射
-            if (index_s != null && string.Compare(index_s, "v") == 0)
+            if (generated_stream != null && string.Compare(generated_stream, "v") == 0)
             {
                 s_param = "-map";
                 cmdargv.Add(s_param);
@@ -1258,9 +1258,9 @@ namespace Zenvitor.Media.FFMpeg
                     {
                         s_param = "-map";
                         cmdargv.Add(s_param);
-                        // index_s is only ever set to "v", "a" or null, so this branch is not
+                        // generated_stream is only ever set to "v", "a" or null, so this branch is not
                         // reached by the shown code.
-                        if (index_s != null && string.Compare(index_s, "[a0]") == 0)
+                        if (generated_stream != null && string.Compare(generated_stream, "[a0]") == 0)
                         {
                             cmdargv.Add("[a0]");
                             cmdargv.Add("-shortest");
@@ -1301,7 +1301,7 @@ namespace Zenvitor.Media.FFMpeg
                     cmdargv.Add(s_param);
                 }
             }
-            if (index_s != null && string.Compare(index_s, "a") == 0)
+            if (generated_stream != null && string.Compare(generated_stream, "a") == 0)
             {
                 s_param = "-map";
                 cmdargv.Add(s_param);
@@ -1318,7 +1318,7 @@ namespace Zenvitor.Media.FFMpeg
                 task.audio_stream = 0;
                 cmdargv.Add(s_param);
             }
-            if (index_s != null && string.Compare(index_s, "v") == 0)
+            if (generated_stream != null && string.Compare(generated_stream, "v") == 0)
             {
                 task.video_stream = 0;
             }
@@ -1766,7 +1766,7 @@ namespace Zenvitor.Media.FFMpeg
         /// <param name="task"></param>
         /// <param name="complex_filter"></param>
         /// <param name="bapad">如果下一个视频为空,bapad置完后不能再置true</param>
-        private int SetTaskComplexFilter(ConvertTask task, ref string complex_filter, ref string end_flag, int index1, bool bapad = false)
+        private int SetTaskComplexFilter(ConvertTask task, ref string complex_filter, ref string end_flag, int input_index, bool bapad = false)
         {
             #region 音视频滤镜
             string complex_filter_v = "";
@@ -1790,24 +1790,24 @@ namespace Zenvitor.Media.FFMpeg
                     //裁剪快捷操作
                     if (task.adelay != 0)
                     {
-                        long duraton = _duration;
+                        long duration = _duration;
                         if (task.clip_time_list != null && task.clip_time_list.Count > 0)
                         {
-                            duraton = task.clip_time_list[index1].clip_duration;
+                            duration = task.clip_time_list[input_index].clip_duration;
                         }
 
                         if (string.IsNullOrEmpty(sep1))
                         {
-                            complex_filter_v = string.Format(CultureInfo.InvariantCulture, "[{0}:v:{1}]", index1, task.video_stream);
+                            complex_filter_v = string.Format(CultureInfo.InvariantCulture, "[{0}:v:{1}]", input_index, task.video_stream);
                         }
 
                         // Trim bounds are in seconds; adelay and duration are divided by
                         // 1,000,000. With adelay 2,000,000 and duration 10,000,000 the filter is
                         // trim=2:10; with adelay -1,500,000 it is trim=0:8.5.
-                        complex_filter_v = complex_filter_v + sep1 + string.Format(CultureInfo.InvariantCulture, "trim={0}:{1},setpts=PTS-STARTPTS", task.adelay > 0 ? task.adelay / 1000000.0 : 0, task.adelay > 0 ? duraton / 1000000.0 : (duraton + adelay) / 1000000.0);
+                        complex_filter_v = complex_filter_v + sep1 + string.Format(CultureInfo.InvariantCulture, "trim={0}:{1},setpts=PTS-STARTPTS", task.adelay > 0 ? task.adelay / 1000000.0 : 0, task.adelay > 0 ? duration / 1000000.0 : (duration + adelay) / 1000000.0);
                         // A labelled separator closes the current filter with an output pad and
                         // opens the next filter with the same pad, for example "[trim0],[trim0]".
-                        sep1 = string.Format(CultureInfo.InvariantCulture, "[trim{0}],[trim{0}]",index1);
+                        sep1 = string.Format(CultureInfo.InvariantCulture, "[trim{0}],[trim{0}]",input_index);
                     }
 
                     //内嵌图片字幕处理
@@ -1816,7 +1816,7 @@ namespace Zenvitor.Media.FFMpeg
                     {
                         if (!b_image_subtitle)
                         {
-                            if ((int)_subList[in_subtitle_stream].codec_id != 0)
+                            if (_subList[in_subtitle_stream].codec_id != AVCodecID.AV_CODEC_ID_NONE)
                             {
                                 if (task.sub_info == null)
                                 {
@@ -1852,10 +1852,10 @@ namespace Zenvitor.Media.FFMpeg
                         {
                             if (string.IsNullOrEmpty(sep1))
                             {
-                                complex_filter_v = string.Format(CultureInfo.InvariantCulture, "[{0}:v:{1}]", index1, task.video_stream);
+                                complex_filter_v = string.Format(CultureInfo.InvariantCulture, "[{0}:v:{1}]", input_index, task.video_stream);
                             }
-                            complex_filter_v = complex_filter_v + sep1 + string.Format(CultureInfo.InvariantCulture, "[{1}:s:{0}]overlay=0:0", in_subtitle_stream, index1);
-                            sep1 = string.Format("[sb{0}],[sb{0}]",index1);
+                            complex_filter_v = complex_filter_v + sep1 + string.Format(CultureInfo.InvariantCulture, "[{1}:s:{0}]overlay=0:0", in_subtitle_stream, input_index);
+                            sep1 = string.Format("[sb{0}],[sb{0}]",input_index);
                         }
                     }
 
@@ -1866,7 +1866,7 @@ namespace Zenvitor.Media.FFMpeg
                         {
                             if (string.IsNullOrEmpty(sep1))
                             {
-                                complex_filter_v = string.Format(CultureInfo.InvariantCulture, "[{0}:v:{1}]", index1, task.video_stream);
+                                complex_filter_v = string.Format(CultureInfo.InvariantCulture, "[{0}:v:{1}]", input_index, task.video_stream);
                             }
 
                             if (task.crop_rect.Width % 2 != 0 || task.crop_rect.Height % 2 != 0)
@@ -1929,7 +1929,7 @@ namespace Zenvitor.Media.FFMpeg
                     {
                         if (string.IsNullOrEmpty(sep1))
                         {
-                            complex_filter_v = string.Format(CultureInfo.InvariantCulture, "[{0}:v:{1}]", index1, task.video_stream);
+                            complex_filter_v = string.Format(CultureInfo.InvariantCulture, "[{0}:v:{1}]", input_index, task.video_stream);
                         }
                         // eq2 contrast and brightness use value/100, so contrast 50 gives 1.5 and
                         // brightness -20 gives -0.2. Saturation maps -100..0 to 0..1 and 0..100 to
@@ -1943,7 +1943,7 @@ namespace Zenvitor.Media.FFMpeg
                     {
                         if (string.IsNullOrEmpty(sep1))
                         {
-                            complex_filter_v = string.Format(CultureInfo.InvariantCulture, "[{0}:v:{1}]", index1, task.video_stream);
+                            complex_filter_v = string.Format(CultureInfo.InvariantCulture, "[{0}:v:{1}]", input_index, task.video_stream);
                         }
                         if (task.transpose == 1 || task.transpose == 3)
                         {
@@ -1961,7 +1961,7 @@ namespace Zenvitor.Media.FFMpeg
                     {
                         if (string.IsNullOrEmpty(sep1))
                         {
-                            complex_filter_v = string.Format(CultureInfo.InvariantCulture, "[{0}:v:{1}]", index1, task.video_stream);
+                            complex_filter_v = string.Format(CultureInfo.InvariantCulture, "[{0}:v:{1}]", input_index, task.video_stream);
                         }
                         complex_filter_v = complex_filter_v + sep1 + "hflip";
                         sep1 = ",";
@@ -1970,7 +1970,7 @@ namespace Zenvitor.Media.FFMpeg
                     {
                         if (string.IsNullOrEmpty(sep1))
                         {
-                            complex_filter_v = string.Format(CultureInfo.InvariantCulture, "[{0}:v:{1}]", index1, task.video_stream);
+                            complex_filter_v = string.Format(CultureInfo.InvariantCulture, "[{0}:v:{1}]", input_index, task.video_stream);
                         }
                         complex_filter_v = complex_filter_v + sep1 + "vflip";
                         sep1 = ",";
@@ -1980,7 +1980,7 @@ namespace Zenvitor.Media.FFMpeg
                     {
                         if (string.IsNullOrEmpty(sep1))
                         {
-                            complex_filter_v = string.Format(CultureInfo.InvariantCulture, "[{0}:v:{1}]", index1, task.video_stream);
+                            complex_filter_v = string.Format(CultureInfo.InvariantCulture, "[{0}:v:{1}]", input_index, task.video_stream);
                         }
                         complex_filter_v = complex_filter_v + sep1 + string.Format(CultureInfo.InvariantCulture, "setpts={0}*PTS", 1.0 / task.pts_rate);
                         sep1 = ",";
@@ -2046,13 +2046,13 @@ namespace Zenvitor.Media.FFMpeg
 
                             if (string.IsNullOrEmpty(sep1))
                             {
-                                complex_filter_v = string.Format(CultureInfo.InvariantCulture, "[{0}:v:{1}]", index1, task.video_stream);
+                                complex_filter_v = string.Format(CultureInfo.InvariantCulture, "[{0}:v:{1}]", input_index, task.video_stream);
                             }
                             // display_aspect_ratio records the output width/height ratio. For
                             // 1280x720 it is 1.7777….
                             task.display_aspect_ratio = ((double)task.out_reso_w / task.out_reso_h).ToString(CultureInfo.InvariantCulture);
                             complex_filter_v = complex_filter_v + sep1 + string.Format(CultureInfo.InvariantCulture, "scale={0}:{1},pad={2}:{3}:{4}:{5}", rect_r.Width, rect_r.Height, task.out_reso_w, task.out_reso_h, rect_r.X, rect_r.Y);
-                            sep1 = string.Format("[sp{0}],[sp{0}]",index1);
+                            sep1 = string.Format("[sp{0}],[sp{0}]",input_index);
                         }
                     }
 
@@ -2061,7 +2061,7 @@ namespace Zenvitor.Media.FFMpeg
                     {
                         if (!string.IsNullOrEmpty(sep1))
                         {
-                            sep1 = string.Format("[sp{0}]", index1);
+                            sep1 = string.Format("[sp{0}]", input_index);
                         }
                         // Backslashes are doubled and colons are escaped, then the path is quoted,
                         // so that it survives ffmpeg filter-argument parsing.
@@ -2069,13 +2069,13 @@ namespace Zenvitor.Media.FFMpeg
                         warter_img_path = "'" + warter_img_path.Replace(":", "\\:") + "'";
                         if (string.IsNullOrEmpty(sep1))
                         {
-                            complex_filter_v = complex_filter_v + sep1 + string.Format(CultureInfo.InvariantCulture, "movie={0},scale={1}:{2}[wm],[{5}:v:{6}][wm]overlay={3}:{4}", warter_img_path, task.Water_rect.Width, task.Water_rect.Height, task.Water_rect.X, task.Water_rect.Y, index1, task.video_stream);
+                            complex_filter_v = complex_filter_v + sep1 + string.Format(CultureInfo.InvariantCulture, "movie={0},scale={1}:{2}[wm],[{5}:v:{6}][wm]overlay={3}:{4}", warter_img_path, task.Water_rect.Width, task.Water_rect.Height, task.Water_rect.X, task.Water_rect.Y, input_index, task.video_stream);
                         }
                         else
                         {
-                            complex_filter_v += string.Format(CultureInfo.InvariantCulture, "{5},movie={0},scale={1}:{2}[wm{6}],{5}[wm{6}]overlay={3}:{4}", warter_img_path, task.Water_rect.Width, task.Water_rect.Height, task.Water_rect.X, task.Water_rect.Y, sep1, index1);
+                            complex_filter_v += string.Format(CultureInfo.InvariantCulture, "{5},movie={0},scale={1}:{2}[wm{6}],{5}[wm{6}]overlay={3}:{4}", warter_img_path, task.Water_rect.Width, task.Water_rect.Height, task.Water_rect.X, task.Water_rect.Y, sep1, input_index);
                         }
-                        sep1 = string.Format("[ov{0}],[ov{0}]",index1);
+                        sep1 = string.Format("[ov{0}],[ov{0}]",input_index);
                     }
                     if (task.list_water_text != null && task.list_water_text.Count > 0)
                     {
@@ -2084,12 +2084,12 @@ namespace Zenvitor.Media.FFMpeg
                         {
                             if (string.IsNullOrEmpty(sep1))
                             {
-                                complex_filter_v = string.Format(CultureInfo.InvariantCulture, "[{0}:v:{1}]", index1, task.video_stream);
+                                complex_filter_v = string.Format(CultureInfo.InvariantCulture, "[{0}:v:{1}]", input_index, task.video_stream);
                             }
                             // The drawtext commands are driven by a sendcmd file. Its path gets
                             // the same backslash and colon escaping as the watermark path.
                             complex_filter_v = complex_filter_v + sep1 + string.Format(CultureInfo.InvariantCulture, "sendcmd=f='{0}',drawtext=text=", s_commands.Replace("\\", "\\\\").Replace(":", "\\:"));
-                            sep1 = string.Format("[dt{0}],[dt{0}]",index1);
+                            sep1 = string.Format("[dt{0}],[dt{0}]",input_index);
                         }
                     }
                 }
@@ -2099,13 +2099,13 @@ namespace Zenvitor.Media.FFMpeg
                 {
                     // Each segment's video ends in the label [vN]. That label goes into end_flag
                     // for concat.
-                    sep1 = string.Format(CultureInfo.InvariantCulture, "[v{0}],", index1);
+                    sep1 = string.Format(CultureInfo.InvariantCulture, "[v{0}],", input_index);
                     complex_filter_v += sep1;
-                    end_flag = end_flag + string.Format(CultureInfo.InvariantCulture, "[v{0}] ", index1);
+                    end_flag = end_flag + string.Format(CultureInfo.InvariantCulture, "[v{0}] ", input_index);
                 }
                 else
                 {
-                    end_flag = end_flag + string.Format(CultureInfo.InvariantCulture, "[{0}:v:{1}] ", index1, task.video_stream);
+                    end_flag = end_flag + string.Format(CultureInfo.InvariantCulture, "[{0}:v:{1}] ", input_index, task.video_stream);
                 }
             }
 
@@ -2128,50 +2128,50 @@ namespace Zenvitor.Media.FFMpeg
                     {
                         if (string.IsNullOrEmpty(sep))
                         {
-                            complex_filter_a = complex_filter_a + sep + string.Format(CultureInfo.InvariantCulture, "[{0}:a:{1}]", index1, audio_index);
+                            complex_filter_a = complex_filter_a + sep + string.Format(CultureInfo.InvariantCulture, "[{0}:a:{1}]", input_index, audio_index);
                         }
                         // asetrate changes speed by relabelling the sample rate. 44100 at rate 1.5
                         // gives 66150, which also shifts pitch.
                         complex_filter_a = complex_filter_a + sep + string.Format(CultureInfo.InvariantCulture, "asetrate={0}", task.in_samplerate * task.pts_rate);
-                        sep = string.Format("[asetrate{0}],[asetrate{0}]",index1);
+                        sep = string.Format("[asetrate{0}],[asetrate{0}]",input_index);
                     }
                     if (task.volume != 100)
                     {
                         if (string.IsNullOrEmpty(sep))
                         {
-                            complex_filter_a = complex_filter_a + sep + string.Format(CultureInfo.InvariantCulture, "[{0}:a:{1}]", index1, audio_index);
+                            complex_filter_a = complex_filter_a + sep + string.Format(CultureInfo.InvariantCulture, "[{0}:a:{1}]", input_index, audio_index);
                         }
                         complex_filter_a = complex_filter_a + sep + string.Format(CultureInfo.InvariantCulture, "volume={0}", task.volume / 100d);
-                        sep = string.Format("[volume{0}],[volume{0}]",index1);
+                        sep = string.Format("[volume{0}],[volume{0}]",input_index);
                     }
                     if (task.adelay != 0)
                     {
                         double duration = _duration;
                         if (task.clip_time_list != null && task.clip_time_list.Count > 0)
                         {
-                            duration = task.clip_time_list[index1].clip_duration;
+                            duration = task.clip_time_list[input_index].clip_duration;
                         }
 
                         if (string.IsNullOrEmpty(sep))
                         {
-                            complex_filter_a = complex_filter_a + sep + string.Format(CultureInfo.InvariantCulture, "[{0}:a:{1}]", index1, audio_index);
+                            complex_filter_a = complex_filter_a + sep + string.Format(CultureInfo.InvariantCulture, "[{0}:a:{1}]", input_index, audio_index);
                         }
 
                         // The audio trim mirrors the video trim. A positive adelay keeps audio
                         // from 0 and ends it early. A negative adelay starts audio at -adelay
                         // seconds. With adelay -1,500,000 and duration 10,000,000 this gives
                         // atrim=1.5:10, the same length as the video's trim=0:8.5.
-                        complex_filter_a = complex_filter_a + sep + string.Format(CultureInfo.InvariantCulture, "atrim={0}:{1},asetpts=PTS-STARTPTS", task.adelay > 0 ? 0 : -_adelay / 1000000.0, task.adelay > 0 ? (duration - task.adelay) / 1000000 : duration / 1000000, index1);
-                        sep = string.Format("[adelay{0}],[adelay{0}]",index1);
+                        complex_filter_a = complex_filter_a + sep + string.Format(CultureInfo.InvariantCulture, "atrim={0}:{1},asetpts=PTS-STARTPTS", task.adelay > 0 ? 0 : -_adelay / 1000000.0, task.adelay > 0 ? (duration - task.adelay) / 1000000 : duration / 1000000, input_index);
+                        sep = string.Format("[adelay{0}],[adelay{0}]",input_index);
                     }
                     if (bapad)
                     {
                         if (string.IsNullOrEmpty(sep))
                         {
-                            complex_filter_a = complex_filter_a + sep + string.Format(CultureInfo.InvariantCulture, "[{0}:a:{1}]", index1, audio_index);
+                            complex_filter_a = complex_filter_a + sep + string.Format(CultureInfo.InvariantCulture, "[{0}:a:{1}]", input_index, audio_index);
                         }
                         complex_filter_a = complex_filter_a + sep + "apad";
-                        sep = string.Format("[apad{0}],[apad{0}]",index1);
+                        sep = string.Format("[apad{0}],[apad{0}]",input_index);
                     }
                 }
 
@@ -2179,13 +2179,13 @@ namespace Zenvitor.Media.FFMpeg
                 {
                     // Unfiltered audio is referred to by absolute stream number in the form
                     // [input:stream].
-                    end_flag = end_flag + string.Format(CultureInfo.InvariantCulture, "[{0}:{1}] ", index1, task.audio_stream);
+                    end_flag = end_flag + string.Format(CultureInfo.InvariantCulture, "[{0}:{1}] ", input_index, task.audio_stream);
                 }
                 else
                 {
-                    sep = string.Format(CultureInfo.InvariantCulture, "[a{0}],", index1);
+                    sep = string.Format(CultureInfo.InvariantCulture, "[a{0}],", input_index);
                     complex_filter_a += sep;
-                    end_flag = end_flag + string.Format(CultureInfo.InvariantCulture, "[a{0}] ", index1);
+                    end_flag = end_flag + string.Format(CultureInfo.InvariantCulture, "[a{0}] ", input_index);
                 }
             }
 
@@ -2263,7 +2263,7 @@ namespace Zenvitor.Media.FFMpeg
                 bool b_image_subtitle = SubtitleInfo.ISImageSubtitle(_subtitle_stream, _subList, out in_subtitle_stream);
                 if (in_subtitle_stream >= 0 && !b_image_subtitle)
                 {
-                    if ((int)_subList[in_subtitle_stream].codec_id != 0)
+                    if (_subList[in_subtitle_stream].codec_id != AVCodecID.AV_CODEC_ID_NONE)
                     {
                         if (_sub_info == null)
                         {

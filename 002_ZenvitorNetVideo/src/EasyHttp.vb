@@ -12,21 +12,21 @@ Friend Class EasyHttp
         If HeadedDict.ContainsKey(url) Then
             Return HeadedDict(url)
         End If
-        Dim resWR As HttpWebResponse = Nothing
+        Dim response As HttpWebResponse = Nothing
         Try
             Dim request As HttpWebRequest = CType(WebRequest.Create(url), HttpWebRequest)
             request.Method = "HEAD"
-            resWR = CType(request.GetResponse(), HttpWebResponse)
+            response = CType(request.GetResponse(), HttpWebResponse)
             ' Closed at once, so callers get headers such as ContentLength but never a body.
-            resWR.Close()
+            response.Close()
             request.Abort()
         Catch ex As Exception
         End Try
 
         If Not HeadedDict.ContainsKey(url) Then
-            HeadedDict.Add(url, resWR)
+            HeadedDict.Add(url, response)
         End If
-        Return resWR
+        Return response
     End Function
 
 

@@ -143,16 +143,16 @@ Public Class SpideredVideoInfo
     End Function
 
     ''' <summary>
-    ''' Copies every public property of obj's runtime type onto the same-named property here,
+    ''' Copies every public property of source's runtime type onto the same-named property here,
     ''' skipping values whose text is empty. Numbers always copy, even 0, because "0" is not
     ''' empty. Values on both sides must be non-Nothing, since ToString is called on each.
     ''' </summary>
-    Friend Sub CopyFrom(obj As SpideredBasicVideoInfo)
-        For Each p As System.Reflection.PropertyInfo In obj.GetType.GetProperties
+    Friend Sub CopyFrom(source As SpideredBasicVideoInfo)
+        For Each p As System.Reflection.PropertyInfo In source.GetType.GetProperties
             Dim t As System.Reflection.PropertyInfo = Me.GetType().GetProperty(p.Name)
             Dim currentValue As String = t.GetValue(Me, Nothing).ToString()
-            If Not String.IsNullOrEmpty(p.GetValue(obj, Nothing).ToString()) Then
-                t.SetValue(Me, p.GetValue(obj, Nothing), Nothing)
+            If Not String.IsNullOrEmpty(p.GetValue(source, Nothing).ToString()) Then
+                t.SetValue(Me, p.GetValue(source, Nothing), Nothing)
             End If
         Next
     End Sub
@@ -187,12 +187,12 @@ Public Class SpideredVideoInfo
             ' 200 + 300 gives 600; one segment at 0 leaves FileSize unchanged.
             If Segments IsNot Nothing Then
                 Dim size As Long = 0
-                Dim flag = True
+                Dim allSized = True
                 For Each s In Segments
                     If s.FileSize > 0 Then
                         size = size + s.FileSize
                     Else
-                        flag = False
+                        allSized = False
                     End If
                     ' Each empty header takes the value from the first segment that has one.
                     If String.IsNullOrEmpty(Me.HttpHeaderCookie) AndAlso Not String.IsNullOrEmpty(s.HttpHeaderCookie) Then
@@ -206,7 +206,7 @@ Public Class SpideredVideoInfo
                     End If
 
                 Next
-                If flag Then
+                If allSized Then
                     Me.FileSize = size
                 End If
             End If
@@ -299,49 +299,49 @@ Public Class SpideredVideoInfo
             For Each Tag As String In tagGroup
                 ' for separated 1080p format
                 If Tag.Contains("|") Then
-                    Dim url1Tags = Tag.Split("|"c)(0).Split(","c)
-                    Dim url2Tags = Tag.Split("|"c)(1).Split(","c)
+                    Dim videoTags = Tag.Split("|"c)(0).Split(","c)
+                    Dim audioTags = Tag.Split("|"c)(1).Split(","c)
 
-                    Dim url1 As SpideredBasicVideoInfo = Nothing
-                    Dim url2 As SpideredBasicVideoInfo = Nothing
-                    For Each tag1 As String In url1Tags
-                        If url1 Is Nothing Then
-                            url1 = Me.Formats.FirstOrDefault(Function(x) x.FormatID = tag1)
+                    Dim videoFormat As SpideredBasicVideoInfo = Nothing
+                    Dim audioFormat As SpideredBasicVideoInfo = Nothing
+                    For Each videoTag As String In videoTags
+                        If videoFormat Is Nothing Then
+                            videoFormat = Me.Formats.FirstOrDefault(Function(x) x.FormatID = videoTag)
                         End If
                     Next
-                    For Each tag2 As String In url2Tags
-                        If url2 Is Nothing Then
-                            url2 = Me.Formats.FirstOrDefault(Function(x) x.FormatID = tag2)
+                    For Each audioTag As String In audioTags
+                        If audioFormat Is Nothing Then
+                            audioFormat = Me.Formats.FirstOrDefault(Function(x) x.FormatID = audioTag)
                         End If
                     Next
 
-                    If url1 IsNot Nothing AndAlso url2 IsNot Nothing Then
+                    If videoFormat IsNot Nothing AndAlso audioFormat IsNot Nothing Then
                         ' Both sizes come from HEAD requests and are written onto the shared
                         ' format items. If either request fails, the next tag in the group is
                         ' tried.
-                        Dim h1 = EasyHttp.Head(url1.VideoUrl)
-                        If h1 Is Nothing Then
+                        Dim videoHead = EasyHttp.Head(videoFormat.VideoUrl)
+                        If videoHead Is Nothing Then
                             Continue For
                         End If
-                        url1.FileSize = h1.ContentLength
-                        Dim h2 = EasyHttp.Head(url2.VideoUrl)
-                        If h2 Is Nothing Then
+                        videoFormat.FileSize = videoHead.ContentLength
+                        Dim audioHead = EasyHttp.Head(audioFormat.VideoUrl)
+                        If audioHead Is Nothing Then
                             Continue For
                         End If
-                        url2.FileSize = h2.ContentLength
+                        audioFormat.FileSize = audioHead.ContentLength
                         result.IsDash = True
                         ' The item from after the "|" comes first, then the one from before
                         ' it.
-                        result.Items = New SpideredBasicVideoInfo() {url2, url1}
+                        result.Items = New SpideredBasicVideoInfo() {audioFormat, videoFormat}
                         Return result
                     End If
 
                 ElseIf Not String.IsNullOrEmpty(Tag) Then
-                    Dim tags2 As String() = Tag.Split(","c)
-                    For Each tagItem As String In tags2
-                        Dim videoInfo1 = Me.Formats.FirstOrDefault(Function(x) x.FormatID = tagItem)
-                        If Not videoInfo1 Is Nothing Then
-                            result.Items = New SpideredBasicVideoInfo() {videoInfo1}
+                    Dim alternatives As String() = Tag.Split(","c)
+                    For Each tagItem As String In alternatives
+                        Dim format = Me.Formats.FirstOrDefault(Function(x) x.FormatID = tagItem)
+                        If Not format Is Nothing Then
+                            result.Items = New SpideredBasicVideoInfo() {format}
                             Return result
                         End If
                     Next

@@ -15,7 +15,7 @@ Friend Class YouTubePlaylistParser
     ''' Each call draws a key on its own, so the listing, details and channel requests for one
     ''' page may use different keys.
     ''' </summary>
-    Private Shared Function CONST_YOUTUBE_API_KEY() As String
+    Private Shared Function RandomYouTubeApiKey() As String
         Dim items = {"YOUR_YOUTUBE_API_KEY_1", "YOUR_YOUTUBE_API_KEY_2",
                      "YOUR_YOUTUBE_API_KEY_3", "YOUR_YOUTUBE_API_KEY_4"}
         Dim index = (New Random).Next(0, items.Length)
@@ -32,22 +32,22 @@ Friend Class YouTubePlaylistParser
     ''' With an empty token the API returns the first page. The fields filter keeps only what
     ''' the parser reads.
     ''' </summary>
-    Private Shared Function BuildYouTubeRSSUrl(playlistid As String, Optional pageToken As String = "") As String
+    Private Shared Function BuildYouTubePlaylistItemsUrl(playlistid As String, Optional pageToken As String = "") As String
         If Not String.IsNullOrEmpty(pageToken) Then
             pageToken = "&pageToken=" & pageToken
         End If
         Return String.Format("https://www.googleapis.com/youtube/v3/playlistItems?part=snippet&maxResults=50&playlistId={0}&key={1}&fields=items(contentDetails%2FvideoId%2Csnippet(channelId%2CchannelTitle%2CpublishedAt%2CresourceId%2FvideoId%2Ctitle))%2CnextPageToken%2CpageInfo%2CprevPageToken%2CtokenPagination{2}",
-                             playlistid, CONST_YOUTUBE_API_KEY(), pageToken)
+                             playlistid, RandomYouTubeApiKey(), pageToken)
     End Function
 
     Private Shared Function BuildYouTubeRelatedUrl(vid As String) As String
         Return String.Format("https://www.googleapis.com/youtube/v3/search?part=snippet&maxResults=20&relatedToVideoId={0}&type=video&key={1}",
-                             vid, CONST_YOUTUBE_API_KEY())
+                             vid, RandomYouTubeApiKey())
     End Function
 
     Private Shared Function BuildYouTubeChannelUrl(queryKey As String, queryValue As String) As String
         Return String.Format("https://www.googleapis.com/youtube/v3/channels?part=contentDetails&{0}={1}&key={2}&fields=items(contentDetails(relatedPlaylists(uploads)))",
-                             queryKey, queryValue, CONST_YOUTUBE_API_KEY())
+                             queryKey, queryValue, RandomYouTubeApiKey())
     End Function
 
     ''' <summary>
@@ -95,7 +95,7 @@ Friend Class YouTubePlaylistParser
             Logger.Log.e(ex)
         End Try
         If Not String.IsNullOrEmpty(playlistId) Then
-            target = BuildYouTubeRSSUrl(playlistId, pageToken)
+            target = BuildYouTubePlaylistItemsUrl(playlistId, pageToken)
         End If
         Return target
     End Function
@@ -106,18 +106,18 @@ Friend Class YouTubePlaylistParser
     ''' </summary>
     Private Shared Function ParseYouTubeDuration(duration As String) As Integer
         Try
-            Dim hms As String = Zenvitor.CommUtilities.Utils.RegexGet(Zenvitor.CommUtilities.Utils.RegexGet(duration, "\d+H", True), "\d+", True)
-            Dim ms As String = Zenvitor.CommUtilities.Utils.RegexGet(Zenvitor.CommUtilities.Utils.RegexGet(duration, "\d+M", True), "\d+", True)
-            Dim s As String = Zenvitor.CommUtilities.Utils.RegexGet(Zenvitor.CommUtilities.Utils.RegexGet(duration, "\d+S", True), "\d+", True)
+            Dim hours As String = Zenvitor.CommUtilities.Utils.RegexGet(Zenvitor.CommUtilities.Utils.RegexGet(duration, "\d+H", True), "\d+", True)
+            Dim minutes As String = Zenvitor.CommUtilities.Utils.RegexGet(Zenvitor.CommUtilities.Utils.RegexGet(duration, "\d+M", True), "\d+", True)
+            Dim seconds As String = Zenvitor.CommUtilities.Utils.RegexGet(Zenvitor.CommUtilities.Utils.RegexGet(duration, "\d+S", True), "\d+", True)
             Dim lengthSeconds As Integer = 0
-            If Not String.IsNullOrEmpty(hms) AndAlso IsNumeric(hms) Then
-                lengthSeconds += CDbl(hms) * 3600
+            If Not String.IsNullOrEmpty(hours) AndAlso IsNumeric(hours) Then
+                lengthSeconds += CDbl(hours) * 3600
             End If
-            If Not String.IsNullOrEmpty(ms) AndAlso IsNumeric(ms) Then
-                lengthSeconds += CDbl(ms) * 60
+            If Not String.IsNullOrEmpty(minutes) AndAlso IsNumeric(minutes) Then
+                lengthSeconds += CDbl(minutes) * 60
             End If
-            If Not String.IsNullOrEmpty(s) AndAlso IsNumeric(s) Then
-                lengthSeconds += CDbl(s)
+            If Not String.IsNullOrEmpty(seconds) AndAlso IsNumeric(seconds) Then
+                lengthSeconds += CDbl(seconds)
             End If
             Return lengthSeconds
         Catch ex As Exception
@@ -172,7 +172,6 @@ Friend Class YouTubePlaylistParser
 
             Dim title As String = String.Empty
             Dim channelId As String = String.Empty
-            Dim sb As New StringBuilder
             Dim jsonObj As JObject = JObject.Parse(html)
 
             Dim pageInfo As JObject = jsonObj.Item("pageInfo")
@@ -201,7 +200,6 @@ Friend Class YouTubePlaylistParser
                 Dim url As String = String.Format("https://www.youtube.com/watch?v={0}", vid)
                 Dim itemTitle = Utils.GetJsonValue(snippet, "title", True)
                 Dim date_ = Utils.GetJsonValue(snippet, "publishedAt", True)
-                Dim rating = Utils.GetJsonValue(snippet, "rating", True)
                 ' The page title is the first non-empty channelTitle, so it names the channel.
                 If String.IsNullOrEmpty(title) Then
                     title = Utils.GetJsonValue(snippet, "channelTitle", True)
@@ -209,12 +207,10 @@ Friend Class YouTubePlaylistParser
                 If String.IsNullOrEmpty(channelId) Then
                     channelId = Utils.GetJsonValue(snippet, "channelId", True)
                 End If
-                Dim _t As String = date_
-                Dim _d As DateTime
-                Dim _r = DateTime.TryParse(_t, _d)
-                If _r Then
+                Dim publishedDate As DateTime
+                If DateTime.TryParse(date_, publishedDate) Then
                     ' A parsed date is rewritten in the current culture's default format.
-                    date_ = _d.ToString
+                    date_ = publishedDate.ToString
                 End If
 
                 ' Repeated videos are kept once, and TotalCount drops by one for each repeat.
@@ -229,17 +225,15 @@ Friend Class YouTubePlaylistParser
             Next
             ' One details request covers all the ids on the page, up to fifty. Videos missing
             ' from its reply get no "duration" entry.
-            Dim vidStr As String = String.Join(",", orderedIds)
+            Dim videoIds As String = String.Join(",", orderedIds)
             Dim videoDetailUrl As String = String.Format("https://www.googleapis.com/youtube/v3/videos?part=contentDetails&id={0}" _
                     & "&fields=items(ageGating%2CcontentDetails(contentRating%2CcountryRestriction%2Cdefinition%2Cduration)%2Cid%2Csnippet%2Cstatistics%2Cstatus)" _
                     & "&key={1}",
-                             vidStr, CONST_YOUTUBE_API_KEY())
+                             videoIds, RandomYouTubeApiKey())
             Dim detailItems As JToken = JObject.Parse(XWebClient.GetHtmlFromCache(videoDetailUrl)).Item("items")
             For Each item As JObject In detailItems
                 Dim vid = Utils.GetJsonValue(item, "id", True)
-                ' The seconds pass through a string and are converted back to Long for
-                ' formatting.
-                Dim durationSeconds As String = ParseYouTubeDuration(item.Item("contentDetails").Item("duration"))
+                Dim durationSeconds As Integer = ParseYouTubeDuration(item.Item("contentDetails").Item("duration"))
                 Dim duration As String = FormatYouTubeDuration(durationSeconds)
                 items(vid).Add("duration", duration)
             Next
@@ -260,9 +254,9 @@ Friend Class YouTubePlaylistParser
     Public Function GetList(webpageUrl As String, page As Integer) As PlaylistVideoInfo Implements VideoPlaylistParserInterface.GetList
         Dim playlistVideoInfo As New PlaylistVideoInfo
         Try
-            Dim rssUrl As String = GetYouTubePlaylistAPIUrl(webpageUrl, page)
-            If Not String.IsNullOrEmpty(rssUrl) Then
-                Dim html As String = XWebClient.GetHtmlFromCache(rssUrl)
+            Dim apiUrl As String = GetYouTubePlaylistAPIUrl(webpageUrl, page)
+            If Not String.IsNullOrEmpty(apiUrl) Then
+                Dim html As String = XWebClient.GetHtmlFromCache(apiUrl)
                 If html.StartsWith("Exception:") Then
                     playlistVideoInfo.ErrorMessage = html
                 Else

@@ -9,9 +9,7 @@ Public Class NHKOrJP
 Implements VideoInfoParserInterface
     
     Public Function GetExampleUrls() As String()
-        Dim str As String() = {} 
-
-        Return str
+        Return New String() {}
     End Function
 
     Public Function GetInfo(webpageUrl As String) As SpideredVideoInfo Implements VideoInfoParserInterface.GetInfo

@@ -94,8 +94,8 @@ namespace Zenvitor.VideoDownloadCapture
         {
             if (m.Msg == AppConstants.WM_COPYDATA)
             {
-                var cp = (Win32.CopyDataStruct)Marshal.PtrToStructure(m.LParam, typeof(Win32.CopyDataStruct));
-                var data = Marshal.PtrToStringUni(cp.lpData);
+                var copyData = (Win32.CopyDataStruct)Marshal.PtrToStructure(m.LParam, typeof(Win32.CopyDataStruct));
+                var data = Marshal.PtrToStringUni(copyData.lpData);
                 // Any WM_COPYDATA returns here without reaching base.WndProc, so a payload other
                 // than "SHOW_MAIN_WINDOW" is dropped silently. Another instance sends this string
                 // to bring the main window forward.
@@ -133,13 +133,13 @@ namespace Zenvitor.VideoDownloadCapture
         RecordProcessor.QuickRecord));
             items.Add(new HotkeyInfo("RecStop", "",
                 AppSettings.HotkeyRecStop,
-                new HotKeyHandler(RecordProcessor.StopRecording)));
+                RecordProcessor.StopRecording));
             items.Add(new HotkeyInfo("RecPauseResume", "",
                 AppSettings.HotkeyRecPauseResume,
-                new HotKeyHandler(RecordProcessor.PauseOrResume)));
+                RecordProcessor.PauseOrResume));
             items.Add(new HotkeyInfo("RecToolbarShowHide", "",
                 AppSettings.HotkeyRecToolbarShowHide,
-                new HotKeyHandler(RecordProcessor.ShowOrHideToolbar)));
+                RecordProcessor.ShowOrHideToolbar));
             var succeeded = HotkeyHelper.RegisterHotkeys(Handle, items);
 
             if (succeeded)
@@ -157,16 +157,16 @@ namespace Zenvitor.VideoDownloadCapture
 
             var msg =
                 $"{Lang.Get("rec_HotkeyRegisterError")}\n{HotkeyHelper.GetFailedKeyNames()}\n{Lang.Get("rec_HotkeyChangeAsk")}";
-            bool bTip = false;
+            bool showErrorTip = false;
             if (MessageBoxForm.Show(this, msg, App.Name,
-                    MessageBoxButtons.YesNo, MessageBoxIcon.Error, !userSetting, ref bTip) == DialogResult.Yes)
+                    MessageBoxButtons.YesNo, MessageBoxIcon.Error, !userSetting, ref showErrorTip) == DialogResult.Yes)
             {
                 needSetHotkey = true; // 提示出现后用户点击了是
             }
 
-            // The dialog's value in bTip becomes the new HotkeyShowErrorTip, which decides whether
+            // The dialog's value in showErrorTip becomes the new HotkeyShowErrorTip, which decides whether
             // later startup failures prompt again.
-            AppSettings.HotkeyShowErrorTip = bTip;
+            AppSettings.HotkeyShowErrorTip = showErrorTip;
         }
 
         #endregion
@@ -223,21 +223,21 @@ namespace Zenvitor.VideoDownloadCapture
         {
             try
             {
-                var applogPathes = new string[]
+                var logDirs = new string[]
                 {
                 Path.Combine(AppSettings.UserAppDataPath, "log"),
                 Path.Combine(AppSettings.UserAppDataPath, "Logs")
                 };
                 // Files from both "log" and "Logs" are attached, and a missing folder is skipped.
                 // An exception here is logged and skips SubmitFeedback.
-                foreach (string p in applogPathes)
+                foreach (string logDir in logDirs)
                 {
-                    if (Directory.Exists(p))
+                    if (Directory.Exists(logDir))
                     {
-                        var lgs = Directory.GetFiles(p);
-                        if (lgs != null)
+                        var logFiles = Directory.GetFiles(logDir);
+                        if (logFiles != null)
                         {
-                            foreach (string f in lgs)
+                            foreach (string f in logFiles)
                             {
                                 Feedback.AddLogFile(f, true);
                             }

@@ -661,10 +661,10 @@ namespace Zenvitor.VideoDownloadCapture
                     // The text colour follows the same pressed, hovered, normal order as the
                     // image.
                     string colorString = MouseDownBtnFreeVip ? "#4196EC" : (MouseHoverBtnFreeVip ? "#64a8ec" : "#85888F");
-                    string str = Lang.Get("FreeVip");
+                    string freeVipText = Lang.Get("FreeVip");
                     using (var brush = new SolidBrush(ColorTranslator.FromHtml(colorString)))
                     {
-                        graphics.DrawString(str, Font, brush, GetFreeVipTextRect());
+                        graphics.DrawString(freeVipText, Font, brush, GetFreeVipTextRect());
                     }
                     graphics.DrawImage(freeVipImg, GetFreeVipImageRect());
                 }
@@ -716,18 +716,18 @@ namespace Zenvitor.VideoDownloadCapture
             // The menu sits left of whichever caption buttons exist, with a 10-pixel scaled gap
             // instead of the inner spacing. With all three caption buttons at 100% and Width 1000,
             // menu X = 889 and apps X = 862.
-            var bx = Width - buttonRightMargin - buttonSize.Width;
+            var menuLeft = Width - buttonRightMargin - buttonSize.Width;
             if (MaximizeBox)
             {
-                bx -= buttonSize.Width + buttonInnerSpacing;
+                menuLeft -= buttonSize.Width + buttonInnerSpacing;
             }
             if (MinimizeBox)
             {
-                bx -= buttonSize.Width + buttonInnerSpacing;
+                menuLeft -= buttonSize.Width + buttonInnerSpacing;
             }
             var dx = DpiHelper.GetScaledValue(10, ScaleXY.X);
-            bx -= dx + buttonSize.Width;
-            return new Rectangle(bx, buttonTopMargin, buttonSize.Width, buttonSize.Height);
+            menuLeft -= dx + buttonSize.Width;
+            return new Rectangle(menuLeft, buttonTopMargin, buttonSize.Width, buttonSize.Height);
 
         }
 
@@ -921,7 +921,7 @@ namespace Zenvitor.VideoDownloadCapture
             }
         }
 
-        private void DrawButtonAlert(Graphics graphics, Rectangle btnRect, Image img, int num)
+        private void DrawButtonAlert(Graphics graphics, Rectangle btnRect, Image img, int count)
         {
             var alertImgSize = DpiHelper.GetScaledSize(10, 10);
             // The badge sits at the bottom right of the button and overhangs its right edge. At
@@ -930,18 +930,18 @@ namespace Zenvitor.VideoDownloadCapture
             graphics.DrawImage(img, alertImgRect);
             // Only counts 1 to 9 get a digit. Larger counts show the badge image alone. The font
             // is created per call and disposed here.
-            if (num > 0 && num < 10)
+            if (count > 0 && count < 10)
             {
                 using (var font = new Font("Arial", 6, FontStyle.Bold, GraphicsUnit.Point))
                 {
-                    graphics.DrawString(num.ToString(), font, Brushes.White, alertImgRect, StrFormat.BothCentered);
+                    graphics.DrawString(count.ToString(), font, Brushes.White, alertImgRect, StrFormat.BothCentered);
                 }
             }
         }
 
         #endregion
 
-        #region ffff
+        #region Designer
 
         private System.ComponentModel.IContainer components;
 

@@ -25,7 +25,7 @@ namespace Zenvitor.VideoDownloadCapture
             }
             try
             {
-                var uri = new Uri(url);
+                new Uri(url);
             }
             catch
             {
@@ -45,16 +45,16 @@ namespace Zenvitor.VideoDownloadCapture
             foreach (var ext in exts)
             {
                 // The extension must be followed by "?", so a link with no query string gives no
-                // title. For ".../clip.mp4?x=1", e is the index of ".mp4" and the title is "clip".
-                int e = url.IndexOf(ext + "?");
-                if (e >= 0)
+                // title. For ".../clip.mp4?x=1", extIndex is the index of ".mp4" and the title is "clip".
+                int extIndex = url.IndexOf(ext + "?");
+                if (extIndex >= 0)
                 {
-                    int s = url.Substring(0, e).LastIndexOf('/');
+                    int slashIndex = url.Substring(0, extIndex).LastIndexOf('/');
                     // Requires at least one character between the last slash and the extension, so
                     // ".../.mp4?x" gives no title.
-                    if (s >= 0 && s < e - 1)
+                    if (slashIndex >= 0 && slashIndex < extIndex - 1)
                     {
-                        return FileNameHelper.RemoveErrorChars(url.Substring(s + 1, e - s - 1));
+                        return FileNameHelper.RemoveErrorChars(url.Substring(slashIndex + 1, extIndex - slashIndex - 1));
                     }
                 }
             }

@@ -355,7 +355,7 @@ namespace Zenvitor.VideoDownloadCapture
             LoadVisualStyles();
 
             // The minimum size is given at 96 DPI and scaled for the current display.
-            this.MinimumSize = DpiHelper.GetScaledSize(1180, 664); ;
+            this.MinimumSize = DpiHelper.GetScaledSize(1180, 664);
             tsmiMainShowChromeDevTools.Visible = false;
         }
 
@@ -937,7 +937,7 @@ namespace Zenvitor.VideoDownloadCapture
             });
         }
 
-        private void OnRecError(string identify, enumErrorCode erroCode, string message)
+        private void OnRecError(string identify, enumErrorCode errorCode, string message)
         {
             this.SafeInvokeCallback(() =>
             {
@@ -1119,7 +1119,7 @@ namespace Zenvitor.VideoDownloadCapture
 
             pnlStatus.Padding = DpiHelper.GetScaledPadding(0, 1, 0, 0);
             int left = DpiHelper.GetScaledValue(300, ScaleXY.X);
-            int pandding = DpiHelper.GetScaledValue(13, ScaleXY.X);
+            int tileSpacing = DpiHelper.GetScaledValue(13, ScaleXY.X);
             // Tiles are placed left to right from a scaled 300, with a scaled gap of 13. At 96 DPI
             // with 113-wide tiles, five tiles land at 300, 426, 552, 678 and 804; with Detect and
             // Library left out, the row is 300, 426 and 552.
@@ -1144,7 +1144,7 @@ namespace Zenvitor.VideoDownloadCapture
                 {
                     item.Visible = true;
                     item.Left = left;
-                    left += item.Width + pandding;
+                    left += item.Width + tileSpacing;
                 }
 
             }

@@ -80,7 +80,7 @@ namespace Zenvitor.VideoDownloadCapture
                 string error = "";
                 try { videoInfo = VideoSpider.GetInfo(url, AccountHelper.AuthenticationInfosDownloading, ""); }
                 catch (Exception ex) { error = ex.Message; }
-                this.SafeInvokeCallback((MethodInvoker)delegate
+                this.SafeInvokeCallback(delegate
                 {
                     if (videoInfo != null)
                     {
@@ -182,33 +182,33 @@ namespace Zenvitor.VideoDownloadCapture
             dgvAudio.ClearSelection();
         }
 
-        private void AddVideoFormat(SpideredVideoFormatItem svfi)
+        private void AddVideoFormat(SpideredVideoFormatItem format)
         {
-            var row = new DataGridViewRow { Tag = svfi, Height = DpiHelper.GetScaledValue(32, ScaleXY.Y) };
+            var row = new DataGridViewRow { Tag = format, Height = DpiHelper.GetScaledValue(32, ScaleXY.Y) };
             row.CreateCells(dgvVideo);
-            row.Cells[1].Value = svfi.FormatName;
-            row.Cells[2].Value = svfi.ExtensionName;
+            row.Cells[1].Value = format.FormatName;
+            row.Cells[2].Value = format.ExtensionName;
             var cell = row.Cells[3] as DataGridViewTextImageCell;
             if (cell != null)
             {
-                if (svfi.AudioBitrate > 0)
+                if (format.AudioBitrate > 0)
                     cell.TextShow = Lang.Get("yes");
                 else
                 {
                     cell.TextShow = Lang.Get("no");
                     cell.ImageShow = ResMgr.Table.Question;
-                    row.Cells[3].ToolTipText = svfi.AudioBitrate > 0 ? string.Empty : Lang.Get("tip_no_audio");
+                    row.Cells[3].ToolTipText = format.AudioBitrate > 0 ? string.Empty : Lang.Get("tip_no_audio");
                 }
             }
             dgvVideo.Rows.Add(row);
         }
 
-        private void AddAudioFormat(SpideredVideoFormatItem svfi)
+        private void AddAudioFormat(SpideredVideoFormatItem format)
         {
-            var row = new DataGridViewRow { Tag = svfi, Height = DpiHelper.GetScaledValue(32, ScaleXY.Y) };
+            var row = new DataGridViewRow { Tag = format, Height = DpiHelper.GetScaledValue(32, ScaleXY.Y) };
             row.CreateCells(dgvAudio);
-            row.Cells[1].Value = svfi.AudioBitrate.ToString();
-            row.Cells[2].Value = svfi.ExtensionName;
+            row.Cells[1].Value = format.AudioBitrate.ToString();
+            row.Cells[2].Value = format.ExtensionName;
             dgvAudio.Rows.Add(row);
         }
 

@@ -62,16 +62,16 @@ namespace Zenvitor.VideoDownloadCapture
                 {
                     //进度回调
                     //一共n个文件，每次处理40个文件，n/40向上取整次，最后再整合
-                    string f = fileList.FirstOrDefault();
-                    if (!string.IsNullOrWhiteSpace(f))
+                    string firstFile = fileList.FirstOrDefault();
+                    if (!string.IsNullOrWhiteSpace(firstFile))
                     {
                         // The temporary folder goes beside the parent of the first clip's folder,
                         // and falls back to the system temp folder if that gives no path.
-                        string _f = new FileInfo(f).Directory?.Parent?.FullName;
+                        string parentDir = new FileInfo(firstFile).Directory?.Parent?.FullName;
 
-                        if (!string.IsNullOrWhiteSpace(_f))
+                        if (!string.IsNullOrWhiteSpace(parentDir))
                         {
-                            dir = System.IO.Path.Combine(_f, Guid.NewGuid().ToString("N"));
+                            dir = System.IO.Path.Combine(parentDir, Guid.NewGuid().ToString("N"));
                         }
                     }
                     if (string.IsNullOrWhiteSpace(dir))
@@ -99,7 +99,7 @@ namespace Zenvitor.VideoDownloadCapture
                     string[] tempFiles = fileList.GroupEvery(40).Aggregate(new List<string>(), (list, files) =>
                     {
                         //合成单个文件
-                        string p = dir.GetValidPath(Guid.NewGuid().ToString("N"), outExt);
+                        string groupFile = dir.GetValidPath(Guid.NewGuid().ToString("N"), outExt);
                         // A missing file or a group that fails to join fails the whole join.
                         var filesToContact = files.ToList();
                         // A last group of one file needs no join (ContactFiles takes two or more).
@@ -108,10 +108,10 @@ namespace Zenvitor.VideoDownloadCapture
                             list.Add(filesToContact[0]);
                             return list;
                         }
-                        int r = CommonClass.ContactFiles(p, filesToContact);
-                        if (r >= 0)
+                        int joinResult = CommonClass.ContactFiles(groupFile, filesToContact);
+                        if (joinResult >= 0)
                         {
-                            list.Add(p);
+                            list.Add(groupFile);
 
                             //回调通知总体进度变化
                             progress += 1.0 / progressParts;
@@ -119,7 +119,7 @@ namespace Zenvitor.VideoDownloadCapture
                         }
                         else
                         {
-                            throw new IOException($"Failed to join a group into {p}.");
+                            throw new IOException($"Failed to join a group into {groupFile}.");
                         }
                         return list;
                     }).ToArray();
@@ -160,7 +160,7 @@ namespace Zenvitor.VideoDownloadCapture
                 VideoConvert videoConverter = null;
                 // An empty handler is used so the conversion always has a handler to call.
                 if (progressEventHandler == null)
-                    progressEventHandler = new VideoProgressEventHandler((data, args) => { });
+                    progressEventHandler = (data, args) => { };
 
                 if (DirectMergeVideoAndAudio(convertTask.in_file, convertTask.external_audioinfo.audio_path, convertTask.out_file))
                 {
@@ -226,9 +226,9 @@ namespace Zenvitor.VideoDownloadCapture
                     finished = true;
                     return true;
                 }
-                catch (Exception ext2)
+                catch (Exception ex)
                 {
-                    log.ErrorFormat("Error trying move to overwrite audio file, {0}, {1}, {2}.", videoFile, audioFile, ext2.Message);
+                    log.ErrorFormat("Error trying move to overwrite audio file, {0}, {1}, {2}.", videoFile, audioFile, ex.Message);
                 }
             }
 

@@ -26,12 +26,12 @@ namespace Zenvitor.VideoDownloadCapture.Download
         /// Reads the header lines of one intercepted request. The out values are set only for
         /// TakeOver and NeedFilter and stay null otherwise.
         /// </summary>
-        public static FilterResult Test(string[] lines, Tuple<int, int> quality, VideoDownloader[] downloadingList, out string outUrl, out string suggestFilaname, out string originalUrl)
+        public static FilterResult Test(string[] lines, Tuple<int, int> quality, VideoDownloader[] downloadingList, out string outUrl, out string suggestedName, out string originalUrl)
         {
             DebugWriteLine(string.Join(" | ", lines), "pFunFilter");
 
             originalUrl = null;
-            outUrl = suggestFilaname = null;
+            outUrl = suggestedName = null;
 
             string host = null;
             string userAgent = null;
@@ -82,13 +82,13 @@ namespace Zenvitor.VideoDownloadCapture.Download
                         }
                         else
                         {
-                            var temp = url.Split("?".ToCharArray(), StringSplitOptions.RemoveEmptyEntries);
+                            var pathAndQuery = url.Split("?".ToCharArray(), StringSplitOptions.RemoveEmptyEntries);
                             destUrl = new UriBuilder
                                       {
                                           Scheme = Uri.UriSchemeHttp,
                                           Host = host,
-                                          Path = temp.Length != 0 ? temp[0] : string.Empty,
-                                          Query = temp.Length > 1 ? temp[1] : string.Empty
+                                          Path = pathAndQuery.Length != 0 ? pathAndQuery[0] : string.Empty,
+                                          Query = pathAndQuery.Length > 1 ? pathAndQuery[1] : string.Empty
                                       }.Uri
                                               .ForceCanonical();
                         }
@@ -152,12 +152,12 @@ namespace Zenvitor.VideoDownloadCapture.Download
                                     : (destUrl.Segments.SkipWhile(s => !s.Contains("embed/", StringComparison.OrdinalIgnoreCase)).Skip(1).FirstOrDefault())));
                         if (!string.IsNullOrEmpty(vidValue) && string.IsNullOrEmpty(adTypeValue))
                         {
-                            var spiltUrl = hostUri.Contains("youtu.be", StringComparison.OrdinalIgnoreCase)
+                            var videoPath = hostUri.Contains("youtu.be", StringComparison.OrdinalIgnoreCase)
                                 ? "/"
                                 : "/watch?v=";
                             // The page link is rebuilt from scheme and host only, so any extra
                             // parameters of the intercepted request are dropped.
-                            outUrl = destUrl.GetLeftPart(UriPartial.Authority).TrimEnd('/') + spiltUrl + vidValue;
+                            outUrl = destUrl.GetLeftPart(UriPartial.Authority).TrimEnd('/') + videoPath + vidValue;
                             originalUrl = address;
                             DebugWriteLine("TakeOver", "pFunFilter: result");
                             return FilterResult.TakeOver;
@@ -223,7 +223,7 @@ namespace Zenvitor.VideoDownloadCapture.Download
                                         // yields a link.
                                         var i = (quality.Item2 - 1 - quality.Item1).EnsureRange(0, playUris.Length - 1);
                                         outUrl = playUris[i][0];
-                                        suggestFilaname = Path.GetFileName(playUris[i][2]);
+                                        suggestedName = Path.GetFileName(playUris[i][2]);
                                         originalUrl = address;
                                         DebugWriteLine("TakeOver", "pFunFilter: result");
                                         return FilterResult.TakeOver;
@@ -241,7 +241,7 @@ namespace Zenvitor.VideoDownloadCapture.Download
                     else if (string.Equals(destUrl.Scheme, Uri.UriSchemeHttps, StringComparison.OrdinalIgnoreCase))
                     {
                         outUrl = address;
-                        suggestFilaname = Path.GetFileName(destUrl.LocalPath);
+                        suggestedName = Path.GetFileName(destUrl.LocalPath);
                         originalUrl = address;
                         DebugWriteLine("NeedFilter", "pFunFilter: result");
                         return FilterResult.NeedFilter;

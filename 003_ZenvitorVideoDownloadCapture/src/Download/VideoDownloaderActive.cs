@@ -106,9 +106,9 @@ namespace Zenvitor.VideoDownloadCapture.Download
                 return null;
             if (!string.IsNullOrEmpty(presetFormats) && info.Formats != null)
             {
-                var again = presetFormats.Split('|').Select(id => info.Formats.FirstOrDefault(f => f.FormatID == id)).ToArray();
-                if (again.All(f => f != null))
-                    return again;
+                var presetItems = presetFormats.Split('|').Select(id => info.Formats.FirstOrDefault(f => f.FormatID == id)).ToArray();
+                if (presetItems.All(f => f != null))
+                    return presetItems;
             }
             if (Quality != enumVideoQuality.格式)
             {
@@ -278,13 +278,13 @@ namespace Zenvitor.VideoDownloadCapture.Download
                 return true;
             }
             var partial = file + "_";
-            long have = File.Exists(partial) ? new FileInfo(partial).Length : 0;
+            long partialLength = File.Exists(partial) ? new FileInfo(partial).Length : 0;
             var request = (HttpWebRequest)WebRequest.Create(item.VideoUrl);
             request.Timeout = request.ReadWriteTimeout = 30000;
             if (!string.IsNullOrEmpty(item.HttpHeaderUserAgent)) request.UserAgent = item.HttpHeaderUserAgent;
             if (!string.IsNullOrEmpty(item.HttpHeaderReferer)) request.Referer = item.HttpHeaderReferer;
             if (!string.IsNullOrEmpty(item.HttpHeaderCookie)) request.Headers[HttpRequestHeader.Cookie] = item.HttpHeaderCookie;
-            if (have > 0) request.AddRange(have);
+            if (partialLength > 0) request.AddRange(partialLength);
             ProcessingUrls.TryAdd(item.VideoUrl, null);
             using (token.Register(request.Abort))
             {
@@ -295,25 +295,25 @@ namespace Zenvitor.VideoDownloadCapture.Download
                     {
                         response = (HttpWebResponse)request.GetResponse();
                     }
-                    catch (WebException ex) when (have > 0 && (ex.Response as HttpWebResponse)?.StatusCode == (HttpStatusCode)416)
+                    catch (WebException ex) when (partialLength > 0 && (ex.Response as HttpWebResponse)?.StatusCode == HttpStatusCode.RequestedRangeNotSatisfiable)
                     {
                         // The partial file is already whole.
-                        Interlocked.Add(ref _allExistSize, have);
-                        Interlocked.Add(ref _totalSize, have);
+                        Interlocked.Add(ref _allExistSize, partialLength);
+                        Interlocked.Add(ref _totalSize, partialLength);
                         new FileInfo(partial).MoveToOverwrite(file);
                         return true;
                     }
                     using (response)
                     {
                         if (response.StatusCode != HttpStatusCode.PartialContent)
-                            have = 0;
+                            partialLength = 0;
                         long length = response.ContentLength;
-                        Interlocked.Add(ref _allExistSize, have);
-                        Interlocked.Add(ref _totalSize, length >= 0 ? have + length : 0);
-                        AddToLogs(string.Format("Start: {0}, have {1}, length {2}", item.VideoUrl, have, length));
+                        Interlocked.Add(ref _allExistSize, partialLength);
+                        Interlocked.Add(ref _totalSize, length >= 0 ? partialLength + length : 0);
+                        AddToLogs(string.Format("Start: {0}, have {1}, length {2}", item.VideoUrl, partialLength, length));
                         long got = 0;
                         using (var input = response.GetResponseStream())
-                        using (var output = new FileStream(partial, have > 0 ? FileMode.Append : FileMode.Create, FileAccess.Write, FileShare.Read))
+                        using (var output = new FileStream(partial, partialLength > 0 ? FileMode.Append : FileMode.Create, FileAccess.Write, FileShare.Read))
                         {
                             var buffer = new byte[65536];
                             int read;

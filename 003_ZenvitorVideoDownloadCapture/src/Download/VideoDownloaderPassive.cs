@@ -60,7 +60,7 @@ namespace Zenvitor.VideoDownloadCapture.Download
 			{
 				Mode = 0;
 			}
-			else if (Mode == 0 && (string.IsNullOrWhiteSpace(Url) || GetHost(_videoPassive.Url) == false))
+			else if (Mode == 0 && (string.IsNullOrWhiteSpace(Url) || IsExceptedHost(_videoPassive.Url) == false))
 			{
 				Mode = 0;
 			}
@@ -404,7 +404,7 @@ namespace Zenvitor.VideoDownloadCapture.Download
 					if (this.Status != DownloadStatus.Failed)
 					{
 						this.Status = DownloadStatus.Downloading;
-						string oldfn = FileName;
+						string oldFileName = FileName;
 
 						// Output, temp and passive paths are chosen once, under the ExistPaths
 						// lock, and _specifyPath keeps a restarted task on the same paths.
@@ -420,7 +420,7 @@ namespace Zenvitor.VideoDownloadCapture.Download
 								TempPath = CacheDir.GetValidPath(FileName, VideoDownloader.ExistPaths.Keys.ToArray());
 								// The passive library writes into the temp folder under the name
 								// the task had before the output path was resolved.
-								_videoPassive.OutFile = TempPath.GetValidPath(string.IsNullOrEmpty(oldfn) ? FileName : oldfn);
+								_videoPassive.OutFile = TempPath.GetValidPath(string.IsNullOrEmpty(oldFileName) ? FileName : oldFileName);
 								VideoDownloader.ExistPaths.TryAdd(TempPath, null);
 
 								_specifyPath = true;
@@ -488,21 +488,21 @@ namespace Zenvitor.VideoDownloadCapture.Download
 
 		private void OnPassiveVideoDownloadDone()
 		{
-			bool contain = false, audioOnly = false;
+			bool containVideo = false, containAudio = false;
 			if (OutputAsAudio)
 			{
-				if (VideoFileHelper.CheckFileContainVideoAudio(_videoPassive.OutFile, out contain, out audioOnly) == false)
+				if (VideoFileHelper.CheckFileContainVideoAudio(_videoPassive.OutFile, out containVideo, out containAudio) == false)
 				{
 					this.AddToLogs("Ending: Check file failed.");
 					Status = DownloadStatus.Failed;
 					return;
 				}
-				this.AddToLogs("Ending: File contain audio: " + audioOnly);
+				this.AddToLogs("Ending: File contain audio: " + containAudio);
 			}
 
-			// Conversion runs only when audio output is asked for and the check reports the file
-			// as audio-only. Everything else is moved as it is.
-			if (OutputAsAudio == false || audioOnly == false)
+			// Conversion runs only when audio output is asked for and the check finds an audio
+			// stream in the file. Everything else is moved as it is.
+			if (OutputAsAudio == false || containAudio == false)
 			{
 				// 不用转换
 				try
@@ -543,12 +543,12 @@ namespace Zenvitor.VideoDownloadCapture.Download
 					OutFile = Path.ChangeExtension(OutFile, audioFormat);
 					FileName = Path.ChangeExtension(FileName, audioFormat);
 
-					var readyAbort = false;
+					var finished = false;
 					if (!VideoFileHelper.ConvertVideoToAudio(
 						inputFile,
 						OutFile,
 						ref videoConverter,
-						out readyAbort,
+						out finished,
 						this.OnConvertingFinished,
 						this.OnConvertingError,
 						this.OnConvertingProgress))
@@ -558,9 +558,9 @@ namespace Zenvitor.VideoDownloadCapture.Download
 						return;
 					}
 
-					// readyAbort means the converter did not need to run, so the task is done at
+					// finished means the converter did not need to run, so the task is done at
 					// once.
-					if (readyAbort)
+					if (finished)
 					{
 						this.AddToLogs("Converting: finished, no coverting needed.");
 						SetCompleteTimeAndDuration();
@@ -672,15 +672,15 @@ namespace Zenvitor.VideoDownloadCapture.Download
 			}
 		}
 
-		private bool GetHost(string url)
+		private bool IsExceptedHost(string url)
 		{
 			Uri uri = new Uri(url).ForceCanonical();
 			string uriHost = uri.Host;
-			string[] exceptiveHost = new string[]
+			string[] exceptedHosts = new string[]
 			{
 				@"iqiyi.com",
 			};
-			if (exceptiveHost.Any(s => uriHost.Contains(s, StringComparison.OrdinalIgnoreCase)))
+			if (exceptedHosts.Any(s => uriHost.Contains(s, StringComparison.OrdinalIgnoreCase)))
 			{
 				return true;
 			}
@@ -748,7 +748,7 @@ namespace Zenvitor.VideoDownloadCapture.Download
 					RealUrl = urlStr,
 					OutFile = xElement.Attribute("Passive.OutFile")?.Value,
 					VideoType = success ? protocolType : default(enumProtocolType),
-					Size = Double.TryParse(xElement.Attribute("Passive.Size")?.Value ?? "0", NumberStyles.Any, CultureInfo.InvariantCulture, out var size) ? size : 0,
+					Size = Double.TryParse(xElement.Attribute("Passive.Size")?.Value ?? "0", NumberStyles.Any, CultureInfo.InvariantCulture, out var passiveSize) ? passiveSize : 0,
 					Request = xElement.Attribute("Passive.Request")?.Value,
 					Response = xElement.Attribute("Passive.Response")?.Value,
 				};
@@ -757,7 +757,7 @@ namespace Zenvitor.VideoDownloadCapture.Download
 				{
 					Status = GetStatusFromXmlStr(xElement.Attribute("Done")?.Value),
 					FileName = xElement.Attribute("FileName")?.Value,
-					Size = Int64.TryParse(xElement.Attribute("Size")?.Value, NumberStyles.Any, CultureInfo.InvariantCulture, out var size2) ? size2 : 0,
+					Size = Int64.TryParse(xElement.Attribute("Size")?.Value, NumberStyles.Any, CultureInfo.InvariantCulture, out var size) ? size : 0,
 					Progress = Double.TryParse(xElement.Attribute("Progress")?.Value ?? "0", NumberStyles.Any, CultureInfo.InvariantCulture, out var progress) ? progress : 0,
 					Speed = Int64.TryParse(xElement.Attribute("Speed")?.Value, NumberStyles.Any, CultureInfo.InvariantCulture, out var speed) ? speed : 0,
 					PassedTime = TimeSpan.TryParse(xElement.Attribute("PassedTime")?.Value, CultureInfo.InvariantCulture, out var passedTime) ? passedTime : TimeSpan.Zero,

@@ -3,15 +3,12 @@ using System.Collections.Generic;
 using System.Globalization;
 using System.IO;
 using System.Linq;
-using System.Runtime.ConstrainedExecution;
-using System.Security.Policy;
 using System.Text.RegularExpressions;
 using System.Threading.Tasks;
 using System.Timers;
 using System.Xml.Linq;
 using Zenvitor.Infrastructure.Extension;
 using Zenvitor.Net.Video;
-using Zenvitor.VideoDownloadCapture.Download;
 using LibDownload;
 using log4net;
 
@@ -86,7 +83,7 @@ namespace Zenvitor.VideoDownloadCapture.Download
         public override bool Equals(VideoDownloader other)
         {
             var p = other as VideoDownloaderTed;
-            if ((object)p == null)
+            if (p == null)
             {
                 return false;
             }
@@ -334,8 +331,8 @@ namespace Zenvitor.VideoDownloadCapture.Download
                 Progress = 0;
                 // Progress is reset around the mux because the helper reports no progress of its
                 // own.
-                bool ret = VideoFileHelper.DirectMergeVideoAndAudio(fileList[0], fileList[1], mergeOutFile);
-                if (!ret)
+                bool merged = VideoFileHelper.DirectMergeVideoAndAudio(fileList[0], fileList[1], mergeOutFile);
+                if (!merged)
                 {
                     AddToLogs("Concat video and audio failed.");
                     return DownloadStatus.Failed;
@@ -482,13 +479,13 @@ namespace Zenvitor.VideoDownloadCapture.Download
             if (!string.IsNullOrEmpty(header))
             {
                 //#EXT-X-MEDIA:TYPE=AUDIO,GROUP-ID="aac-1_000000010",LANGUAGE="en",NAME="en", AUTOSELECT=YES, DEFAULT=YES,URI="v3/uc/audio-video/audio_video_index_426x240_1900.m3u8"
-                int index1 = header.IndexOf("URI=\"");
+                int uriStart = header.IndexOf("URI=\"");
                 // 5 is the length of `URI="`. The closing quote is searched for after the opening
                 // one.
-                int index2 = header.IndexOf("\"", index1 + 5);
-                if (index1 > 0 && index2 > 0)
+                int uriEnd = header.IndexOf("\"", uriStart + 5);
+                if (uriStart > 0 && uriEnd > 0)
                 {
-                    return header.Substring(index1 + 5, index2 - index1 - 5).Trim();
+                    return header.Substring(uriStart + 5, uriEnd - uriStart - 5).Trim();
                 }
             }
 
@@ -517,18 +514,18 @@ namespace Zenvitor.VideoDownloadCapture.Download
                     return new InitializeResult { Status = DownloadStatus.Failed };
                 }
                 int index = content.IndexOf(clipDetailsSeeker) + clipDetailsSeeker.Length;
-                string cts = content.Substring(index);
+                string playerData = content.Substring(index);
                 // The player data holds escaped quotes. Unescaping them lets the later searches
                 // match plain quote characters.
-                cts = cts.Replace("\\\"", "\"");
+                playerData = playerData.Replace("\\\"", "\"");
                 string streamUrl = "";
-                int index1 = cts.IndexOf("manifest.m3u8");
-                if (index1 > 0)
+                int manifestIndex = playerData.IndexOf("manifest.m3u8");
+                if (manifestIndex > 0)
                 {
-                    int index2 = cts.LastIndexOf("https://", index1);
-                    if (index2 > 0)
+                    int streamStart = playerData.LastIndexOf("https://", manifestIndex);
+                    if (streamStart > 0)
                     {
-                        streamUrl = cts.Substring(index2, index1 - index2 + 13).Trim();
+                        streamUrl = playerData.Substring(streamStart, manifestIndex - streamStart + 13).Trim();
                     }
                 }
 
@@ -748,7 +745,7 @@ namespace Zenvitor.VideoDownloadCapture.Download
             var taskInitialize = Initialize(_cts.Token);
             // Both steps run only if the previous task was not faulted and was not cancelled. Each
             // step also checks for a Failed status set by the step before it.
-            var taskDownloadAndCompere = taskInitialize.ContinueWith(taskInit =>
+            taskInitialize.ContinueWith(taskInit =>
             {
                 if (Status == DownloadStatus.Failed)
                 {
@@ -956,19 +953,19 @@ namespace Zenvitor.VideoDownloadCapture.Download
                 {
                     Status = GetStatusFromXmlStr(xElement.Attribute("Done")?.Value),
                     FileName = xElement.Attribute("FileName")?.Value,
-                    Size = Int64.TryParse(xElement.Attribute("Size")?.Value, NumberStyles.Any, CultureInfo.InvariantCulture, out var lng) ? lng : 0,
+                    Size = Int64.TryParse(xElement.Attribute("Size")?.Value, NumberStyles.Any, CultureInfo.InvariantCulture, out var number) ? number : 0,
                     OutFile = xElement.Value,
                     TempPath = xElement.Attribute("TempPath")?.Value,
                     _specifyPath = string.Equals("1", xElement.Attribute("Specify")?.Value),
                     _lazyInitialized = true,
                     OutputAsAudio = string.Equals("1", xElement.Attribute("OutputAsAudio")?.Value),
-                    Duration = Int64.TryParse(xElement.Attribute("Duration")?.Value, NumberStyles.Any, CultureInfo.InvariantCulture, out lng) ? lng : 0,
+                    Duration = Int64.TryParse(xElement.Attribute("Duration")?.Value, NumberStyles.Any, CultureInfo.InvariantCulture, out number) ? number : 0,
                     CreateTime = DateTime.TryParse(xElement.Attribute("CreateTime")?.Value, out var time) ? time : DateTime.MinValue,
                     CompleteTime = DateTime.TryParse(xElement.Attribute("CompleteTime")?.Value, out time) ? time : DateTime.MinValue,
                     Source = xElement.Attribute("Source")?.Value,
                     Mode = int.TryParse(xElement.Attribute("Mode")?.Value, NumberStyles.Any,
-                        CultureInfo.InvariantCulture, out var iMode)
-                        ? iMode
+                        CultureInfo.InvariantCulture, out var mode)
+                        ? mode
                         : 0
                 };
 

@@ -64,7 +64,7 @@ namespace Zenvitor.VideoDownloadCapture.Download
             {
                 return false;
             }
-            return base.Equals((VideoDownloader)o) && string.Equals(urlVimeo, o.urlVimeo);
+            return base.Equals(o) && string.Equals(urlVimeo, o.urlVimeo);
         }
         public override int GetHashCode()
         {
@@ -97,12 +97,12 @@ namespace Zenvitor.VideoDownloadCapture.Download
                 var clipsInfo = JsonConvert.DeserializeObject<VimeoInfo>(htmlCode);
 
                 //get json url
-                string htmlCode2 = UrlHelper.GetWebpageSourceCodeAsync(clipsInfo.player.config_url).Result;
+                string configCode = UrlHelper.GetWebpageSourceCodeAsync(clipsInfo.player.config_url).Result;
                 // Skips past the "request" key, which is nine characters with its quotes, before
                 // looking for the first master.json URL.
-                string htmlCode3 = htmlCode2.Substring(htmlCode2.IndexOf("\"request\"") + 9);
+                string requestCode = configCode.Substring(configCode.IndexOf("\"request\"") + 9);
                 string pattern = @"https://.*?/master\.json";
-                Match regexResult = Regex.Match(htmlCode3, pattern);
+                Match regexResult = Regex.Match(requestCode, pattern);
                 string jsonUrl = regexResult.Success ? regexResult.Value : null;
                 string jsonCode = UrlHelper.GetWebpageSourceCodeAsync(jsonUrl).Result;
                 VimeoClipDetails clipsDetails = JsonConvert.DeserializeObject<VimeoClipDetails>(jsonCode);
@@ -335,7 +335,7 @@ namespace Zenvitor.VideoDownloadCapture.Download
                 {
                     var innerTasks = task.Result;
                     // set downloading
-                    DownloadStatus temp;
+                    DownloadStatus partsStatus;
                     var totalSize = Interlocked.Read(ref _totalSize);
                     // The download counts as complete only when fetched plus resumed bytes reach
                     // the total reported by the server; a total of zero means no length header
@@ -344,23 +344,23 @@ namespace Zenvitor.VideoDownloadCapture.Download
                     {
                         //至此，基本文件已经下载完成
                         Size = totalSize;
-                        temp = DownloadStatus.Merging;
+                        partsStatus = DownloadStatus.Merging;
                         AddToLogs($"Start: end. need merge.");
                     }
                     else if (innerTasks.Any(item => item.IsFaulted))
                     {
-                        temp = DownloadStatus.Failed;
+                        partsStatus = DownloadStatus.Failed;
                         Exception = new AggregateException(innerTasks.Where(item => item.IsFaulted).Select(item => item.Exception));
                         AddToLogs($"Start: end. Exception={Exception}");
                     }
                     else
                     {
-                        temp = DownloadStatus.Stopped;
+                        partsStatus = DownloadStatus.Stopped;
                         AddToLogs($"Start: end.");
                     }
-                    Status = temp;
+                    Status = partsStatus;
 
-                    return new { Status = temp, Files = innerTasks.Select(item => item.IsCanceled || item.IsFaulted ? string.Empty : item.Result) };
+                    return new { Status = partsStatus, Files = innerTasks.Select(item => item.IsCanceled || item.IsFaulted ? string.Empty : item.Result) };
                 }, _cts.Token)
                 // Merge download parts, or Convert to audio format.
                 .ContinueWith(o =>
@@ -407,14 +407,14 @@ namespace Zenvitor.VideoDownloadCapture.Download
                         FileName = Path.ChangeExtension(FileName, outExt);
 
                         AddToLogs($"Converting: video={mediaTempFile}, audio={OutFile}");
-                        bool success = false;
-                        if (!VideoFileHelper.ConvertVideoToAudio(mediaTempFile, OutFile, ref videoConverter, out success,
-                            s => OnConvertingFinished(s), () => OnConvertingError(), x => OnConvertingProgress(x)))
+                        bool finished = false;
+                        if (!VideoFileHelper.ConvertVideoToAudio(mediaTempFile, OutFile, ref videoConverter, out finished,
+                            OnConvertingFinished, OnConvertingError, OnConvertingProgress))
                         {
                             AddToLogs($"Converting: failed");
                             return DownloadStatus.Failed;
                         }
-                        if (success)
+                        if (finished)
                         {
                             AddToLogs($"Converting: finished, no coverting needed.");
                             SetCompleteTimeAndDuration();
@@ -464,9 +464,9 @@ namespace Zenvitor.VideoDownloadCapture.Download
                             }
                             e = null;
                         }
-                        catch (Exception exx)
+                        catch (Exception ex)
                         {
-                            e = exx;
+                            e = ex;
                             continue;
                         }
                         break;
@@ -719,21 +719,21 @@ namespace Zenvitor.VideoDownloadCapture.Download
                         // Content-Range: bytes 828039887-828039887/828039888
                         // 这个地方如果windows启用了多国语言（中文是默认语言）尝试了各种办法之后，
                         // 还是不能顺利地转换字符串数值，只有这样做可以！
-                        var stringLength = webclient.ResponseHeaders["Content-Range"];
-                        if (!string.IsNullOrEmpty(stringLength))
+                        var lengthHeader = webclient.ResponseHeaders["Content-Range"];
+                        if (!string.IsNullOrEmpty(lengthHeader))
                         {
                             // Splits "bytes 100-999/1000" on '-' and '/' into "bytes 100", "999"
                             // and "1000"; the third piece is the full file length, which is what
                             // gets added to the total.
-                            var filePartInfo = stringLength.Split("-/".ToCharArray(), StringSplitOptions.RemoveEmptyEntries);
+                            var filePartInfo = lengthHeader.Split("-/".ToCharArray(), StringSplitOptions.RemoveEmptyEntries);
                             if (filePartInfo.Length == 3)
                             {
                                 // Parsed with the invariant culture so the number reads the same
                                 // whatever the Windows display language is.
-                                var stringlen = Convert.ToInt64(filePartInfo[2], CultureInfo.InvariantCulture);
-                                AddToLogs($"Start: Index={index}, Length={stringlen}");
+                                var partLength = Convert.ToInt64(filePartInfo[2], CultureInfo.InvariantCulture);
+                                AddToLogs($"Start: Index={index}, Length={partLength}");
 
-                                Interlocked.Add(ref _totalSize, stringlen);
+                                Interlocked.Add(ref _totalSize, partLength);
                             }
                         }
                         else
@@ -742,15 +742,15 @@ namespace Zenvitor.VideoDownloadCapture.Download
                             // Content-Length is the full size of this part, and the partial
                             // file counted at the start is no longer kept.
                             if (webclient.RangeFrom > 0) Interlocked.Add(ref _allExistSize, -webclient.RangeFrom);
-                            stringLength = webclient.ResponseHeaders["Content-Length"];
-                            if (!string.IsNullOrEmpty(stringLength))
+                            lengthHeader = webclient.ResponseHeaders["Content-Length"];
+                            if (!string.IsNullOrEmpty(lengthHeader))
                             {
                                 // 服务器不支持分块下载时，直接将下载整个文件
-                                var stringlen = Convert.ToInt64(stringLength, CultureInfo.InvariantCulture);
+                                var partLength = Convert.ToInt64(lengthHeader, CultureInfo.InvariantCulture);
 
-                                AddToLogs($"Start: Index={index}, Length={stringlen}");
+                                AddToLogs($"Start: Index={index}, Length={partLength}");
 
-                                Interlocked.Add(ref _totalSize, stringlen);
+                                Interlocked.Add(ref _totalSize, partLength);
                             }
                         }
                     }
@@ -860,10 +860,10 @@ namespace Zenvitor.VideoDownloadCapture.Download
 
             try
             {
-                string mkB = Path.GetDirectoryName(mergeOutFile);
-                if (!Directory.Exists(mkB))
+                string outDir = Path.GetDirectoryName(mergeOutFile);
+                if (!Directory.Exists(outDir))
                 {
-                    Directory.CreateDirectory(mkB);
+                    Directory.CreateDirectory(outDir);
                 }
             }
             catch (Exception ex)
@@ -890,8 +890,8 @@ namespace Zenvitor.VideoDownloadCapture.Download
             else if (fileList.Count == 2)
             {
                 Progress = 0;
-                bool res = VideoFileHelper.DirectMergeVideoAndAudio(fileList[0], fileList[1], mergeOutFile);
-                if (!res)
+                bool merged = VideoFileHelper.DirectMergeVideoAndAudio(fileList[0], fileList[1], mergeOutFile);
+                if (!merged)
                 {
                     AddToLogs($"Concat video and audio failed.");
                     return DownloadStatus.Failed;
@@ -993,11 +993,11 @@ namespace Zenvitor.VideoDownloadCapture.Download
                 return null;
             }
             // Done is saved as -1 for failed, 1 for done and 0 for any other state.
-            var res = Status == DownloadStatus.Failed ? "-1"
+            var done = Status == DownloadStatus.Failed ? "-1"
                 : Status == DownloadStatus.Done ? "1" : "0";
 
             return new XElement(XmlElementName, OutFile ?? string.Empty,
-                new XAttribute("Done", res),
+                new XAttribute("Done", done),
                 new XAttribute("Specify", _specifyPath ? "1" : "0"),
                 new XAttribute("FileName", FileName ?? string.Empty),
                 new XAttribute("Size", Size.ToString(CultureInfo.InvariantCulture)),
